@@ -1,0 +1,52 @@
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
+Partial Class fpRetEsi
+    Inherits System.Windows.Forms.Form
+
+    'Form esegue l'override del metodo Dispose per pulire l'elenco dei componenti.
+    <System.Diagnostics.DebuggerNonUserCode()> _
+    Protected Overloads Overrides Sub Dispose(ByVal disposing As Boolean)
+        If disposing Then
+            If Not (components Is Nothing) Then
+                components.Dispose()
+            End If
+        End If
+        MyBase.Dispose(disposing)
+    End Sub
+
+    'Richiesto da Progettazione Windows Form
+    Private components As System.ComponentModel.IContainer
+
+    'NOTA: la procedura che segue è richiesta da Progettazione Windows Form
+    'Può essere modificata utilizzando Progettazione Windows Form.  
+    'Non modificarla nell'editor del codice.
+    Friend WithEvents GM As GoMaskCE.GoMaskCE
+    <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
+        Me.GM = New GoMaskCE.GoMaskCE
+        Me.SuspendLayout()
+        '
+        'GM
+        '
+        Me.GM.FileDef = "fpRetEsi.xml"
+        Me.GM.Location = New System.Drawing.Point(0, 0)
+        Me.GM.Name = "GM"
+        Me.GM.Size = New System.Drawing.Size(240, 230)
+        Me.GM.TabIndex = 0
+        '
+        'fpRetEsi
+        '
+        Me.AutoScaleDimensions = New System.Drawing.SizeF(96.0!, 96.0!)
+        Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Dpi
+        Me.ClientSize = New System.Drawing.Size(240, 320)
+        Me.ControlBox = False
+        Me.Controls.Add(Me.GM)
+        Me.KeyPreview = True
+        Me.Location = New System.Drawing.Point(0, 0)
+        Me.MinimizeBox = False
+        Me.Name = "fpRetEsi"
+        Me.Text = ""
+        Me.WindowState = System.Windows.Forms.FormWindowState.Maximized
+        Me.ResumeLayout(False)
+
+    End Sub
+
+End Class
