@@ -22,12 +22,20 @@ Public Module TestHost
         Return Dir
     End Function
 
+    Private ReadOnly m_Random As New Random()
+
+    ''' <summary>A free port of 127.0.0.1 below 32768, since the code keeps ports in Int16 fields.</summary>
     Public Function FreePort() As Integer
-        Dim Listener As New TcpListener(IPAddress.Loopback, 0)
-        Listener.Start()
-        Dim Port As Integer = CType(Listener.LocalEndpoint, IPEndPoint).Port
-        Listener.Stop()
-        Return Port
+        Do
+            Dim Port As Integer = m_Random.Next(20000, 32767)
+            Try
+                Dim Listener As New TcpListener(IPAddress.Loopback, Port)
+                Listener.Start()
+                Listener.Stop()
+                Return Port
+            Catch ex As SocketException
+            End Try
+        Loop
     End Function
 
     ''' <summary>Starts a process and waits until it listens on Port (127.0.0.1).</summary>
@@ -72,7 +80,7 @@ Public Class SmtpSink
     Implements IDisposable
 
     Public ReadOnly Port As Integer = FreePort()
-    Public ReadOnly MailDir As String = NewTempDir()
+    Public ReadOnly MailDir As String = Path.Combine(NewTempDir(), "maildir")
     Private ReadOnly m_Process As Process
 
     Public Sub New()
