@@ -93,7 +93,28 @@ Public Class GoWorksheets
     ''' Appends at the end. Duplicate names are accepted; name lookups return the first match.
     ''' </summary>
     Public Sub AddWorksheet(Worksheet As Worksheet)
+        ' A new sheet, not yet in the document, gets its part and its entry in the Sheets list.
+        If Worksheet.XmlSheet Is Nothing Then
+            Dim XmlWorkbookPart As WorkbookPart = m_XmlSpreadsheetDocument.WorkbookPart
+            Dim XmlWorksheetPart As WorksheetPart = XmlWorkbookPart.AddNewPart(Of WorksheetPart)()
+            XmlWorksheetPart.Worksheet = New DocumentFormat.OpenXml.Spreadsheet.Worksheet(New SheetData())
+            Dim XmlSheets As Sheets = XmlWorkbookPart.Workbook.Sheets
+            Dim SheetId As UInt32 = XmlSheets.Elements(Of Sheet)().Select(Function(s) s.SheetId.Value).DefaultIfEmpty(0UI).Max() + 1UI
+            If Worksheet.Name.Length = 0 Then Worksheet.Name = "Sheet" & SheetId
+            Dim XmlSheet As New Sheet With {.Id = XmlWorkbookPart.GetIdOfPart(XmlWorksheetPart), .SheetId = SheetId, .Name = Worksheet.Name}
+            XmlSheets.Append(XmlSheet)
+            Worksheet.AddReferences(m_XmlSpreadsheetDocument, XmlSheet, m_XlsStyleSheet, m_DocumentEditable)
+        End If
         m_XlsWorksheets.Add(Worksheet)
+    End Sub
+
+    ''' <summary>
+    ''' Writes every sheet's cells; Workbook calls it before saving the style sheet.
+    ''' </summary>
+    Friend Sub Save()
+        For Each xlsSheet As Worksheet In m_XlsWorksheets
+            xlsSheet.Save()
+        Next
     End Sub
 
 #End Region

@@ -59,6 +59,8 @@ Public Class Workbook
 
             m_XlsWorksheets = New GoWorksheets
             m_XlsWorksheets.AddReferences(m_XmlSpreadsheetDocument, m_XlsStyleSheet, DocumentEditable:=m_DocumentEditable)
+            ' A new workbook starts with one sheet, as in Excel.
+            m_XlsWorksheets.AddWorksheet(New Worksheet)
 
             m_DocumentClosed = False
 
@@ -73,11 +75,10 @@ Public Class Workbook
     Public Function Open(ByVal FileName As String, Optional IsEditable As Boolean = False) As Workbook
         Try
 
-            ' The package is always opened read-only here, so Close and SaveAs will never write
-            ' this document.
-            m_DocumentEditable = False
+            ' Only an editable document is written by Close and SaveAs.
+            m_DocumentEditable = IsEditable
             m_FileName = FileName
-            m_XmlSpreadsheetDocument = SpreadsheetDocument.Open(m_FileName, False)
+            m_XmlSpreadsheetDocument = SpreadsheetDocument.Open(m_FileName, IsEditable)
             m_XlsStyleSheet = New GoStyleSheet
             m_XlsStyleSheet.AddReferences(m_XmlSpreadsheetDocument)
 
@@ -112,8 +113,9 @@ Public Class Workbook
             ' A second Close, or a Close after SaveAs, does nothing.
             If Not m_DocumentClosed Then
                 If m_DocumentEditable Then
-                    ' The style sheet is saved for every editable document. The workbook part is
-                    ' saved only when SaveChanges is True.
+                    ' The cells and the style sheet are saved for every editable document. The
+                    ' workbook part is saved only when SaveChanges is True.
+                    m_XlsWorksheets.Save()
                     m_XlsStyleSheet.Save()
                     If SaveChanges IsNot Nothing AndAlso SaveChanges = True Then
                         m_XmlSpreadsheetDocument.WorkbookPart.Workbook.Save()
@@ -138,6 +140,7 @@ Public Class Workbook
 
             ' Saving disposes the package, so the workbook cannot be edited after SaveAs.
             If Not m_DocumentClosed Then
+                m_XlsWorksheets.Save()
                 m_XlsStyleSheet.Save()
                 m_XmlSpreadsheetDocument.WorkbookPart.Workbook.Save()
                 m_XmlSpreadsheetDocument.Dispose()

@@ -38,6 +38,7 @@ Partial Public Class Worksheet
         m_XmlSheet = XmlSheet
         m_XlsStyleSheet = XlsStyleSheet
         m_DocumentEditable = DocumentEditable
+        If Not m_XmlSheet Is Nothing Then LoadCells()
     End Sub
 
     Public Property Name As String
@@ -90,7 +91,7 @@ Partial Public Class Worksheet
         Dim iSum As Integer = 0
         Dim iLen As Integer = CellName.Length - 1
         For i = 0 To iLen
-            iSum += (Asc(CellName.Substring(i, 1).ToUpper()) - 64) * Math.Pow(26, iLen - i)
+            iSum += (Asc(CellName.Substring(i, 1).ToUpper()) - 64) * System.Math.Pow(26, iLen - i)
         Next
         Return iSum
     End Function
@@ -114,7 +115,7 @@ Partial Public Class Worksheet
 #End Region
 #Region "Properties"
 
-    Public ReadOnly Property Cells(RowIndex As Integer, ColumnIndex) As GoCell
+    Public ReadOnly Property Cells(RowIndex As Integer, ColumnIndex As Object) As GoCell
         Get
             Return GetCell(RowIndex, ColumnIndex)
         End Get
