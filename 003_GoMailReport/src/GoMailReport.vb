@@ -990,10 +990,17 @@ Public Class GoMailReport
                     Column.CellFormulaSumSheet &= IIf(String.IsNullOrEmpty(Column.CellFormulaSumSheet), "", "+") & CellName
                 End If
             End If
+            Column = Nothing
+        Next
+        For I = 1 To m_Columns.Count
+            Dim Column As GoMailReportColumn
+            Column = m_Columns.Item(I)
+            Dim CellName As String = Column.CellName & m_XlsRowIndex.ToString
             ' Any formula on the sheet can point at this total cell with [TN.NAME] for a normal
             ' total or [TS.NAME] for a sheet total. For example, the row formula
             ' "[AMOUNT]/[TN.AMOUNT]" becomes "D5/D20". Each placeholder is used up by the first
-            ' total of its kind written after the formula. A formula that gets a match is
+            ' total of its kind written with or after the formula, this total row's own formulas
+            ' included. A formula that gets a match is
             ' upper-cased as a whole. The scan runs over every cell once per column, so the cost
             ' grows with rows times columns.
             For Each XlsRow1 As Row In m_XlsSheetData.Elements(Of Row)()
@@ -1085,7 +1092,7 @@ Public Class GoMailReport
                             ' Math.Round rounds half to even by default, so 2.5 is written as 2
                             ' and 3.5 as 4. The en-US culture writes '.' as the decimal separator
                             ' on any machine.
-                            CurrentValue = Convert.ToString(Math.Round(Value, 0), m_CultureInfo)
+                            CurrentValue = Convert.ToString(System.Math.Round(Value, 0), m_CultureInfo)
                         End If
                     ElseIf Column.NumberDecimals <= 2 Then
                         XlsCell.DataType = CellValues.[Number]
@@ -1099,7 +1106,7 @@ Public Class GoMailReport
                         If TotalStyle = eExcelTotalStyle.TotalNormal Or TotalStyle = eExcelTotalStyle.TotalSheet Or Not String.IsNullOrEmpty(Column.CellFormula) Then
                             CurrentValue = "0"
                         Else
-                            CurrentValue = Convert.ToString(Math.Round(Value, 2), m_CultureInfo)
+                            CurrentValue = Convert.ToString(System.Math.Round(Value, 2), m_CultureInfo)
                         End If
                     Else
                         ' More than 2 decimals always uses the 5-decimal styles. A column with 3
@@ -1115,7 +1122,7 @@ Public Class GoMailReport
                         If TotalStyle = eExcelTotalStyle.TotalNormal Or TotalStyle = eExcelTotalStyle.TotalSheet Or Not String.IsNullOrEmpty(Column.CellFormula) Then
                             CurrentValue = "0"
                         Else
-                            CurrentValue = Convert.ToString(Math.Round(Value, 5), m_CultureInfo)
+                            CurrentValue = Convert.ToString(System.Math.Round(Value, 5), m_CultureInfo)
                         End If
                     End If
                 Case GoMailReportColumn.eVarType.VarDate
@@ -1964,7 +1971,7 @@ Public Class GoMailReport
     ''' Inverse of GoDataToDate for valid dates: returns yyyyMMdd as an integer.
     ''' </summary>
     Function DateToGoData(Value As Date) As Integer
-        Return Convert.ToInt32(Format(Value, "yyyyMMdd"))
+        Return Convert.ToInt32(Strings.Format(Value, "yyyyMMdd"))
     End Function
 
     Function GoDataToText(Value As Integer) As String
@@ -2023,7 +2030,7 @@ Public Class GoMailReport
         ' For example, 2 decimals with grouping gives "#,##0.00", and 0 decimals without grouping
         ' gives "##0".
         FormattedString = IIf(NumberGroup, "#,", "") & "##0" & IIf(NumberDecimals <> 0, "." & New String("0", NumberDecimals), "")
-        Return Format(Value, FormattedString)
+        Return Strings.Format(Value, FormattedString)
     End Function
 
     ''' <summary>

@@ -27,7 +27,7 @@ Public Class GoMailReportColumn
     Private m_CellFormulaSumSheet As String
     Private m_Value As Object
 
-    Public Sub New(Name As String, Title As String, Width As String, VarType As eVarType, Optional NumberDecimals As String = "",
+    Public Sub New(Name As String, Title As String, Width As String, Optional VarType As eVarType = eVarType.VarString, Optional NumberDecimals As String = "",
                    Optional NumberGroup As Boolean = False, Optional FieldName As String = "", Optional FieldNameExcel As String = "",
                    Optional EmptyIfNull As Boolean = False, Optional CellFormula As String = "",
                    Optional CellSum As Boolean = False, Optional CellSumText As String = "", Optional CellSumTextSpan As Short = 0)
