@@ -8,7 +8,7 @@ export MONO_IOMAP=all
 export MONO_REGISTRY_PATH="${MONO_REGISTRY_PATH:-$(mktemp -d)/registry}"
 export MONO_EVENTLOG_TYPE="${MONO_EVENTLOG_TYPE:-local:$(mktemp -d)}"
 if [ $# -eq 0 ]; then
-  projects=(tests/*.Tests)
+  mapfile -t projects < <(grep -o 'tests/[^/"]*\.Tests' Plus.slnx)
   dotnet build Plus.slnx -v q -nologo || exit 1
 else
   projects=("${@/#/tests/}")

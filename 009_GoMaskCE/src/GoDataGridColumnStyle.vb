@@ -179,13 +179,20 @@ Public Class GoDataGridColumnStyle
         g.FillRectangle(BackColorPaint, bounds.X, bounds.Y, bounds.Width, bounds.Height)
 
         'Now draw the checkbox
-        If CBool(CellValue) = True Then
-          ' Draw a checked checkbox
-          DrawFrameControl(dc, rc, DFC_BUTTON, DFCS_BUTTONCHECKED)
-        Else
-          ' Draw an unchecked checkbox
-          DrawFrameControl(dc, rc, DFC_BUTTON, DFCS_BUTTONCHECK)
-        End If
+        Try
+          If CBool(CellValue) = True Then
+            ' Draw a checked checkbox
+            DrawFrameControl(dc, rc, DFC_BUTTON, DFCS_BUTTONCHECKED)
+          Else
+            ' Draw an unchecked checkbox
+            DrawFrameControl(dc, rc, DFC_BUTTON, DFCS_BUTTONCHECK)
+          End If
+        Catch ex As DllNotFoundException
+          ' coredll.dll is on Windows CE only: elsewhere the same check box is drawn here.
+          g.ReleaseHdc(dc)
+          ControlPaint.DrawCheckBox(g, bounds, IIf(CBool(CellValue), ButtonState.Checked, ButtonState.Normal))
+          Exit Sub
+        End Try
 
         ' Release the DC before the Exit Sub below, which skips the text drawing.
         g.ReleaseHdc(dc)

@@ -60,7 +60,7 @@ Partial Public Class GoMaskCE
         Dim valName As String
 
         'Leggo il percorso dell'applicazione
-        m_PathApp = Path.GetDirectoryName([Assembly].GetExecutingAssembly.GetName.CodeBase)
+        m_PathApp = Path.GetDirectoryName(New Uri([Assembly].GetExecutingAssembly.GetName.CodeBase).LocalPath)
         ' CChar keeps only the first character of each culture string.
         m_DecimalSeparator = CChar(System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator)
         m_GroupSeparator = CChar(System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberGroupSeparator)
@@ -212,7 +212,7 @@ Partial Public Class GoMaskCE
                                                 ' message, and reading goes on.
                                                 Case Else
                                                     .VarType = eVarType.VarString
-                                                    MsgBox("VarType Error " & .Name, MsgBoxStyle.OkOnly + MsgBoxStyle.Critical, "GoMakCE")
+                                                    MsgBox("VarType Error " & .Name, MsgBoxStyle.OkOnly Or MsgBoxStyle.Critical, "GoMakCE")
                                             End Select
 
                                         Case "POSITION"
@@ -289,7 +289,7 @@ Partial Public Class GoMaskCE
                                         Case "VALUETYPE"
                                             ' A VALUETYPE attribute only shows an error message.
                                             ' Nothing is stored.
-                                            MsgBox("ValueType Error", MsgBoxStyle.OkOnly + MsgBoxStyle.Critical, "GoMakCE")
+                                            MsgBox("ValueType Error", MsgBoxStyle.OkOnly Or MsgBoxStyle.Critical, "GoMakCE")
 
                                         Case "NAME"
                                             .Name = xmlReader.Value
@@ -365,7 +365,7 @@ Partial Public Class GoMaskCE
                                                     .VarType = eVarType.VarString
                                                 Case Else
                                                     .VarType = eVarType.VarString
-                                                    MsgBox("VarType Error " & .Name, MsgBoxStyle.OkOnly + MsgBoxStyle.Critical, "GoMakCE")
+                                                    MsgBox("VarType Error " & .Name, MsgBoxStyle.OkOnly Or MsgBoxStyle.Critical, "GoMakCE")
                                             End Select
 
                                         Case "TEXT"

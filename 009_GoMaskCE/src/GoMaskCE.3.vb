@@ -1504,6 +1504,11 @@ Partial Public Class GoMaskCE
                         ' The DataGrid applies a table style only when its MappingName matches the
                         ' bound table's name. Otherwise it shows default columns.
                         grdTableStyle.MappingName = .GridTableName
+                        ' On the desktop the table style's own row headers and header colours win
+                        ' over the grid's, so it takes the grid's.
+                        grdTableStyle.RowHeadersVisible = False
+                        grdTableStyle.HeaderBackColor = .HeaderBackColor
+                        grdTableStyle.HeaderForeColor = .HeaderForeColor
 
                         If .GridTableName = "" Then
                             ' The message is shown but building goes on with an empty mapping
@@ -1526,6 +1531,8 @@ Partial Public Class GoMaskCE
                             .SelectionBackColor = objControl.SelectBackColor
                             .SelectionForeColor = objControl.SelectForeColor
                             .ColumnHeadersVisible = True
+                            ' The handheld grid has no caption bar; the desktop one hides it.
+                            .CaptionVisible = False
                             .RowHeadersVisible = False
                             .Enabled = objControl.Enabled
                             .TableStyles.Add(grdTableStyle)

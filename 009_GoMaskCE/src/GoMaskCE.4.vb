@@ -109,7 +109,7 @@ Partial Public Class GoMaskCE
 		Next cControl
 	End Function
 
-	Public Sub SearchTableControls(ByVal Page As String)
+	Public Sub SearchTableControls(Optional ByVal Page As String = "")
 		Dim cControl As GoControlCE
 		Dim flgOk As Boolean
 
@@ -530,7 +530,14 @@ Partial Public Class GoMaskCE
                 .Right = PictureBox1.Width
                 .Bottom = PictureBox1.Height
             End With
-            DrawFrameControl(hdc, Rectangle_Renamed, 3, 5)
+            Try
+                DrawFrameControl(hdc, Rectangle_Renamed, 3, 5)
+            Catch ex As DllNotFoundException
+                ' coredll.dll is on Windows CE only: elsewhere the same combo button is drawn here.
+                e.Graphics.ReleaseHdc(hdc)
+                ControlPaint.DrawComboButton(e.Graphics, 0, 0, PictureBox1.Width, PictureBox1.Height, ButtonState.Normal)
+                Exit Sub
+            End Try
             e.Graphics.ReleaseHdc(hdc)
         End If
     End Sub

@@ -134,6 +134,10 @@ Partial Public Class GoMaskCE
         ' values.
         GridControlCE = m_Controls.Item(GridName)
         RaiseEvent GridBind(ControlCE.Name, GridName, GridControlCE.GridTableName, ControlCE.SearchKey, GridBindValue(1), GridBindValue(2), GridBindValue(3), GridBindValue(4), GridBindValue(5), GridBindValue(6), GridBindValue(7), GridBindValue(8), GridBindValue(9), GridControlCE.GridBindingSource, Cancel)
+        ' The grid picks its table style by the name of its list when its source is set, and
+        ' Mono names a BindingSource's list after its row type: the grid is bound to the table
+        ' the host has just put in the binding source.
+        DirectCast(GridControlCE.Container(GridControlCE.ControlIndex), DataGrid).DataSource = GridControlCE.GridBindingSource.DataSource
         If Not Cancel Then
             GridTable = GridControlCE.Container(GridControlCE.ControlIndex)
             If GridTable.Enabled Then GridTable.Focus()
@@ -143,11 +147,10 @@ Partial Public Class GoMaskCE
             GridTable.CurrentRowIndex = 0
             GridSelectCurrentRow(GridControlCE)
             ' More rows than fit means the vertical scroll bar shows, so the first visible column
-            ' gives up that bar's width. This relies on Controls(1) being the bar and the data
-            ' source being a DataTable.
+            ' gives up that bar's width. This relies on the data source being a DataTable.
             If DirectCast(GridControlCE.GridBindingSource.DataSource, DataTable).Rows.Count > GridTable.VisibleRowCount Then
                 With DirectCast(GridTable.TableStyles(0).GridColumnStyles(GridTable.FirstVisibleColumn), GoDataGridColumnStyle)
-                    .Width = .WidthExt - DirectCast(GridTable.Controls(1), VScrollBar).Width
+                    .Width = .WidthExt - SystemInformation.VerticalScrollBarWidth
                 End With
             End If
         End If

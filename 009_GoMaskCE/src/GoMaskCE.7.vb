@@ -39,6 +39,7 @@ Partial Public Class GoMaskCE
         Ok = 0
         OkAndMessage = 1
         Cancel = 2
+        OkAndNotMessage = 3
     End Enum
 
     ''' <summary>
@@ -56,6 +57,8 @@ Partial Public Class GoMaskCE
         Null = 0
         Insert = 1
         Update = 2
+        Ready = 3
+        ModifyRow = 4
     End Enum
 
     Public Enum eValidating As Integer

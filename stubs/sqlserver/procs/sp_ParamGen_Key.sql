@@ -1,0 +1,2 @@
+-- The company's general parameters (company database).
+SELECT * FROM ParamGen;
