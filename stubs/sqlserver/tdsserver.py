@@ -34,7 +34,6 @@ COLLATION = b"\x09\x04\xd0\x00\x34"  # Latin1_General_CI_AS
 class TinyInt(int): pass
 class SmallInt(int): pass
 class BigInt(int): pass
-class Text(str): pass  # a value of a declared text column (never typed as a date)
 
 
 DATETEXT = re.compile(r"\d{4}-\d\d-\d\d \d\d:\d\d:\d\d(\.\d+)?$")
@@ -56,10 +55,6 @@ def _date(b):
         return s
 
 
-def _text(b):
-    return Text(b.decode("utf-8", "replace"))
-
-
 CONVERTERS = {
     "INT": _num, "INTEGER": _num, "TINYINT": lambda b: TinyInt(_num(b)),
     "SMALLINT": lambda b: SmallInt(_num(b)), "BIGINT": lambda b: BigInt(_num(b)),
@@ -67,7 +62,8 @@ CONVERTERS = {
     "DECIMAL": lambda b: decimal.Decimal(b.decode()), "NUMERIC": lambda b: decimal.Decimal(b.decode()),
     "MONEY": lambda b: decimal.Decimal(b.decode()), "SMALLMONEY": lambda b: decimal.Decimal(b.decode()),
     "DATETIME": _date, "DATETIME2": _date, "SMALLDATETIME": _date, "DATE": _date,
-    "VARCHAR": _text, "NVARCHAR": _text, "CHAR": _text, "NCHAR": _text, "TEXT": _text, "NTEXT": _text,
+    # no converters for text columns: sqlite3 hands a zero-length value to no converter and gives
+    # None, so '' would come back as NULL; their values stay plain str
     "VARBINARY": bytes, "BINARY": bytes, "IMAGE": bytes, "BLOB": bytes,
 }
 for _name, _conv in CONVERTERS.items():
@@ -202,7 +198,7 @@ def plp(data):
 def kind_of(v):
     for t, k in ((bool, "bit"), (TinyInt, "tinyint"), (SmallInt, "smallint"), (BigInt, "bigint"),
                  (int, "int"), (float, "float"), (decimal.Decimal, "decimal"),
-                 (datetime.datetime, "datetime"), (bytes, "varbinary"), (Text, "nvarchar")):
+                 (datetime.datetime, "datetime"), (bytes, "varbinary")):
         if isinstance(v, t):
             return k
     return "datetime" if DATETEXT.match(v) else "nvarchar"

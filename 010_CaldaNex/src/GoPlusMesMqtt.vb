@@ -10,7 +10,7 @@ Imports MQTTnet.Client.Unsubscribing
 Imports MQTTnet.Client.Publishing
 Imports MQTTnet.Client
 
-Public Class LorsaVanMesMqtt
+Public Class GoPlusMesMqtt
 
     Public WriteOnly Property BrokerHost As String
         Set(value As String)

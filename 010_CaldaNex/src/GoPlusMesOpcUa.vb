@@ -4,7 +4,7 @@ Imports Opc.Ua.Client
 Imports System.Data.SqlClient
 
 
-Public Class LorsaVanMesOpcUa
+Public Class GoPlusMesOpcUa
 
     Public Subscriptions As New List(Of String)
     'Private
