@@ -140,20 +140,20 @@ Partial Public Class GoPlusService
                 sReportQueryCol5 = "[QtAttPer]-[QtPrePer]"
                 sReportQueryCol6 = "IFERROR(([QtAttPer]/[TS.QtAttPer])*100,0)"
 
-                .TableColumnAdd(New GoMailReportColumn("QtAtt", "", "", GoMailReportColumn.eVarType.Numeric, 2, True, , , , , True))
-                .TableColumnAdd(New GoMailReportColumn("QtPre", "", "", GoMailReportColumn.eVarType.Numeric, 2, True, , , , , True))
-                .TableColumnAdd(New GoMailReportColumn("PerAttPre", "%", "10", GoMailReportColumn.eVarType.Numeric, 2, , , , , sReportQueryCol1))
-                .TableColumnAdd(New GoMailReportColumn("DeltaAttPre", "Delta", "", GoMailReportColumn.eVarType.Numeric, 2, , , , , sReportQueryCol2))
-                .TableColumnAdd(New GoMailReportColumn("IncRepPre", "% Incidenza", "10", GoMailReportColumn.eVarType.Numeric, 2, , , , , sReportQueryCol3))
+                .TableColumnAdd(New GoMailReportColumn("QtAtt", "", "", GoMailReportColumn.eVarType.VarNumeric, 2, True, , , , , True))
+                .TableColumnAdd(New GoMailReportColumn("QtPre", "", "", GoMailReportColumn.eVarType.VarNumeric, 2, True, , , , , True))
+                .TableColumnAdd(New GoMailReportColumn("PerAttPre", "%", "10", GoMailReportColumn.eVarType.VarNumeric, 2, , , , , sReportQueryCol1))
+                .TableColumnAdd(New GoMailReportColumn("DeltaAttPre", "Delta", "", GoMailReportColumn.eVarType.VarNumeric, 2, , , , , sReportQueryCol2))
+                .TableColumnAdd(New GoMailReportColumn("IncRepPre", "% Incidenza", "10", GoMailReportColumn.eVarType.VarNumeric, 2, , , , , sReportQueryCol3))
 
                 ' The span 5 covers QtAtt, QtPre and the three computed monthly columns.
                 .TableColumnHeaderAdd(New GoMailReportColumnHeader("FATTURATO MENSILE", 5))
 
-                .TableColumnAdd(New GoMailReportColumn("QtAttPer", "", "", GoMailReportColumn.eVarType.Numeric, 2, True, , , , , True))
-                .TableColumnAdd(New GoMailReportColumn("QtPrePer", "", "", GoMailReportColumn.eVarType.Numeric, 2, True, , , , , True))
-                .TableColumnAdd(New GoMailReportColumn("PerAttPrePer", "%", "10", GoMailReportColumn.eVarType.Numeric, 2, , , , , sReportQueryCol4))
-                .TableColumnAdd(New GoMailReportColumn("DeltaAttPrePer", "Delta", "", GoMailReportColumn.eVarType.Numeric, 2, , , , , sReportQueryCol5))
-                .TableColumnAdd(New GoMailReportColumn("IncRepPrePer", "% Incidenza", "10", GoMailReportColumn.eVarType.Numeric, 2, , , , , sReportQueryCol6))
+                .TableColumnAdd(New GoMailReportColumn("QtAttPer", "", "", GoMailReportColumn.eVarType.VarNumeric, 2, True, , , , , True))
+                .TableColumnAdd(New GoMailReportColumn("QtPrePer", "", "", GoMailReportColumn.eVarType.VarNumeric, 2, True, , , , , True))
+                .TableColumnAdd(New GoMailReportColumn("PerAttPrePer", "%", "10", GoMailReportColumn.eVarType.VarNumeric, 2, , , , , sReportQueryCol4))
+                .TableColumnAdd(New GoMailReportColumn("DeltaAttPrePer", "Delta", "", GoMailReportColumn.eVarType.VarNumeric, 2, , , , , sReportQueryCol5))
+                .TableColumnAdd(New GoMailReportColumn("IncRepPrePer", "% Incidenza", "10", GoMailReportColumn.eVarType.VarNumeric, 2, , , , , sReportQueryCol6))
 
                 ' The span 5 covers the five year-to-date columns.
                 .TableColumnHeaderAdd(New GoMailReportColumnHeader("FATTURATO PROGRESSIVO", 5))
@@ -219,7 +219,7 @@ Partial Public Class GoPlusService
                             ' would otherwise still be in place.
                             .TableColumnCellSumText("JGruppo") = "TOTALE"
                             .TableColumnCellSumTextSpan("JGruppo") = 1
-                            .ReportExcelTotal(GoMailReport.GoMailReport.eExcelTotalStyle.Bold)
+                            .ReportExcelTotal(GoMailReport.GoMailReport.eExcelTotalStyle.TotalNormal)
                         End Using
                     End Using
                 Next
@@ -266,19 +266,19 @@ Partial Public Class GoPlusService
                 sReportQueryCol5 = "[ValAttPer]-[ValPrePer]"
                 sReportQueryCol6 = "IFERROR(([ValAttPer]/[TS.ValAttPer])*100,0)"
 
-                .TableColumnAdd(New GoMailReportColumn("ValAtt", "", "", GoMailReportColumn.eVarType.Numeric, 2, True, , , , , True))
-                .TableColumnAdd(New GoMailReportColumn("ValPre", "", "", GoMailReportColumn.eVarType.Numeric, 2, True, , , , , True))
-                .TableColumnAdd(New GoMailReportColumn("PerAttPre", "%", "10", GoMailReportColumn.eVarType.Numeric, 2, , , , , sReportQueryCol1))
-                .TableColumnAdd(New GoMailReportColumn("DeltaAttPre", "Delta", "", GoMailReportColumn.eVarType.Numeric, 2, , , , , sReportQueryCol2))
-                .TableColumnAdd(New GoMailReportColumn("IncRepPre", "% Incidenza", "10", GoMailReportColumn.eVarType.Numeric, 2, , , , , sReportQueryCol3))
+                .TableColumnAdd(New GoMailReportColumn("ValAtt", "", "", GoMailReportColumn.eVarType.VarNumeric, 2, True, , , , , True))
+                .TableColumnAdd(New GoMailReportColumn("ValPre", "", "", GoMailReportColumn.eVarType.VarNumeric, 2, True, , , , , True))
+                .TableColumnAdd(New GoMailReportColumn("PerAttPre", "%", "10", GoMailReportColumn.eVarType.VarNumeric, 2, , , , , sReportQueryCol1))
+                .TableColumnAdd(New GoMailReportColumn("DeltaAttPre", "Delta", "", GoMailReportColumn.eVarType.VarNumeric, 2, , , , , sReportQueryCol2))
+                .TableColumnAdd(New GoMailReportColumn("IncRepPre", "% Incidenza", "10", GoMailReportColumn.eVarType.VarNumeric, 2, , , , , sReportQueryCol3))
 
                 .TableColumnHeaderAdd(New GoMailReportColumnHeader("FATTURATO MENSILE", 5))
 
-                .TableColumnAdd(New GoMailReportColumn("ValAttPer", "", "", GoMailReportColumn.eVarType.Numeric, 2, True, , , , , True))
-                .TableColumnAdd(New GoMailReportColumn("ValPrePer", "", "", GoMailReportColumn.eVarType.Numeric, 2, True, , , , , True))
-                .TableColumnAdd(New GoMailReportColumn("PerAttPrePer", "%", "10", GoMailReportColumn.eVarType.Numeric, 2, , , , , sReportQueryCol4))
-                .TableColumnAdd(New GoMailReportColumn("DeltaAttPrePer", "Delta", "", GoMailReportColumn.eVarType.Numeric, 2, , , , , sReportQueryCol5))
-                .TableColumnAdd(New GoMailReportColumn("IncRepPrePer", "% Incidenza", "10", GoMailReportColumn.eVarType.Numeric, 2, , , , , sReportQueryCol6))
+                .TableColumnAdd(New GoMailReportColumn("ValAttPer", "", "", GoMailReportColumn.eVarType.VarNumeric, 2, True, , , , , True))
+                .TableColumnAdd(New GoMailReportColumn("ValPrePer", "", "", GoMailReportColumn.eVarType.VarNumeric, 2, True, , , , , True))
+                .TableColumnAdd(New GoMailReportColumn("PerAttPrePer", "%", "10", GoMailReportColumn.eVarType.VarNumeric, 2, , , , , sReportQueryCol4))
+                .TableColumnAdd(New GoMailReportColumn("DeltaAttPrePer", "Delta", "", GoMailReportColumn.eVarType.VarNumeric, 2, , , , , sReportQueryCol5))
+                .TableColumnAdd(New GoMailReportColumn("IncRepPrePer", "% Incidenza", "10", GoMailReportColumn.eVarType.VarNumeric, 2, , , , , sReportQueryCol6))
 
                 .TableColumnHeaderAdd(New GoMailReportColumnHeader("FATTURATO PROGRESSIVO", 5))
 
@@ -328,7 +328,7 @@ Partial Public Class GoPlusService
 
                             .TableColumnCellSumText("JGruppo") = "TOTALE"
                             .TableColumnCellSumTextSpan("JGruppo") = 1
-                            .ReportExcelTotal(GoMailReport.GoMailReport.eExcelTotalStyle.Bold)
+                            .ReportExcelTotal(GoMailReport.GoMailReport.eExcelTotalStyle.TotalNormal)
                         End Using
                     End Using
                 Next

@@ -139,10 +139,10 @@ Partial Public Class GoPlusService
 
                 .ReportTotalFirstRow = True
 
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("JConto", "Codice", "10", GoMailReport.GoMailReportColumn.eVarType.vtNumeric, "", False, "", "", True, "", False, "", 0))
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("RagSoc", "Ragione sociale", "40", GoMailReport.GoMailReportColumn.eVarType.vtString, "", False, "", "", False, "", False, "TOTALE", 0))
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("Citta", "Città", "30", GoMailReport.GoMailReportColumn.eVarType.vtString, "", False, "", "", False, "", False, "", 0))
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("Provincia", "Provincia", "10", GoMailReport.GoMailReportColumn.eVarType.vtString, "", False, "", "", False, "", False, "", 0))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("JConto", "Codice", "10", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "", False, "", "", True, "", False, "", 0))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("RagSoc", "Ragione sociale", "40", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "TOTALE", 0))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("Citta", "Città", "30", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("Provincia", "Provincia", "10", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
 
                 ' The header span of 4 must equal the number of customer columns added above. The
                 ' span of 8 below must equal the number of value columns; change a span whenever a
@@ -157,14 +157,14 @@ Partial Public Class GoPlusService
                 FmtPerAttPrePer = "IFERROR((([ValAttPer]/[ValPrePer])-1)*100,0)"
                 FmtDeltaAttPrePer = "[ValAttPer]-[ValPrePer]"
 
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("ValAtt", "", "", GoMailReport.GoMailReportColumn.eVarType.vtNumeric, 2, True, "", "", False, "", True, "", 0))
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("ValPre", "", "", GoMailReport.GoMailReportColumn.eVarType.vtNumeric, 2, True, "", "", False, "", True, "", 0))
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("PerAttPre", "%", "10", GoMailReport.GoMailReportColumn.eVarType.vtNumeric, 2, False, "", "", False, FmtPerAttPre, False, "", 0))
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("DeltaAttPre", "Delta", "", GoMailReport.GoMailReportColumn.eVarType.vtNumeric, 2, False, "", "", False, FmtDeltaAttPre, False, "", 0))
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("ValAttPer", "", "", GoMailReport.GoMailReportColumn.eVarType.vtNumeric, 2, True, "", "", False, "", True, "", 0))
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("ValPrePer", "", "", GoMailReport.GoMailReportColumn.eVarType.vtNumeric, 2, True, "", "", False, "", True, "", 0))
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("PerAttPrePer", "%", "10", GoMailReport.GoMailReportColumn.eVarType.vtNumeric, 2, False, "", "", False, FmtPerAttPrePer, False, "", 0))
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("DeltaAttPrePer", "Delta", "", GoMailReport.GoMailReportColumn.eVarType.vtNumeric, 2, False, "", "", False, FmtDeltaAttPrePer, False, "", 0))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("ValAtt", "", "", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, 2, True, "", "", False, "", True, "", 0))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("ValPre", "", "", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, 2, True, "", "", False, "", True, "", 0))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("PerAttPre", "%", "10", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, 2, False, "", "", False, FmtPerAttPre, False, "", 0))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("DeltaAttPre", "Delta", "", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, 2, False, "", "", False, FmtDeltaAttPre, False, "", 0))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("ValAttPer", "", "", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, 2, True, "", "", False, "", True, "", 0))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("ValPrePer", "", "", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, 2, True, "", "", False, "", True, "", 0))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("PerAttPrePer", "%", "10", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, 2, False, "", "", False, FmtPerAttPrePer, False, "", 0))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("DeltaAttPrePer", "Delta", "", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, 2, False, "", "", False, FmtDeltaAttPrePer, False, "", 0))
 
                 .TableColumnHeaderAdd(New GoMailReport.GoMailReportColumnHeader("FATTURATO MENSILE", 8))
 
@@ -511,7 +511,7 @@ Partial Public Class GoPlusService
 
             Azienda.ImpScrignoTime = dt
 
-            Dim GoService As New GoPlusServiceScrigno(Azienda, m_DirProgrammi, m_Debug, EventLog)
+            Dim GoService As New EvneNix.EvneNixScrigno(Azienda, m_DirProgrammi, m_Debug, EventLog)
             GoService.ImportFilesContabili()
 
             EventLog.WriteEntry("ImportScrignoSync (" & Azienda.NomeDb & ") - OK")

@@ -537,15 +537,15 @@ Partial Public Class GoPlusService
                 MyReport.TableTitleForeColor = "#ffffff"
                 MyReport.TableWidth = "1200px"
                 ' Column keys must match the query aliases; widths add up to 100%.
-                MyReport.TableColumnAdd(New GoMailReportColumn("YDoc", "N.documento", "10%", GoMailReportColumn.eVarType.tString, "", False, "", "", False, "", False, "", 0))
-                MyReport.TableColumnAdd(New GoMailReportColumn("DDoc", "Data", "5%", GoMailReportColumn.eVarType.tDate, "", False, "", "", False, "", False, "", 0))
-                MyReport.TableColumnAdd(New GoMailReportColumn("YDdt", "N.DDT", "10%", GoMailReportColumn.eVarType.tString, "", False, "", "", False, "", False, "", 0))
-                MyReport.TableColumnAdd(New GoMailReportColumn("DDdt", "Data", "5%", GoMailReportColumn.eVarType.tDate, "", False, "", "", False, "", False, "", 0))
-                MyReport.TableColumnAdd(New GoMailReportColumn("RagSoc", "Cliente", "20%", GoMailReportColumn.eVarType.tString, "", False, "", "", False, "", False, "", 0))
-                MyReport.TableColumnAdd(New GoMailReportColumn("Ca", "Codice", "10%", GoMailReportColumn.eVarType.tString, "", False, "", "", False, "", False, "", 0))
-                MyReport.TableColumnAdd(New GoMailReportColumn("DesArt", "Descrizione", "20%", GoMailReportColumn.eVarType.tString, "", False, "", "", False, "", False, "", 0))
-                MyReport.TableColumnAdd(New GoMailReportColumn("Um", "UM", "5%", GoMailReportColumn.eVarType.tString, "", False, "", "", False, "", False, "", 0))
-                MyReport.TableColumnAdd(New GoMailReportColumn("Pezzi", "Quantità", "15%", GoMailReportColumn.eVarType.tNumeric, "", True, "", "", False, "", False, "", 0))
+                MyReport.TableColumnAdd(New GoMailReportColumn("YDoc", "N.documento", "10%", GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+                MyReport.TableColumnAdd(New GoMailReportColumn("DDoc", "Data", "5%", GoMailReportColumn.eVarType.VarDate, "", False, "", "", False, "", False, "", 0))
+                MyReport.TableColumnAdd(New GoMailReportColumn("YDdt", "N.DDT", "10%", GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+                MyReport.TableColumnAdd(New GoMailReportColumn("DDdt", "Data", "5%", GoMailReportColumn.eVarType.VarDate, "", False, "", "", False, "", False, "", 0))
+                MyReport.TableColumnAdd(New GoMailReportColumn("RagSoc", "Cliente", "20%", GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+                MyReport.TableColumnAdd(New GoMailReportColumn("Ca", "Codice", "10%", GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+                MyReport.TableColumnAdd(New GoMailReportColumn("DesArt", "Descrizione", "20%", GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+                MyReport.TableColumnAdd(New GoMailReportColumn("Um", "UM", "5%", GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+                MyReport.TableColumnAdd(New GoMailReportColumn("Pezzi", "Quantità", "15%", GoMailReportColumn.eVarType.VarNumeric, "", True, "", "", False, "", False, "", 0))
                 MyReport.Query = SqlQuery
                 MyReport.ReportHtmlExecuteQuery()
 
@@ -613,15 +613,15 @@ Partial Public Class GoPlusService
                 MyReport.TableTitleForeColor = "#ffffff"
                 MyReport.TableWidth = "1200px"
                 ' Column keys must match the query aliases; widths add up to 100%.
-                MyReport.TableColumnAdd(New GoMailReportColumn("YDoc", "N.ordine", "5%", GoMailReportColumn.eVarType.tString, "", False, "", "", False, "", False, "", 0))
-                MyReport.TableColumnAdd(New GoMailReportColumn("DDoc", "Data", "5%", GoMailReportColumn.eVarType.tDate, "", False, "", "", False, "", False, "", 0))
-                MyReport.TableColumnAdd(New GoMailReportColumn("RagSoc", "Cliente", "20%", GoMailReportColumn.eVarType.tString, "", False, "", "", False, "", False, "", 0))
-                MyReport.TableColumnAdd(New GoMailReportColumn("Ca", "Codice", "10%", GoMailReportColumn.eVarType.tString, "", False, "", "", False, "", False, "", 0))
-                MyReport.TableColumnAdd(New GoMailReportColumn("DesArt", "Descrizione", "25%", GoMailReportColumn.eVarType.tString, "", False, "", "", False, "", False, "", 0))
-                MyReport.TableColumnAdd(New GoMailReportColumn("Um", "UM", "5%", GoMailReportColumn.eVarType.tString, "", False, "", "", False, "", False, "", 0))
-                MyReport.TableColumnAdd(New GoMailReportColumn("Pezzi", "Ordinato", "10%", GoMailReportColumn.eVarType.tNumeric, "", True, "", "", False, "", False, "", 0))
-                MyReport.TableColumnAdd(New GoMailReportColumn("PezziEvaso", "Evaso", "10%", GoMailReportColumn.eVarType.tNumeric, "", True, "", "", False, "", False, "", 0))
-                MyReport.TableColumnAdd(New GoMailReportColumn("PezziResiduo", "Residuo", "10%", GoMailReportColumn.eVarType.tNumeric, "", True, "", "", False, "", False, "", 0))
+                MyReport.TableColumnAdd(New GoMailReportColumn("YDoc", "N.ordine", "5%", GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+                MyReport.TableColumnAdd(New GoMailReportColumn("DDoc", "Data", "5%", GoMailReportColumn.eVarType.VarDate, "", False, "", "", False, "", False, "", 0))
+                MyReport.TableColumnAdd(New GoMailReportColumn("RagSoc", "Cliente", "20%", GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+                MyReport.TableColumnAdd(New GoMailReportColumn("Ca", "Codice", "10%", GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+                MyReport.TableColumnAdd(New GoMailReportColumn("DesArt", "Descrizione", "25%", GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+                MyReport.TableColumnAdd(New GoMailReportColumn("Um", "UM", "5%", GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+                MyReport.TableColumnAdd(New GoMailReportColumn("Pezzi", "Ordinato", "10%", GoMailReportColumn.eVarType.VarNumeric, "", True, "", "", False, "", False, "", 0))
+                MyReport.TableColumnAdd(New GoMailReportColumn("PezziEvaso", "Evaso", "10%", GoMailReportColumn.eVarType.VarNumeric, "", True, "", "", False, "", False, "", 0))
+                MyReport.TableColumnAdd(New GoMailReportColumn("PezziResiduo", "Residuo", "10%", GoMailReportColumn.eVarType.VarNumeric, "", True, "", "", False, "", False, "", 0))
                 MyReport.Query = SqlQuery
                 MyReport.ReportHtmlExecuteQuery()
 

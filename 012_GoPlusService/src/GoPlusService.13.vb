@@ -212,12 +212,12 @@ Partial Public Class GoPlusService
             LogReport.TableTitleForeColor = "#ffffff"
             LogReport.TableWidth = "1200px"
 
-            LogReport.TableColumnAdd(New GoMailReportColumn("Comment", "Macchina", "20%", GoMailReportColumn.eVarType.Char))
-            LogReport.TableColumnAdd(New GoMailReportColumn("Program", "Programma", "40%", GoMailReportColumn.eVarType.Char))
-            LogReport.TableColumnAdd(New GoMailReportColumn("RecordDate", "Data", "10%", GoMailReportColumn.eVarType.Date))
-            LogReport.TableColumnAdd(New GoMailReportColumn("RecordTime", "Orario", "10%", GoMailReportColumn.eVarType.Time))
-            LogReport.TableColumnAdd(New GoMailReportColumn("DurationUnit", "Unità di lavoro", "10%", GoMailReportColumn.eVarType.Char))
-            LogReport.TableColumnAdd(New GoMailReportColumn("Duration", "Durata del lavoro", "10%", GoMailReportColumn.eVarType.Float))
+            LogReport.TableColumnAdd(New GoMailReportColumn("Comment", "Macchina", "20%", GoMailReportColumn.eVarType.VarString))
+            LogReport.TableColumnAdd(New GoMailReportColumn("Program", "Programma", "40%", GoMailReportColumn.eVarType.VarString))
+            LogReport.TableColumnAdd(New GoMailReportColumn("RecordDate", "Data", "10%", GoMailReportColumn.eVarType.VarDate))
+            LogReport.TableColumnAdd(New GoMailReportColumn("RecordTime", "Orario", "10%", GoMailReportColumn.eVarType.VarTimeLong))
+            LogReport.TableColumnAdd(New GoMailReportColumn("DurationUnit", "Unità di lavoro", "10%", GoMailReportColumn.eVarType.VarString))
+            LogReport.TableColumnAdd(New GoMailReportColumn("Duration", "Durata del lavoro", "10%", GoMailReportColumn.eVarType.VarNumeric))
             LogReport.ReportHtmlStart()
 
             ' Files are neither moved nor deleted here, so every run reads them again. The
@@ -515,16 +515,16 @@ Partial Public Class GoPlusService
                             LogReport.TableTitleForeColor = "#ffffff"
                             LogReport.TableWidth = "1200px"
 
-                            LogReport.TableColumnAdd(New GoMailReportColumn("Ca", "Codice", "10%", GoMailReportColumn.eVarType.Char))
-                            LogReport.TableColumnAdd(New GoMailReportColumn("DesArt", "Descrizione", "20%", GoMailReportColumn.eVarType.Char))
-                            LogReport.TableColumnAdd(New GoMailReportColumn("YLotto", "Lotto", "10%", GoMailReportColumn.eVarType.Char))
-                            LogReport.TableColumnAdd(New GoMailReportColumn("Qt", "Quantità da produrre", "10%", GoMailReportColumn.eVarType.Float, , True))
-                            LogReport.TableColumnAdd(New GoMailReportColumn("QtProd", "Quantità prodotta", "10%", GoMailReportColumn.eVarType.Float, , True))
-                            LogReport.TableColumnAdd(New GoMailReportColumn("DInizio", "Data inizio", "5%", GoMailReportColumn.eVarType.Date))
-                            LogReport.TableColumnAdd(New GoMailReportColumn("TInizio", "Ora inizio", "5%", GoMailReportColumn.eVarType.Time))
-                            LogReport.TableColumnAdd(New GoMailReportColumn("DFine", "Data fine", "5%", GoMailReportColumn.eVarType.Date))
-                            LogReport.TableColumnAdd(New GoMailReportColumn("TFine", "Ora fine", "5%", GoMailReportColumn.eVarType.Time))
-                            LogReport.TableColumnAdd(New GoMailReportColumn("DesStato", "Stato", "20%", GoMailReportColumn.eVarType.Char))
+                            LogReport.TableColumnAdd(New GoMailReportColumn("Ca", "Codice", "10%", GoMailReportColumn.eVarType.VarString))
+                            LogReport.TableColumnAdd(New GoMailReportColumn("DesArt", "Descrizione", "20%", GoMailReportColumn.eVarType.VarString))
+                            LogReport.TableColumnAdd(New GoMailReportColumn("YLotto", "Lotto", "10%", GoMailReportColumn.eVarType.VarString))
+                            LogReport.TableColumnAdd(New GoMailReportColumn("Qt", "Quantità da produrre", "10%", GoMailReportColumn.eVarType.VarNumeric, , True))
+                            LogReport.TableColumnAdd(New GoMailReportColumn("QtProd", "Quantità prodotta", "10%", GoMailReportColumn.eVarType.VarNumeric, , True))
+                            LogReport.TableColumnAdd(New GoMailReportColumn("DInizio", "Data inizio", "5%", GoMailReportColumn.eVarType.VarDate))
+                            LogReport.TableColumnAdd(New GoMailReportColumn("TInizio", "Ora inizio", "5%", GoMailReportColumn.eVarType.VarTimeLong))
+                            LogReport.TableColumnAdd(New GoMailReportColumn("DFine", "Data fine", "5%", GoMailReportColumn.eVarType.VarDate))
+                            LogReport.TableColumnAdd(New GoMailReportColumn("TFine", "Ora fine", "5%", GoMailReportColumn.eVarType.VarTimeLong))
+                            LogReport.TableColumnAdd(New GoMailReportColumn("DesStato", "Stato", "20%", GoMailReportColumn.eVarType.VarString))
 
                             LogReport.Query = SqlQuery
                             LogReport.ReportHtmlExecuteQuery()

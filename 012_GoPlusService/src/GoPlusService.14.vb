@@ -281,12 +281,12 @@ Partial Public Class GoPlusService
                         MailReport.TableTitleBackColor = "#228b22"
                         MailReport.TableTitleForeColor = "#ffffff"
                         MailReport.TableWidth = "1200px"
-                        MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("YLotto", "Lotto", "20%", GoMailReport.GoMailReportColumn.eVarType.dtString, "", False, "", "", False, "", False, "", 0))
-                        MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DInizio", "Data inizio", "10%", GoMailReport.GoMailReportColumn.eVarType.dtDate, "", False, "", "", False, "", False, "", 0))
-                        MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("TInizio", "Ora inizio", "10%", GoMailReport.GoMailReportColumn.eVarType.dtTime, "", False, "", "", False, "", False, "", 0))
-                        MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DFine", "Data fine", "10%", GoMailReport.GoMailReportColumn.eVarType.dtDate, "", False, "", "", False, "", False, "", 0))
-                        MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("TFine", "Ora fine", "10%", GoMailReport.GoMailReportColumn.eVarType.dtTime, "", False, "", "", False, "", False, "", 0))
-                        MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesStato", "Stato", "40%", GoMailReport.GoMailReportColumn.eVarType.dtString, "", False, "", "", False, "", False, "", 0))
+                        MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("YLotto", "Lotto", "20%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+                        MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DInizio", "Data inizio", "10%", GoMailReport.GoMailReportColumn.eVarType.VarDate, "", False, "", "", False, "", False, "", 0))
+                        MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("TInizio", "Ora inizio", "10%", GoMailReport.GoMailReportColumn.eVarType.VarTimeLong, "", False, "", "", False, "", False, "", 0))
+                        MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DFine", "Data fine", "10%", GoMailReport.GoMailReportColumn.eVarType.VarDate, "", False, "", "", False, "", False, "", 0))
+                        MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("TFine", "Ora fine", "10%", GoMailReport.GoMailReportColumn.eVarType.VarTimeLong, "", False, "", "", False, "", False, "", 0))
+                        MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesStato", "Stato", "40%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
                         MailReport.ReportHtmlStart()
 
                         Using MSSQLConnection As New SqlConnection(ConnectionString)

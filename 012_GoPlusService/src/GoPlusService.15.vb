@@ -177,12 +177,12 @@ Partial Public Class GoPlusService
                             ReportHtml.TableTitleBackColor = "#228b22"
                             ReportHtml.TableTitleForeColor = "#ffffff"
                             ReportHtml.TableWidth = "1200px"
-                            ReportHtml.TableColumnAdd(New GoMailReport.GoMailReportColumn("YLotto", "Lotto", "20%", GoMailReport.GoMailReportColumn.eVarType.tpVarTypeTesto, "", False, "", "", False, "", False, "", 0))
-                            ReportHtml.TableColumnAdd(New GoMailReport.GoMailReportColumn("DInizio", "Data inizio", "10%", GoMailReport.GoMailReportColumn.eVarType.tpVarTypeData, "", False, "", "", False, "", False, "", 0))
-                            ReportHtml.TableColumnAdd(New GoMailReport.GoMailReportColumn("TInizio", "Ora inizio", "10%", GoMailReport.GoMailReportColumn.eVarType.tpVarTypeOra, "", False, "", "", False, "", False, "", 0))
-                            ReportHtml.TableColumnAdd(New GoMailReport.GoMailReportColumn("DFine", "Data fine", "10%", GoMailReport.GoMailReportColumn.eVarType.tpVarTypeData, "", False, "", "", False, "", False, "", 0))
-                            ReportHtml.TableColumnAdd(New GoMailReport.GoMailReportColumn("TFine", "Ora fine", "10%", GoMailReport.GoMailReportColumn.eVarType.tpVarTypeOra, "", False, "", "", False, "", False, "", 0))
-                            ReportHtml.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesStato", "Stato", "40%", GoMailReport.GoMailReportColumn.eVarType.tpVarTypeTesto, "", False, "", "", False, "", False, "", 0))
+                            ReportHtml.TableColumnAdd(New GoMailReport.GoMailReportColumn("YLotto", "Lotto", "20%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+                            ReportHtml.TableColumnAdd(New GoMailReport.GoMailReportColumn("DInizio", "Data inizio", "10%", GoMailReport.GoMailReportColumn.eVarType.VarDate, "", False, "", "", False, "", False, "", 0))
+                            ReportHtml.TableColumnAdd(New GoMailReport.GoMailReportColumn("TInizio", "Ora inizio", "10%", GoMailReport.GoMailReportColumn.eVarType.VarTimeLong, "", False, "", "", False, "", False, "", 0))
+                            ReportHtml.TableColumnAdd(New GoMailReport.GoMailReportColumn("DFine", "Data fine", "10%", GoMailReport.GoMailReportColumn.eVarType.VarDate, "", False, "", "", False, "", False, "", 0))
+                            ReportHtml.TableColumnAdd(New GoMailReport.GoMailReportColumn("TFine", "Ora fine", "10%", GoMailReport.GoMailReportColumn.eVarType.VarTimeLong, "", False, "", "", False, "", False, "", 0))
+                            ReportHtml.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesStato", "Stato", "40%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
                             ReportHtml.Query = SQLString
                             ReportHtml.ReportHtmlExecuteQuery()
                             ' The mail is sent only when the query returns rows.
@@ -442,12 +442,12 @@ Partial Public Class GoPlusService
                             ReportHtml.TableTitleBackColor = "#228b22"
                             ReportHtml.TableTitleForeColor = "#ffffff"
                             ReportHtml.TableWidth = "1200px"
-                            ReportHtml.TableColumnAdd(New GoMailReport.GoMailReportColumn("YLotto", "Lotto", "20%", GoMailReport.GoMailReportColumn.eVarType.tpVarTypeTesto, "", False, "", "", False, "", False, "", 0))
-                            ReportHtml.TableColumnAdd(New GoMailReport.GoMailReportColumn("DInizio", "Data inizio", "10%", GoMailReport.GoMailReportColumn.eVarType.tpVarTypeData, "", False, "", "", False, "", False, "", 0))
-                            ReportHtml.TableColumnAdd(New GoMailReport.GoMailReportColumn("TInizio", "Ora inizio", "10%", GoMailReport.GoMailReportColumn.eVarType.tpVarTypeOra, "", False, "", "", False, "", False, "", 0))
-                            ReportHtml.TableColumnAdd(New GoMailReport.GoMailReportColumn("DFine", "Data fine", "10%", GoMailReport.GoMailReportColumn.eVarType.tpVarTypeData, "", False, "", "", False, "", False, "", 0))
-                            ReportHtml.TableColumnAdd(New GoMailReport.GoMailReportColumn("TFine", "Ora fine", "10%", GoMailReport.GoMailReportColumn.eVarType.tpVarTypeOra, "", False, "", "", False, "", False, "", 0))
-                            ReportHtml.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesStato", "Stato", "40%", GoMailReport.GoMailReportColumn.eVarType.tpVarTypeTesto, "", False, "", "", False, "", False, "", 0))
+                            ReportHtml.TableColumnAdd(New GoMailReport.GoMailReportColumn("YLotto", "Lotto", "20%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+                            ReportHtml.TableColumnAdd(New GoMailReport.GoMailReportColumn("DInizio", "Data inizio", "10%", GoMailReport.GoMailReportColumn.eVarType.VarDate, "", False, "", "", False, "", False, "", 0))
+                            ReportHtml.TableColumnAdd(New GoMailReport.GoMailReportColumn("TInizio", "Ora inizio", "10%", GoMailReport.GoMailReportColumn.eVarType.VarTimeLong, "", False, "", "", False, "", False, "", 0))
+                            ReportHtml.TableColumnAdd(New GoMailReport.GoMailReportColumn("DFine", "Data fine", "10%", GoMailReport.GoMailReportColumn.eVarType.VarDate, "", False, "", "", False, "", False, "", 0))
+                            ReportHtml.TableColumnAdd(New GoMailReport.GoMailReportColumn("TFine", "Ora fine", "10%", GoMailReport.GoMailReportColumn.eVarType.VarTimeLong, "", False, "", "", False, "", False, "", 0))
+                            ReportHtml.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesStato", "Stato", "40%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
                             ReportHtml.Query = SQLString
                             ReportHtml.ReportHtmlExecuteQuery()
                             If ReportHtml.QueryHtmlRowsCount <> 0 Then

@@ -390,7 +390,7 @@ Partial Public Class GoPlusService
             Report.TableColumnAdd(New GoMailReport.GoMailReportColumn("Ca", "Cod.articolo", "30%"))
             Report.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesArt", "Descrizione", "50%"))
             ' This column is typed as a GoData value, not a plain field.
-            Report.TableColumnAdd(New GoMailReport.GoMailReportColumn("DScadenza", "Data scadenza", "20%", GoMailReport.GoMailReportColumn.eVarType.TypeGoDateValue))
+            Report.TableColumnAdd(New GoMailReport.GoMailReportColumn("DScadenza", "Data scadenza", "20%", GoMailReport.GoMailReportColumn.eVarType.VarDate))
 
             Dim Q As String = ""
             Q += "SELECT    Articoli.Ca," + vbCrLf

@@ -86,20 +86,20 @@ Partial Public Class GoPlusService
       Rpt.ConnectionStringExcelAdoDb = m_ConnectionExcelString
       Rpt.DataBaseName = Azienda.NomeDb
       Rpt.TableWidth = "100%"
-      Rpt.TableColumnAdd(New GoMailReport.GoMailReportColumn("YDoc", "N.ordine", "5%", GoMailReport.GoMailReportColumn.eVarType.eString, "", False, "", "Ordine", False, "", False, "", 0))
-      Rpt.TableColumnAdd(New GoMailReport.GoMailReportColumn("DDoc", "Data", "5%", GoMailReport.GoMailReportColumn.eVarType.eDate, "", False, "", "Data", False, "", False, "", 0))
-      Rpt.TableColumnAdd(New GoMailReport.GoMailReportColumn("RagSoc", IIf(TpDoc = "OCL", "Cliente", "Fornitore"), "15%", GoMailReport.GoMailReportColumn.eVarType.eString, "", False, "", IIf(TpDoc = "OCL", "Cliente", "Fornitore"), False, "", False, "", 0))
-      Rpt.TableColumnAdd(New GoMailReport.GoMailReportColumn("JDep", "Deposito", "3%", GoMailReport.GoMailReportColumn.eVarType.eString, "", False, "", "Deposito", False, "", False, "", 0))
-      Rpt.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesMarca", "Marca", "10%", GoMailReport.GoMailReportColumn.eVarType.eString, "", False, "", "Marca", False, "", False, "", 0))
-      Rpt.TableColumnAdd(New GoMailReport.GoMailReportColumn("Ca", "Cod.articolo", "12%", GoMailReport.GoMailReportColumn.eVarType.eString, "", False, "", "Codice", False, "", False, "", 0))
-      Rpt.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesArt", "Descrizione", "15%", GoMailReport.GoMailReportColumn.eVarType.eString, "", False, "", "Descrizione", False, "", False, "", 0))
-      Rpt.TableColumnAdd(New GoMailReport.GoMailReportColumn("Um", "UM", "2%", GoMailReport.GoMailReportColumn.eVarType.eString, "", False, "", "UM", False, "", False, "", 0))
-      Rpt.TableColumnAdd(New GoMailReport.GoMailReportColumn("Qt", "Ordinato", "7%", GoMailReport.GoMailReportColumn.eVarType.eNumber, "Q:UM", True, "", "Ordinato", False, "", False, "", 0))
-      Rpt.TableColumnAdd(New GoMailReport.GoMailReportColumn("QtEvaso", "Evaso", "7%", GoMailReport.GoMailReportColumn.eVarType.eNumber, "Q:UM", True, "", "Evaso", False, "", False, "", 0))
-      Rpt.TableColumnAdd(New GoMailReport.GoMailReportColumn("QtResiduo", "Residuo", "7%", GoMailReport.GoMailReportColumn.eVarType.eNumber, "Q:UM", True, "", "Residuo", False, "", False, "", 0))
-      Rpt.TableColumnAdd(New GoMailReport.GoMailReportColumn("QtEsi", "Esistenza", "7%", GoMailReport.GoMailReportColumn.eVarType.eNumber, "Q:UM", True, "", "Esistenza", False, "", False, "", 0))
+      Rpt.TableColumnAdd(New GoMailReport.GoMailReportColumn("YDoc", "N.ordine", "5%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "Ordine", False, "", False, "", 0))
+      Rpt.TableColumnAdd(New GoMailReport.GoMailReportColumn("DDoc", "Data", "5%", GoMailReport.GoMailReportColumn.eVarType.VarDate, "", False, "", "Data", False, "", False, "", 0))
+      Rpt.TableColumnAdd(New GoMailReport.GoMailReportColumn("RagSoc", IIf(TpDoc = "OCL", "Cliente", "Fornitore"), "15%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", IIf(TpDoc = "OCL", "Cliente", "Fornitore"), False, "", False, "", 0))
+      Rpt.TableColumnAdd(New GoMailReport.GoMailReportColumn("JDep", "Deposito", "3%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "Deposito", False, "", False, "", 0))
+      Rpt.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesMarca", "Marca", "10%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "Marca", False, "", False, "", 0))
+      Rpt.TableColumnAdd(New GoMailReport.GoMailReportColumn("Ca", "Cod.articolo", "12%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "Codice", False, "", False, "", 0))
+      Rpt.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesArt", "Descrizione", "15%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "Descrizione", False, "", False, "", 0))
+      Rpt.TableColumnAdd(New GoMailReport.GoMailReportColumn("Um", "UM", "2%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "UM", False, "", False, "", 0))
+      Rpt.TableColumnAdd(New GoMailReport.GoMailReportColumn("Qt", "Ordinato", "7%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "Q:UM", True, "", "Ordinato", False, "", False, "", 0))
+      Rpt.TableColumnAdd(New GoMailReport.GoMailReportColumn("QtEvaso", "Evaso", "7%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "Q:UM", True, "", "Evaso", False, "", False, "", 0))
+      Rpt.TableColumnAdd(New GoMailReport.GoMailReportColumn("QtResiduo", "Residuo", "7%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "Q:UM", True, "", "Residuo", False, "", False, "", 0))
+      Rpt.TableColumnAdd(New GoMailReport.GoMailReportColumn("QtEsi", "Esistenza", "7%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "Q:UM", True, "", "Esistenza", False, "", False, "", 0))
       ' TpConsegna "S" shows the delivery column with time. Any other value shows the date only.
-      Rpt.TableColumnAdd(New GoMailReport.GoMailReportColumn("DConsegna", "Consegna", "5%", IIf(TpConsegna = "S", GoMailReport.GoMailReportColumn.eVarType.eDateTime, GoMailReport.GoMailReportColumn.eVarType.eDate), "", False, "", "Consegna", False, "", False, "", 0))
+      Rpt.TableColumnAdd(New GoMailReport.GoMailReportColumn("DConsegna", "Consegna", "5%", IIf(TpConsegna = "S", GoMailReport.GoMailReportColumn.eVarType.VarWeek, GoMailReport.GoMailReportColumn.eVarType.VarDate), "", False, "", "Consegna", False, "", False, "", 0))
 
       MailMsg = MailMsg.Replace("[DATA]", Rpt.GoDataToText(DOggi))
 
@@ -297,15 +297,15 @@ ExitSub:
       Rpt.Message = MailMsg
 
       Rpt.TableWidth = "1200px"
-      Rpt.TableColumnAdd(New GoMailReport.GoMailReportColumn("YCommessa", "N.commessa", "10%", GoMailReport.GoMailReportColumn.eVarType.eString, "", False, "", "", False, "", False, "", 0))
-      Rpt.TableColumnAdd(New GoMailReport.GoMailReportColumn("DCommessa", "Data", "5%", GoMailReport.GoMailReportColumn.eVarType.eDate, "", False, "", "", False, "", False, "", 0))
-      Rpt.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesCommessa", "Descrizione", "25%", GoMailReport.GoMailReportColumn.eVarType.eString, "", False, "", "", False, "", False, "", 0))
-      Rpt.TableColumnAdd(New GoMailReport.GoMailReportColumn("ABudgetMan", "Budget manodopera", "15%", GoMailReport.GoMailReportColumn.eVarType.eNumber, "2", False, "", "", False, "", False, "", 0))
-      Rpt.TableColumnAdd(New GoMailReport.GoMailReportColumn("AConsunMan", "Consuntivo manodopera", "15%", GoMailReport.GoMailReportColumn.eVarType.eNumber, "2", False, "", "", False, "", False, "", 0))
+      Rpt.TableColumnAdd(New GoMailReport.GoMailReportColumn("YCommessa", "N.commessa", "10%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+      Rpt.TableColumnAdd(New GoMailReport.GoMailReportColumn("DCommessa", "Data", "5%", GoMailReport.GoMailReportColumn.eVarType.VarDate, "", False, "", "", False, "", False, "", 0))
+      Rpt.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesCommessa", "Descrizione", "25%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+      Rpt.TableColumnAdd(New GoMailReport.GoMailReportColumn("ABudgetMan", "Budget manodopera", "15%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "2", False, "", "", False, "", False, "", 0))
+      Rpt.TableColumnAdd(New GoMailReport.GoMailReportColumn("AConsunMan", "Consuntivo manodopera", "15%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "2", False, "", "", False, "", False, "", 0))
       ' Cost columns take their decimal places from the currency returned with the fiscal year.
       ' Labour columns use a fixed 2.
-      Rpt.TableColumnAdd(New GoMailReport.GoMailReportColumn("ABudgetCosti", "Budget costi", "15%", GoMailReport.GoMailReportColumn.eVarType.eNumber, Rpt.GetDecimali("V", JValutaEuro), True, "", "", False, "", False, "", 0))
-      Rpt.TableColumnAdd(New GoMailReport.GoMailReportColumn("AConsunCosti", "Consuntivo costi", "15%", GoMailReport.GoMailReportColumn.eVarType.eNumber, Rpt.GetDecimali("V", JValutaEuro), True, "", "", False, "", False, "", 0))
+      Rpt.TableColumnAdd(New GoMailReport.GoMailReportColumn("ABudgetCosti", "Budget costi", "15%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, Rpt.GetDecimali("V", JValutaEuro), True, "", "", False, "", False, "", 0))
+      Rpt.TableColumnAdd(New GoMailReport.GoMailReportColumn("AConsunCosti", "Consuntivo costi", "15%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, Rpt.GetDecimali("V", JValutaEuro), True, "", "", False, "", False, "", 0))
       ' Unlike the order report, rows here are written one by one, so the table must be opened
       ' before the loop. It is closed with ReportHtmlEnd after the loop.
       Rpt.ReportHtmlStart()

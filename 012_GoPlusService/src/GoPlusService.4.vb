@@ -86,15 +86,15 @@ Partial Public Class GoPlusService
             MailReport.TableWidth = "100%"
             ' The first argument of each column must match a field name returned by the
             ' per-supplier query. QtResiduo, for example, is the alias computed there.
-            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("YDoc", "N.ordine", "9%", GoMailReport.GoMailReportColumn.eVarType.tpString, "", False, "", "", False, "", False, "", 0))
-            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DDoc", "Data", "7%", GoMailReport.GoMailReportColumn.eVarType.tpDate, "", False, "", "", False, "", False, "", 0))
-            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("Ca", "Cod.articolo", "15%", GoMailReport.GoMailReportColumn.eVarType.tpString, "", False, "", "", False, "", False, "", 0))
-            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesArt", "Descrizione", "30%", GoMailReport.GoMailReportColumn.eVarType.tpString, "", False, "", "", False, "", False, "", 0))
-            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("Um", "UM", "2%", GoMailReport.GoMailReportColumn.eVarType.tpString, "", False, "", "", False, "", False, "", 0))
-            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("Qt", "Ordinato", "10%", GoMailReport.GoMailReportColumn.eVarType.tpQuantita, "Q:UM", True, "", "", False, "", False, "", 0))
-            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("QtEvaso", "Evaso", "10%", GoMailReport.GoMailReportColumn.eVarType.tpQuantita, "Q:UM", True, "", "", False, "", False, "", 0))
-            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("QtResiduo", "Residuo", "10%", GoMailReport.GoMailReportColumn.eVarType.tpQuantita, "Q:UM", True, "", "", False, "", False, "", 0))
-            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DConsegna", "Consegna", "7%", IIf(TpConsegna = "S", GoMailReport.GoMailReportColumn.eVarType.tpDateTime, GoMailReport.GoMailReportColumn.eVarType.tpDate), "", False, "", "", False, "", False, "", 0))
+            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("YDoc", "N.ordine", "9%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DDoc", "Data", "7%", GoMailReport.GoMailReportColumn.eVarType.VarDate, "", False, "", "", False, "", False, "", 0))
+            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("Ca", "Cod.articolo", "15%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesArt", "Descrizione", "30%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("Um", "UM", "2%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("Qt", "Ordinato", "10%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "Q:UM", True, "", "", False, "", False, "", 0))
+            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("QtEvaso", "Evaso", "10%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "Q:UM", True, "", "", False, "", False, "", 0))
+            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("QtResiduo", "Residuo", "10%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "Q:UM", True, "", "", False, "", False, "", 0))
+            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DConsegna", "Consegna", "7%", IIf(TpConsegna = "S", GoMailReport.GoMailReportColumn.eVarType.VarWeek, GoMailReport.GoMailReportColumn.eVarType.VarDate), "", False, "", "", False, "", False, "", 0))
 
             MailMsg = MailMsg.Replace("[DATA]", MailReport.GoDataToText(OggettoAnno))
 
@@ -252,13 +252,13 @@ Partial Public Class GoPlusService
             MailReport.Message = MailMsg
             MailReport.TableWidth = "900px"
 
-            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("YDocExt", "N.documento", "10%", GoMailReport.GoMailReportColumn.eVarType.tpString, "", False, "", "", False, "", False, "", 0))
-            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DDoc", "Data documento", "10%", GoMailReport.GoMailReportColumn.eVarType.tpDate, "", False, "", "", False, "", False, "", 0))
-            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("Ca", "Codice articolo", "20%", GoMailReport.GoMailReportColumn.eVarType.tpString, "", False, "", "", False, "", False, "", 0))
-            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesArt", "Descrizione", "30%", GoMailReport.GoMailReportColumn.eVarType.tpString, "", False, "", "", False, "", False, "", 0))
-            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("Um", "UM", "5%", GoMailReport.GoMailReportColumn.eVarType.tpString, "", False, "", "", False, "", False, "", 0))
-            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("Qt", "Quantità", "10%", GoMailReport.GoMailReportColumn.eVarType.tpQuantita, "Q:Um", True, "", "", False, "", False, "", 0))
-            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("PzNetto", "Prezzo", "15%", GoMailReport.GoMailReportColumn.eVarType.tpQuantita, "P:JValuta", True, "", "", False, "", False, "", 0))
+            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("YDocExt", "N.documento", "10%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DDoc", "Data documento", "10%", GoMailReport.GoMailReportColumn.eVarType.VarDate, "", False, "", "", False, "", False, "", 0))
+            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("Ca", "Codice articolo", "20%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesArt", "Descrizione", "30%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("Um", "UM", "5%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("Qt", "Quantità", "10%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "Q:Um", True, "", "", False, "", False, "", 0))
+            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("PzNetto", "Prezzo", "15%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "P:JValuta", True, "", "", False, "", False, "", 0))
 
             ' Stored procedure name handed to the report. It selects documents whose net purchase
             ' price is zero or negative.
@@ -278,12 +278,12 @@ Partial Public Class GoPlusService
             GoMailReportBis.DataBaseName = Azienda.NomeDb
             GoMailReportBis.TableWidth = "900px"
 
-            GoMailReportBis.TableColumnAdd(New GoMailReport.GoMailReportColumn("Ca", "Codice articolo", "20%", GoMailReport.GoMailReportColumn.eVarType.tpString, "", False, "", "", False, "", False, "", 0))
-            GoMailReportBis.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesArt", "Descrizione", "35%", GoMailReport.GoMailReportColumn.eVarType.tpString, "", False, "", "", False, "", False, "", 0))
-            GoMailReportBis.TableColumnAdd(New GoMailReport.GoMailReportColumn("Um", "UM", "5%", GoMailReport.GoMailReportColumn.eVarType.tpString, "", False, "", "", False, "", False, "", 0))
-            GoMailReportBis.TableColumnAdd(New GoMailReport.GoMailReportColumn("DEsi", "Data esistenza", "10%", GoMailReport.GoMailReportColumn.eVarType.tpDate, "", False, "", "", False, "", False, "", 0))
-            GoMailReportBis.TableColumnAdd(New GoMailReport.GoMailReportColumn("QtMaga", "Esistenza magazzino", "15%", GoMailReport.GoMailReportColumn.eVarType.tpQuantita, "Q:Um", True, "", "", False, "", False, "", 0))
-            GoMailReportBis.TableColumnAdd(New GoMailReport.GoMailReportColumn("QtLifo", "Esistenza LIFO/FIFO", "15%", GoMailReport.GoMailReportColumn.eVarType.tpQuantita, "Q:Um", True, "", "", False, "", False, "", 0))
+            GoMailReportBis.TableColumnAdd(New GoMailReport.GoMailReportColumn("Ca", "Codice articolo", "20%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+            GoMailReportBis.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesArt", "Descrizione", "35%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+            GoMailReportBis.TableColumnAdd(New GoMailReport.GoMailReportColumn("Um", "UM", "5%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+            GoMailReportBis.TableColumnAdd(New GoMailReport.GoMailReportColumn("DEsi", "Data esistenza", "10%", GoMailReport.GoMailReportColumn.eVarType.VarDate, "", False, "", "", False, "", False, "", 0))
+            GoMailReportBis.TableColumnAdd(New GoMailReport.GoMailReportColumn("QtMaga", "Esistenza magazzino", "15%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "Q:Um", True, "", "", False, "", False, "", 0))
+            GoMailReportBis.TableColumnAdd(New GoMailReport.GoMailReportColumn("QtLifo", "Esistenza LIFO/FIFO", "15%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "Q:Um", True, "", "", False, "", False, "", 0))
 
             ' Compares warehouse stock with the LIFO/FIFO stock per item and date, as shown by the
             ' QtMaga and QtLifo columns.
@@ -368,16 +368,16 @@ Partial Public Class GoPlusService
             MailReport.TableRowBackColor = "#f7f7f7"
             MailReport.TableRowForeColor = "#000000"
 
-            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("JDep", "Deposito", "5%", GoMailReport.GoMailReportColumn.eVarType.tpString, "", False, "", "", False, "", False, "", 0))
-            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("Ca", "Codice articolo", "10%", GoMailReport.GoMailReportColumn.eVarType.tpString, "", False, "", "", False, "", False, "", 0))
-            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesArt", "Descrizione", "27%", GoMailReport.GoMailReportColumn.eVarType.tpString, "", False, "", "", False, "", False, "", 0))
-            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesMarca", "Marca", "14%", GoMailReport.GoMailReportColumn.eVarType.tpString, "", False, "", "", False, "", False, "", 0))
-            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("YLotto", "Lotto", "10%", GoMailReport.GoMailReportColumn.eVarType.tpString, "", False, "", "", False, "", False, "", 0))
-            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DScadenza", "Scadenza", "6%", GoMailReport.GoMailReportColumn.eVarType.tpDate, "", False, "", "", False, "", False, "", 0))
-            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("GgPreScadenza", "Giorni pre scadenza", "6%", GoMailReport.GoMailReportColumn.eVarType.tpQuantita, "", True, "", "", False, "", False, "", 0))
-            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("GgResiduo", "Giorni residuo", "6%", GoMailReport.GoMailReportColumn.eVarType.tpQuantita, "", True, "", "", False, "", False, "", 0))
-            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("QtEsi", "Giacenza", "6%", GoMailReport.GoMailReportColumn.eVarType.tpQuantita, "", True, "", "", False, "", False, "", 0))
-            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesAllarme", "Stato", "10%", GoMailReport.GoMailReportColumn.eVarType.tpString, "", False, "", "", False, "", False, "", 0))
+            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("JDep", "Deposito", "5%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("Ca", "Codice articolo", "10%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesArt", "Descrizione", "27%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesMarca", "Marca", "14%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("YLotto", "Lotto", "10%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DScadenza", "Scadenza", "6%", GoMailReport.GoMailReportColumn.eVarType.VarDate, "", False, "", "", False, "", False, "", 0))
+            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("GgPreScadenza", "Giorni pre scadenza", "6%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "", True, "", "", False, "", False, "", 0))
+            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("GgResiduo", "Giorni residuo", "6%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "", True, "", "", False, "", False, "", 0))
+            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("QtEsi", "Giacenza", "6%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "", True, "", "", False, "", False, "", 0))
+            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesAllarme", "Stato", "10%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
 
             ' Only rows from this procedure appear. An empty result sends no mail.
             MailReport.Query = "sp_MailProc_LottiPreScadenza"
@@ -444,9 +444,9 @@ Partial Public Class GoPlusService
             GoMailReportFat.TableWidth = "210px"
             ' Year and number use the quantity type so they format as numbers, while the sequence
             ' code stays text.
-            GoMailReportFat.TableColumnAdd(New GoMailReport.GoMailReportColumn("AnnoFat", "Anno fattura", "30%", GoMailReport.GoMailReportColumn.eVarType.tpQuantita, "", False, "", "", False, "", False, "", 0))
-            GoMailReportFat.TableColumnAdd(New GoMailReport.GoMailReportColumn("JSeqFat", "Sequenza fattura", "30%", GoMailReport.GoMailReportColumn.eVarType.tpString, "", False, "", "", False, "", False, "", 0))
-            GoMailReportFat.TableColumnAdd(New GoMailReport.GoMailReportColumn("YFat", "Numero fattura", "40%", GoMailReport.GoMailReportColumn.eVarType.tpQuantita, "", False, "", "", False, "", False, "", 0))
+            GoMailReportFat.TableColumnAdd(New GoMailReport.GoMailReportColumn("AnnoFat", "Anno fattura", "30%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "", False, "", "", False, "", False, "", 0))
+            GoMailReportFat.TableColumnAdd(New GoMailReport.GoMailReportColumn("JSeqFat", "Sequenza fattura", "30%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+            GoMailReportFat.TableColumnAdd(New GoMailReport.GoMailReportColumn("YFat", "Numero fattura", "40%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "", False, "", "", False, "", False, "", 0))
 
             GoMailReportFat.Query = "sp_MailProc_CheckProgFatVen"
             GoMailReportFat.ReportHtmlExecuteQuery()
@@ -465,9 +465,9 @@ Partial Public Class GoPlusService
             GoMailReportProt.Title = MailObj
             GoMailReportProt.Message = MailMsg
             GoMailReportProt.TableWidth = "210px"
-            GoMailReportProt.TableColumnAdd(New GoMailReport.GoMailReportColumn("AnnoProt", "Anno protocollo", "30%", GoMailReport.GoMailReportColumn.eVarType.tpQuantita, "", False, "", "", False, "", False, "", 0))
-            GoMailReportProt.TableColumnAdd(New GoMailReport.GoMailReportColumn("JSeqProt", "Sequenza protocollo", "30%", GoMailReport.GoMailReportColumn.eVarType.tpString, "", False, "", "", False, "", False, "", 0))
-            GoMailReportProt.TableColumnAdd(New GoMailReport.GoMailReportColumn("YProt", "Numero protocollo", "40%", GoMailReport.GoMailReportColumn.eVarType.tpQuantita, "", False, "", "", False, "", False, "", 0))
+            GoMailReportProt.TableColumnAdd(New GoMailReport.GoMailReportColumn("AnnoProt", "Anno protocollo", "30%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "", False, "", "", False, "", False, "", 0))
+            GoMailReportProt.TableColumnAdd(New GoMailReport.GoMailReportColumn("JSeqProt", "Sequenza protocollo", "30%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+            GoMailReportProt.TableColumnAdd(New GoMailReport.GoMailReportColumn("YProt", "Numero protocollo", "40%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "", False, "", "", False, "", False, "", 0))
 
             GoMailReportProt.Query = "sp_MailProc_CheckProgProtVen"
             GoMailReportProt.ReportHtmlExecuteQuery()

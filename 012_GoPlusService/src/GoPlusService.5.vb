@@ -97,18 +97,18 @@ Partial Public Class GoPlusService
 
                 ' Each column's first argument must match a column name returned by
                 ' sp_MailProc_CheckVenAnomalo. In this branch the widths add up to 100%.
-                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("YDocTxt", "Numero documento", "7%", GoMailReport.GoMailReportColumn.eVarType.Text, "", False, "", "", False, "", False, "", 0))
-                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("DDoc", "Data", "5%", GoMailReport.GoMailReportColumn.eVarType.ShortDate, "", False, "", "", False, "", False, "", 0))
-                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("Riga", "Riga", "3%", GoMailReport.GoMailReportColumn.eVarType.Number, "", False, "", "", False, "", False, "", 0))
-                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("JConto", "Cliente", "3%", GoMailReport.GoMailReportColumn.eVarType.Number, "", False, "", "", False, "", False, "", 0))
-                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesMarca", "Brand", "10%", GoMailReport.GoMailReportColumn.eVarType.Text, "", False, "", "", False, "", False, "", 0))
-                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("Ca", "Codice articolo", "10%", GoMailReport.GoMailReportColumn.eVarType.Text, "", False, "", "", False, "", False, "", 0))
-                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesArt", "Descrizione", "25%", GoMailReport.GoMailReportColumn.eVarType.Text, "", False, "", "", False, "", False, "", 0))
-                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("Um", "UM", "2%", GoMailReport.GoMailReportColumn.eVarType.Text, "", False, "", "", False, "", False, "", 0))
-                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("Qt", "Quantità", "8%", GoMailReport.GoMailReportColumn.eVarType.Number, "Q:Um", True, "", "", False, "", False, "", 0))
-                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("PzNetto", "Prezzo vendita", "10%", GoMailReport.GoMailReportColumn.eVarType.Number, "P:JValuta", True, "", "", False, "", False, "", 0))
-                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("PzUltAcq", "Prezzo ultimo acquisto", "10%", GoMailReport.GoMailReportColumn.eVarType.Number, "P:JValuta", True, "", "", False, "", False, "", 0))
-                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("MarginePzUltAcq", "% Margine prezzo ultimo acquisto", "7%", GoMailReport.GoMailReportColumn.eVarType.Number, "2", False, "", "", False, "", False, "", 0))
+                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("YDocTxt", "Numero documento", "7%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("DDoc", "Data", "5%", GoMailReport.GoMailReportColumn.eVarType.VarDate, "", False, "", "", False, "", False, "", 0))
+                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("Riga", "Riga", "3%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "", False, "", "", False, "", False, "", 0))
+                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("JConto", "Cliente", "3%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "", False, "", "", False, "", False, "", 0))
+                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesMarca", "Brand", "10%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("Ca", "Codice articolo", "10%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesArt", "Descrizione", "25%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("Um", "UM", "2%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("Qt", "Quantità", "8%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "Q:Um", True, "", "", False, "", False, "", 0))
+                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("PzNetto", "Prezzo vendita", "10%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "P:JValuta", True, "", "", False, "", False, "", 0))
+                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("PzUltAcq", "Prezzo ultimo acquisto", "10%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "P:JValuta", True, "", "", False, "", False, "", 0))
+                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("MarginePzUltAcq", "% Margine prezzo ultimo acquisto", "7%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "2", False, "", "", False, "", False, "", 0))
 
                 ' The procedure name is the query, and no parameters are set from here, so no date
                 ' is passed to it.
@@ -125,20 +125,20 @@ Partial Public Class GoPlusService
                 FrmTotali.TableTitleBackColor = "#33be71"
                 FrmTotali.TableTitleForeColor = "#ffffff"
 
-                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("YDocTxt", "Numero documento", "7%", GoMailReport.GoMailReportColumn.eVarType.Text, "", False, "", "", False, "", False, "", 0))
-                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("Riga", "Riga", "2%", GoMailReport.GoMailReportColumn.eVarType.Number, "", False, "", "", False, "", False, "", 0))
-                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("YFatTxt", "Numero fattura", "7%", GoMailReport.GoMailReportColumn.eVarType.Text, "", False, "", "", False, "", False, "", 0))
-                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("Ca", "Codice articolo", "10%", GoMailReport.GoMailReportColumn.eVarType.Text, "", False, "", "", False, "", False, "", 0))
-                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesArt", "Descrizione", "20%", GoMailReport.GoMailReportColumn.eVarType.Text, "", False, "", "", False, "", False, "", 0))
-                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("Um", "UM", "2%", GoMailReport.GoMailReportColumn.eVarType.Text, "", False, "", "", False, "", False, "", 0))
-                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("Qt", "Quantità", "8%", GoMailReport.GoMailReportColumn.eVarType.Number, "Q:Um", True, "", "", False, "", False, "", 0))
-                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("PzNetto", "Prezzo", "8%", GoMailReport.GoMailReportColumn.eVarType.Number, "P:JValuta", True, "", "", False, "", False, "", 0))
-                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("PzMedAcq", "Prezzo medio acquisto", "8%", GoMailReport.GoMailReportColumn.eVarType.Number, "P:JValuta", True, "", "", False, "", False, "", 0))
-                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("PzUltAcq", "Prezzo ultimo acquisto", "8%", GoMailReport.GoMailReportColumn.eVarType.Number, "P:JValuta", True, "", "", False, "", False, "", 0))
-                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("PzListino", "Prezzo listino", "8%", GoMailReport.GoMailReportColumn.eVarType.Number, "P:JValuta", True, "", "", False, "", False, "", 0))
-                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("MarginePzMedAcq", "% Margine prezzo medio acquisto", "4%", GoMailReport.GoMailReportColumn.eVarType.Number, "2", False, "", "", False, "", False, "", 0))
-                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("MarginePzUltAcq", "% Margine prezzo ultimo acquisto", "4%", GoMailReport.GoMailReportColumn.eVarType.Number, "2", False, "", "", False, "", False, "", 0))
-                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("MarginePzListino", "% Margine prezzo listino", "4%", GoMailReport.GoMailReportColumn.eVarType.Number, "2", False, "", "", False, "", False, "", 0))
+                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("YDocTxt", "Numero documento", "7%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("Riga", "Riga", "2%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "", False, "", "", False, "", False, "", 0))
+                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("YFatTxt", "Numero fattura", "7%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("Ca", "Codice articolo", "10%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesArt", "Descrizione", "20%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("Um", "UM", "2%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("Qt", "Quantità", "8%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "Q:Um", True, "", "", False, "", False, "", 0))
+                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("PzNetto", "Prezzo", "8%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "P:JValuta", True, "", "", False, "", False, "", 0))
+                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("PzMedAcq", "Prezzo medio acquisto", "8%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "P:JValuta", True, "", "", False, "", False, "", 0))
+                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("PzUltAcq", "Prezzo ultimo acquisto", "8%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "P:JValuta", True, "", "", False, "", False, "", 0))
+                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("PzListino", "Prezzo listino", "8%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "P:JValuta", True, "", "", False, "", False, "", 0))
+                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("MarginePzMedAcq", "% Margine prezzo medio acquisto", "4%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "2", False, "", "", False, "", False, "", 0))
+                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("MarginePzUltAcq", "% Margine prezzo ultimo acquisto", "4%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "2", False, "", "", False, "", False, "", 0))
+                FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("MarginePzListino", "% Margine prezzo listino", "4%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "2", False, "", "", False, "", False, "", 0))
 
                 FrmTotali.Query = "sp_MailProc_CheckVenAnomalo"
 
@@ -250,11 +250,11 @@ Partial Public Class GoPlusService
 			FrmTotali.TableWidth = "900px"
 			' Each first argument must match a column of the SELECT above. The widths add up to
 			' 100%.
-			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesUtente", "Utente", "20%", GoMailReport.GoMailReportColumn.eVarType.Text, "", False, "", "", False, "", False, "", 0))
-			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("RagSoc", "Azienda", "20%", GoMailReport.GoMailReportColumn.eVarType.Text, "", False, "", "", False, "", False, "", 0))
-			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("DAccesso", "Data", "10%", GoMailReport.GoMailReportColumn.eVarType.ShortDate, "", False, "", "", False, "", False, "", 0))
-			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("OraAccesso", "Ora", "10%", GoMailReport.GoMailReportColumn.eVarType.LongTime, "", False, "", "", False, "", False, "", 0))
-			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesMenu", "Applicazione", "40%", GoMailReport.GoMailReportColumn.eVarType.Text, "", False, "", "", False, "", False, "", 0))
+			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesUtente", "Utente", "20%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("RagSoc", "Azienda", "20%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("DAccesso", "Data", "10%", GoMailReport.GoMailReportColumn.eVarType.VarDate, "", False, "", "", False, "", False, "", 0))
+			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("OraAccesso", "Ora", "10%", GoMailReport.GoMailReportColumn.eVarType.VarTimeLong, "", False, "", "", False, "", False, "", 0))
+			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesMenu", "Applicazione", "40%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
 			FrmTotali.Query = Sql
 			FrmTotali.ReportHtmlExecuteQuery()
 
@@ -352,19 +352,19 @@ Partial Public Class GoPlusService
 			FrmTotali.TableWidth = "1200px"
 			' The widths of these columns add up to 100%, and each first argument must match a
 			' column of the SELECT above.
-			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("RagSoc", "Ragione sociale", "20%", GoMailReport.GoMailReportColumn.eVarType.Text, "", False, "", "", False, "", False, "", 0))
-			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("Citta", "Città", "11%", GoMailReport.GoMailReportColumn.eVarType.Text, "", False, "", "", False, "", False, "", 0))
-			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("DAccesso", "Data", "7%", GoMailReport.GoMailReportColumn.eVarType.ShortDate, "", False, "", "", False, "", False, "", 0))
-			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("OraAccesso", "Ora", "7%", GoMailReport.GoMailReportColumn.eVarType.Text, "", False, "", "", False, "", False, "", 0))
-			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("UserIp", "IP", "7%", GoMailReport.GoMailReportColumn.eVarType.Text, "", False, "", "", False, "", False, "", 0))
-			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("NRicArt", "Numero ricerche articoli", "6%", GoMailReport.GoMailReportColumn.eVarType.Number, "", False, "", "", False, "", False, "", 0))
-			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("NRicDdt", "Numero ricerche DDT", "6%", GoMailReport.GoMailReportColumn.eVarType.Number, "", False, "", "", False, "", False, "", 0))
-			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("NRicFat", "Numero ricerche fatture", "6%", GoMailReport.GoMailReportColumn.eVarType.Number, "", False, "", "", False, "", False, "", 0))
-			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("NRicOfc", "Numero ricerche preventivi", "6%", GoMailReport.GoMailReportColumn.eVarType.Number, "", False, "", "", False, "", False, "", 0))
-			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("NRicOcl", "Numero ricerche ordini", "6%", GoMailReport.GoMailReportColumn.eVarType.Number, "", False, "", "", False, "", False, "", 0))
-			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("NInsOfc", "Numero inserimenti preventivi", "6%", GoMailReport.GoMailReportColumn.eVarType.Number, "", False, "", "", False, "", False, "", 0))
-			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("NInsOcl", "Numero inserimenti ordini", "6%", GoMailReport.GoMailReportColumn.eVarType.Number, "", False, "", "", False, "", False, "", 0))
-			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("NScaAll", "Numero scarico allegati", "6%", GoMailReport.GoMailReportColumn.eVarType.Number, "", False, "", "", False, "", False, "", 0))
+			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("RagSoc", "Ragione sociale", "20%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("Citta", "Città", "11%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("DAccesso", "Data", "7%", GoMailReport.GoMailReportColumn.eVarType.VarDate, "", False, "", "", False, "", False, "", 0))
+			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("OraAccesso", "Ora", "7%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("UserIp", "IP", "7%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("NRicArt", "Numero ricerche articoli", "6%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "", False, "", "", False, "", False, "", 0))
+			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("NRicDdt", "Numero ricerche DDT", "6%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "", False, "", "", False, "", False, "", 0))
+			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("NRicFat", "Numero ricerche fatture", "6%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "", False, "", "", False, "", False, "", 0))
+			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("NRicOfc", "Numero ricerche preventivi", "6%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "", False, "", "", False, "", False, "", 0))
+			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("NRicOcl", "Numero ricerche ordini", "6%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "", False, "", "", False, "", False, "", 0))
+			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("NInsOfc", "Numero inserimenti preventivi", "6%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "", False, "", "", False, "", False, "", 0))
+			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("NInsOcl", "Numero inserimenti ordini", "6%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "", False, "", "", False, "", False, "", 0))
+			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("NScaAll", "Numero scarico allegati", "6%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "", False, "", "", False, "", False, "", 0))
 			FrmTotali.Query = Sql
 			FrmTotali.ReportHtmlExecuteQuery()
 
@@ -481,12 +481,12 @@ Partial Public Class GoPlusService
 
 			' Each first argument must match a column returned by sp_MailProc_TimeAttivita. The
 			' widths add up to 100%.
-			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesResponsabile", "Responsabile", "15%", GoMailReport.GoMailReportColumn.eVarType.Text, "", False, "", "", False, "", False, "", 0))
-			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesDipendente", "Dipendente", "15%", GoMailReport.GoMailReportColumn.eVarType.Text, "", False, "", "", False, "", False, "", 0))
-			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesFornitore", "Fornitore", "15%", GoMailReport.GoMailReportColumn.eVarType.Text, "", False, "", "", False, "", False, "", 0))
-			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("NumCommessa", "N.commessa", "15%", GoMailReport.GoMailReportColumn.eVarType.Text, "", False, "", "", False, "", False, "", 0))
-			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesCommessa", "Commessa", "30%", GoMailReport.GoMailReportColumn.eVarType.Text, "", False, "", "", False, "", False, "", 0))
-			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("TAttivita", "Attività", "10%", GoMailReport.GoMailReportColumn.eVarType.Time, "", False, "", "", False, "", False, "", 0))
+			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesResponsabile", "Responsabile", "15%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesDipendente", "Dipendente", "15%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesFornitore", "Fornitore", "15%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("NumCommessa", "N.commessa", "15%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesCommessa", "Commessa", "30%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+			FrmTotali.TableColumnAdd(New GoMailReport.GoMailReportColumn("TAttivita", "Attività", "10%", GoMailReport.GoMailReportColumn.eVarType.VarTimeShort, "", False, "", "", False, "", False, "", 0))
 
 			' No date is passed to the report procedure from here. Only the existence check above
 			' receives wDate.

@@ -362,9 +362,9 @@ Partial Public Class GoPlusService
             rpt.TableColumnAdd(New GoMailReportColumn("YLotto", "YLotto", "5%"))
             ' Both date columns are declared with the Data type, so the report formats them as
             ' dates instead of printing the raw value.
-            rpt.TableColumnAdd(New GoMailReportColumn("DScadenza", "DScadenza", "5%", GoMailReportColumn.eVarType.Data))
-            rpt.TableColumnAdd(New GoMailReportColumn("DDoc", "Data", "10%", GoMailReportColumn.eVarType.Data))
-            rpt.TableColumnAdd(New GoMailReportColumn("QtEsi", "Esistenza", "10%", GoMailReportColumn.eVarType.Quantita, "Q:UM", True, "", "Ordinato"))
+            rpt.TableColumnAdd(New GoMailReportColumn("DScadenza", "DScadenza", "5%", GoMailReportColumn.eVarType.VarDate))
+            rpt.TableColumnAdd(New GoMailReportColumn("DDoc", "Data", "10%", GoMailReportColumn.eVarType.VarDate))
+            rpt.TableColumnAdd(New GoMailReportColumn("QtEsi", "Esistenza", "10%", GoMailReportColumn.eVarType.VarNumeric, "Q:UM", True, "", "Ordinato"))
             rpt.TableColumnAdd(New GoMailReportColumn("Note", "Note", "15%"))
 
             ' Query di report
@@ -494,11 +494,11 @@ Partial Public Class GoPlusService
             rpt.TableColumnAdd(New GoMailReportColumn("Ca", "Cod.articolo", "15%"))
             rpt.TableColumnAdd(New GoMailReportColumn("DesArt", "Descrizione", "30%"))
             rpt.TableColumnAdd(New GoMailReportColumn("Um", "UM", "2%"))
-            rpt.TableColumnAdd(New GoMailReportColumn("ScortaMin", "Scorta minima", "8%", GoMailReportColumn.eVarType.Quantita, "Q:UM", True))
-            rpt.TableColumnAdd(New GoMailReportColumn("ScortaSic", "Scorta sicurezza", "8%", GoMailReportColumn.eVarType.Quantita, "Q:UM", True))
-            rpt.TableColumnAdd(New GoMailReportColumn("ScortaMax", "Scorta massima", "8%", GoMailReportColumn.eVarType.Quantita, "Q:UM", True))
-            rpt.TableColumnAdd(New GoMailReportColumn("QtEsi", "Esistenza", "8%", GoMailReportColumn.eVarType.Quantita, "Q:UM", True))
-            rpt.TableColumnAdd(New GoMailReportColumn("QtDisp", "Disponibilità", "8%", GoMailReportColumn.eVarType.Quantita, "Q:UM", True))
+            rpt.TableColumnAdd(New GoMailReportColumn("ScortaMin", "Scorta minima", "8%", GoMailReportColumn.eVarType.VarNumeric, "Q:UM", True))
+            rpt.TableColumnAdd(New GoMailReportColumn("ScortaSic", "Scorta sicurezza", "8%", GoMailReportColumn.eVarType.VarNumeric, "Q:UM", True))
+            rpt.TableColumnAdd(New GoMailReportColumn("ScortaMax", "Scorta massima", "8%", GoMailReportColumn.eVarType.VarNumeric, "Q:UM", True))
+            rpt.TableColumnAdd(New GoMailReportColumn("QtEsi", "Esistenza", "8%", GoMailReportColumn.eVarType.VarNumeric, "Q:UM", True))
+            rpt.TableColumnAdd(New GoMailReportColumn("QtDisp", "Disponibilità", "8%", GoMailReportColumn.eVarType.VarNumeric, "Q:UM", True))
 
             ' Query di report
             rpt.Query = "sp_MailProc_SottoScorta " & MailRiga.ToString

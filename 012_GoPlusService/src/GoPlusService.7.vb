@@ -584,19 +584,19 @@ Partial Public Class GoPlusService
                                     ' PzNetto, PzEdi, ErrPrezzo, Note
                                     ' --------------------------------------------------------------------------------------
 
-                                    .TableColumnAdd(New GoMailReportColumn("Ca", "Codice articolo", "10%", GoMailReportColumn.eVarType.TypeString, "", False, "", "", False, "", False, "", 0))
-                                    .TableColumnAdd(New GoMailReportColumn("CaExt", "Codice articolo cliente", "10%", GoMailReportColumn.eVarType.TypeString, "", False, "", "", False, "", False, "", 0))
-                                    .TableColumnAdd(New GoMailReportColumn("DesArt", "Descrizione", "20%", GoMailReportColumn.eVarType.TypeString, "", False, "", "", False, "", False, "", 0))
+                                    .TableColumnAdd(New GoMailReportColumn("Ca", "Codice articolo", "10%", GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+                                    .TableColumnAdd(New GoMailReportColumn("CaExt", "Codice articolo cliente", "10%", GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+                                    .TableColumnAdd(New GoMailReportColumn("DesArt", "Descrizione", "20%", GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
 
-                                    .TableColumnAdd(New GoMailReportColumn("Qt1", "Cartoni", "10%", GoMailReportColumn.eVarType.TypeNumber, "Q:Um", True, "", "", False, "", False, "", 0))
-                                    .TableColumnAdd(New GoMailReportColumn("Qt2", "Pezzi", "10%", GoMailReportColumn.eVarType.TypeNumber, "Q:Um", True, "", "", False, "", False, "", 0))
+                                    .TableColumnAdd(New GoMailReportColumn("Qt1", "Cartoni", "10%", GoMailReportColumn.eVarType.VarNumeric, "Q:Um", True, "", "", False, "", False, "", 0))
+                                    .TableColumnAdd(New GoMailReportColumn("Qt2", "Pezzi", "10%", GoMailReportColumn.eVarType.VarNumeric, "Q:Um", True, "", "", False, "", False, "", 0))
 
-                                    .TableColumnAdd(New GoMailReportColumn("PzNetto", "Prezzo", "10%", GoMailReportColumn.eVarType.TypeNumber, "P:JValuta", True, "", "", False, "", False, "", 0))
-                                    .TableColumnAdd(New GoMailReportColumn("PzEdi", "Prezzo EDI", "10%", GoMailReportColumn.eVarType.TypeNumber, "P:JValuta", True, "", "", False, "", False, "", 0))
+                                    .TableColumnAdd(New GoMailReportColumn("PzNetto", "Prezzo", "10%", GoMailReportColumn.eVarType.VarNumeric, "P:JValuta", True, "", "", False, "", False, "", 0))
+                                    .TableColumnAdd(New GoMailReportColumn("PzEdi", "Prezzo EDI", "10%", GoMailReportColumn.eVarType.VarNumeric, "P:JValuta", True, "", "", False, "", False, "", 0))
 
-                                    .TableColumnAdd(New GoMailReportColumn("ErrPrezzo", "", "5%", GoMailReportColumn.eVarType.TypeString, "", False, "", "", False, "", False, "", 0))
+                                    .TableColumnAdd(New GoMailReportColumn("ErrPrezzo", "", "5%", GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
 
-                                    .TableColumnAdd(New GoMailReportColumn("Note", "Note", "15%", GoMailReportColumn.eVarType.TypeString, "", False, "", "", False, "", False, "", 0))
+                                    .TableColumnAdd(New GoMailReportColumn("Note", "Note", "15%", GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
 
                                     .Query = myLine
 

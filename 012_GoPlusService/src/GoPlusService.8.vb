@@ -460,14 +460,14 @@ Partial Public Class GoPlusService
             myGoReport.Title = MailObj
             myGoReport.Message = MailMsg
             myGoReport.TableWidth = "1200px"
-            myGoReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("Ca", "Cod.articolo", "20%", GoMailReport.GoMailReportColumn.eVarType.STRING, ""))
-            myGoReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesArt", "Descrizione", "40%", GoMailReport.GoMailReportColumn.eVarType.STRING, ""))
-            myGoReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("Marca", "Marca", "5%", GoMailReport.GoMailReportColumn.eVarType.STRING, ""))
-            myGoReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("Um", "UM", "5%", GoMailReport.GoMailReportColumn.eVarType.STRING, ""))
+            myGoReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("Ca", "Cod.articolo", "20%", GoMailReport.GoMailReportColumn.eVarType.VarString, ""))
+            myGoReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesArt", "Descrizione", "40%", GoMailReport.GoMailReportColumn.eVarType.VarString, ""))
+            myGoReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("Marca", "Marca", "5%", GoMailReport.GoMailReportColumn.eVarType.VarString, ""))
+            myGoReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("Um", "UM", "5%", GoMailReport.GoMailReportColumn.eVarType.VarString, ""))
             ' The two quantity columns are numeric and formatted using the Um column of the same
             ' row.
-            myGoReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("QtEsi", "Esistenza gestionale", "15%", GoMailReport.GoMailReportColumn.eVarType.NUMERIC, "Q:Um", True))
-            myGoReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("QtWms", "Esistenza Modula", "15%", GoMailReport.GoMailReportColumn.eVarType.NUMERIC, "Q:Um", True))
+            myGoReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("QtEsi", "Esistenza gestionale", "15%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "Q:Um", True))
+            myGoReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("QtWms", "Esistenza Modula", "15%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "Q:Um", True))
             myGoReport.Query = "sp_ModulaWms_QueryEsi '', '', '', 1"
             myGoReport.ReportHtmlExecuteQuery()
             ' An empty result sends no mail, so a day with no rows produces only the debug log

@@ -130,8 +130,8 @@ Partial Public Class GoPlusService
                 .TableWidth = "1500px"
                 ' The first row of the query result is shown as the total row.
                 .ReportTotalFirstRow = True
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("JConto", "Codice", "10", GoMailReport.GoMailReportColumn.eVarType.eNumber, "", False, "", "", True, "", False, "", 0))
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("RagSoc", "Ragione sociale", "40", GoMailReport.GoMailReportColumn.eVarType.eString, "", False, "", "", False, "", False, "TOTALE FATTURATO A VOLUME", 0))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("JConto", "Codice", "10", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "", False, "", "", True, "", False, "", 0))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("RagSoc", "Ragione sociale", "40", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "TOTALE FATTURATO A VOLUME", 0))
 
                 ' CLIENTE spans the two customer columns, code and name.
                 .TableColumnHeaderAdd(New GoMailReport.GoMailReportColumnHeader("CLIENTE", 2))
@@ -148,10 +148,10 @@ Partial Public Class GoPlusService
                 sFunVariation = "IFERROR((([QtAtt0]/[QtPer0])-1)*100,0)"
                 sFunTotVal = "[QtAtt0]-[QtPer0]"
 
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("QtAtt0", clsReport.GoDataToText(nDDocAttFin), "", GoMailReport.GoMailReportColumn.eVarType.eNumber, CStr(2), True, "", "", False, sFunQty, True, "", 0))
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("QtPer0", clsReport.GoDataToText(nDDocPerFin), "", GoMailReport.GoMailReportColumn.eVarType.eNumber, CStr(2), True, "", "", False, sFunVal, True, "", 0))
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("PerQtPer0", "%", "10", GoMailReport.GoMailReportColumn.eVarType.eNumber, CStr(2), False, "", "", False, sFunVariation, False, "", 0))
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("DeltaQtPer0", "Delta", "", GoMailReport.GoMailReportColumn.eVarType.eNumber, CStr(2), True, "", "", False, sFunTotVal, False, "", 0))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("QtAtt0", clsReport.GoDataToText(nDDocAttFin), "", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, CStr(2), True, "", "", False, sFunQty, True, "", 0))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("QtPer0", clsReport.GoDataToText(nDDocPerFin), "", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, CStr(2), True, "", "", False, sFunVal, True, "", 0))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("PerQtPer0", "%", "10", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, CStr(2), False, "", "", False, sFunVariation, False, "", 0))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("DeltaQtPer0", "Delta", "", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, CStr(2), True, "", "", False, sFunTotVal, False, "", 0))
                 ' The total header spans the four columns just added: current, previous, % and
                 ' delta.
                 .TableColumnHeaderAdd(New GoMailReport.GoMailReportColumnHeader(ProdottoArray(0), 4))
@@ -162,10 +162,10 @@ Partial Public Class GoPlusService
                     ' Renaming a column without changing its formula breaks the reference.
                     sFunQty = "IFERROR((([QtAtt" & sQtaAtt & "]/[QtPer" & sQtaAtt & "])-1)*100,0)"
                     sFunVal = "[QtAtt" & sQtaAtt & "]-[QtPer" & sQtaAtt & "]"
-                    .TableColumnAdd(New GoMailReport.GoMailReportColumn("QtAtt" & sQtaAtt, clsReport.GoDataToText(nDDocAttFin), "", GoMailReport.GoMailReportColumn.eVarType.eNumber, CStr(2), True, "", "", False, "", True, "", 0))
-                    .TableColumnAdd(New GoMailReport.GoMailReportColumn("QtPer" & sQtaAtt, clsReport.GoDataToText(nDDocPerFin), "", GoMailReport.GoMailReportColumn.eVarType.eNumber, CStr(2), True, "", "", False, "", True, "", 0))
-                    .TableColumnAdd(New GoMailReport.GoMailReportColumn("PerQtPer" & sQtaAtt, "%", "10", GoMailReport.GoMailReportColumn.eVarType.eNumber, CStr(2), False, "", "", False, sFunQty, False, "", 0))
-                    .TableColumnAdd(New GoMailReport.GoMailReportColumn("DeltaQtPer" & sQtaAtt, "Delta", "", GoMailReport.GoMailReportColumn.eVarType.eNumber, CStr(2), True, "", "", False, sFunVal, False, "", 0))
+                    .TableColumnAdd(New GoMailReport.GoMailReportColumn("QtAtt" & sQtaAtt, clsReport.GoDataToText(nDDocAttFin), "", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, CStr(2), True, "", "", False, "", True, "", 0))
+                    .TableColumnAdd(New GoMailReport.GoMailReportColumn("QtPer" & sQtaAtt, clsReport.GoDataToText(nDDocPerFin), "", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, CStr(2), True, "", "", False, "", True, "", 0))
+                    .TableColumnAdd(New GoMailReport.GoMailReportColumn("PerQtPer" & sQtaAtt, "%", "10", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, CStr(2), False, "", "", False, sFunQty, False, "", 0))
+                    .TableColumnAdd(New GoMailReport.GoMailReportColumn("DeltaQtPer" & sQtaAtt, "Delta", "", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, CStr(2), True, "", "", False, sFunVal, False, "", 0))
                     ' ProdottoArray(i) labels the department whose columns end in i. Index 0 is
                     ' the total header used above.
                     .TableColumnHeaderAdd(New GoMailReport.GoMailReportColumnHeader(ProdottoArray(i), 4))
@@ -207,8 +207,8 @@ Partial Public Class GoPlusService
                 .Message = sMailMsg
                 .TableWidth = "1500px"
                 .ReportTotalFirstRow = True
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("JConto", "Codice", "10", GoMailReport.GoMailReportColumn.eVarType.eNumber, "", False, "", "", True, "", False, "", 0))
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("RagSoc", "Ragione sociale", "40", GoMailReport.GoMailReportColumn.eVarType.eString, "", False, "", "", False, "", False, "TOTALE FATTURATO A VALORE", 0))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("JConto", "Codice", "10", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "", False, "", "", True, "", False, "", 0))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("RagSoc", "Ragione sociale", "40", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "TOTALE FATTURATO A VALORE", 0))
                 .TableColumnHeaderAdd(New GoMailReport.GoMailReportColumnHeader("CLIENTE", 2))
 
                 sFunQty = "[ValAtt1]+[ValAtt2]+[ValAtt3]+[ValAtt4]+[ValAtt5]"
@@ -216,10 +216,10 @@ Partial Public Class GoPlusService
                 sFunVariation = "IFERROR((([ValAtt0]/[ValPer0])-1)*100,0)"
                 sFunTotVal = "[ValAtt0]-[ValPer0]"
 
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("ValAtt0", clsReport.GoDataToText(nDDocAttFin), "", GoMailReport.GoMailReportColumn.eVarType.eNumber, CStr(2), True, "", "", False, sFunQty, True, "", 0))
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("ValPer0", clsReport.GoDataToText(nDDocPerFin), "", GoMailReport.GoMailReportColumn.eVarType.eNumber, CStr(2), True, "", "", False, sFunVal, True, "", 0))
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("PerValPer0", "%", "10", GoMailReport.GoMailReportColumn.eVarType.eNumber, CStr(2), False, "", "", False, sFunVariation, False, "", 0))
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("DeltaValPer0", "Delta", "", GoMailReport.GoMailReportColumn.eVarType.eNumber, CStr(2), True, "", "", False, sFunTotVal, False, "", 0))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("ValAtt0", clsReport.GoDataToText(nDDocAttFin), "", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, CStr(2), True, "", "", False, sFunQty, True, "", 0))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("ValPer0", clsReport.GoDataToText(nDDocPerFin), "", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, CStr(2), True, "", "", False, sFunVal, True, "", 0))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("PerValPer0", "%", "10", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, CStr(2), False, "", "", False, sFunVariation, False, "", 0))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("DeltaValPer0", "Delta", "", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, CStr(2), True, "", "", False, sFunTotVal, False, "", 0))
                 .TableColumnHeaderAdd(New GoMailReport.GoMailReportColumnHeader(ProdottoArray(0), 4))
 
                 For i As Short = 1 To 5
@@ -229,14 +229,14 @@ Partial Public Class GoPlusService
                     ' This is the department's share of the current total. Current 30 against a
                     ' total of 120 gives 25; a zero total gives 0.
                     sFunVariation = "IFERROR([ValAtt" & sQtaAtt & "]/[ValAtt0]*100,0)"
-                    .TableColumnAdd(New GoMailReport.GoMailReportColumn("ValAtt" & sQtaAtt, clsReport.GoDataToText(nDDocAttFin), "", GoMailReport.GoMailReportColumn.eVarType.eNumber, CStr(2), True, "", "", False, "", True, "", 0))
-                    .TableColumnAdd(New GoMailReport.GoMailReportColumn("ValPer" & sQtaAtt, clsReport.GoDataToText(nDDocPerFin), "", GoMailReport.GoMailReportColumn.eVarType.eNumber, CStr(2), True, "", "", False, "", True, "", 0))
-                    .TableColumnAdd(New GoMailReport.GoMailReportColumn("PerValPer" & sQtaAtt, "%", "10", GoMailReport.GoMailReportColumn.eVarType.eNumber, CStr(2), False, "", "", False, sFunQty, False, "", 0))
-                    .TableColumnAdd(New GoMailReport.GoMailReportColumn("DeltaValPer" & sQtaAtt, "Delta", "", GoMailReport.GoMailReportColumn.eVarType.eNumber, CStr(2), True, "", "", False, sFunVal, False, "", 0))
+                    .TableColumnAdd(New GoMailReport.GoMailReportColumn("ValAtt" & sQtaAtt, clsReport.GoDataToText(nDDocAttFin), "", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, CStr(2), True, "", "", False, "", True, "", 0))
+                    .TableColumnAdd(New GoMailReport.GoMailReportColumn("ValPer" & sQtaAtt, clsReport.GoDataToText(nDDocPerFin), "", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, CStr(2), True, "", "", False, "", True, "", 0))
+                    .TableColumnAdd(New GoMailReport.GoMailReportColumn("PerValPer" & sQtaAtt, "%", "10", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, CStr(2), False, "", "", False, sFunQty, False, "", 0))
+                    .TableColumnAdd(New GoMailReport.GoMailReportColumn("DeltaValPer" & sQtaAtt, "Delta", "", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, CStr(2), True, "", "", False, sFunVal, False, "", 0))
                     ' The value report adds a fifth column per department, so its department
                     ' headers span 5 columns while the total header above spans 4. Every header
                     ' span must equal the number of columns added for its group.
-                    .TableColumnAdd(New GoMailReport.GoMailReportColumn("PerIncTot" & sQtaAtt, "% Inc.", "10", GoMailReport.GoMailReportColumn.eVarType.eNumber, CStr(2), False, "", "", False, sFunVariation, False, "", 0))
+                    .TableColumnAdd(New GoMailReport.GoMailReportColumn("PerIncTot" & sQtaAtt, "% Inc.", "10", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, CStr(2), False, "", "", False, sFunVariation, False, "", 0))
                     .TableColumnHeaderAdd(New GoMailReport.GoMailReportColumnHeader(ProdottoArray(i), 5))
                 Next
 
@@ -383,10 +383,10 @@ Partial Public Class GoPlusService
                 .Message = sMailMsg
                 .TableWidth = "1500px"
                 .ReportTotalFirstRow = True
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("JConto", "Codice", "10", GoMailReport.GoMailReportColumn.eVarType.eNumber, "", False, "", "", True, "", False, "", 0))
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("RagSoc", "Ragione sociale", "40", GoMailReport.GoMailReportColumn.eVarType.eString, "", False, "", "", False, "", False, "TOTALE", 0))
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("Citta", "Città", "30", GoMailReport.GoMailReportColumn.eVarType.eString, "", False, "", "", False, "", False, "", 0))
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("Provincia", "Provincia", "10", GoMailReport.GoMailReportColumn.eVarType.eString, "", False, "", "", False, "", False, "", 0))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("JConto", "Codice", "10", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "", False, "", "", True, "", False, "", 0))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("RagSoc", "Ragione sociale", "40", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "TOTALE", 0))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("Citta", "Città", "30", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("Provincia", "Provincia", "10", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
 
                 ' Here CLIENTE spans four columns: code, name, city and province.
                 .TableColumnHeaderAdd(New GoMailReport.GoMailReportColumnHeader("CLIENTE", 4))
@@ -396,10 +396,10 @@ Partial Public Class GoPlusService
                 sFunQty = "IFERROR((([ValAtt0]/[ValPer0])-1)*100,0)"
                 sFunTotVal = "[ValAtt0]-[ValPer0]"
 
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("ValAtt0", clsReport.GoDataToText(nDDocAttFin), "", GoMailReport.GoMailReportColumn.eVarType.eNumber, CStr(2), True, "", "", False, "", True, "", 0))
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("ValPer0", clsReport.GoDataToText(nDDocPerFin), "", GoMailReport.GoMailReportColumn.eVarType.eNumber, CStr(2), True, "", "", False, "", True, "", 0))
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("PerValPer0", "%", "10", GoMailReport.GoMailReportColumn.eVarType.eNumber, CStr(2), False, "", "", False, sFunQty, False, "", 0))
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("DeltaValPer0", "Delta", "", GoMailReport.GoMailReportColumn.eVarType.eNumber, CStr(2), True, "", "", False, sFunTotVal, False, "", 0))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("ValAtt0", clsReport.GoDataToText(nDDocAttFin), "", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, CStr(2), True, "", "", False, "", True, "", 0))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("ValPer0", clsReport.GoDataToText(nDDocPerFin), "", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, CStr(2), True, "", "", False, "", True, "", 0))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("PerValPer0", "%", "10", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, CStr(2), False, "", "", False, sFunQty, False, "", 0))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("DeltaValPer0", "Delta", "", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, CStr(2), True, "", "", False, sFunTotVal, False, "", 0))
                 .TableColumnHeaderAdd(New GoMailReport.GoMailReportColumnHeader("FATTURATO", 4))
 
                 ' The workbook stays open across the loop, so all four sheets end up in one

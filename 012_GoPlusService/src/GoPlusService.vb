@@ -34,8 +34,8 @@ Partial Public Class GoPlusService
             GoMail.ConnectionString = m_ConnectionString
             GoMail.DataBaseName = Azienda.NomeDb
             GoMail.TableWidth = "600px"
-            GoMail.TableColumnAdd(New GoMailReport.GoMailReportColumn("YDoc", "N.documento", "30%", GoMailReport.GoMailReportColumn.eVarType.Stringa, "", False, "", "", False, "", False, "", 0))
-            GoMail.TableColumnAdd(New GoMailReport.GoMailReportColumn("RagSoc", "Ragione sociale", "70%", GoMailReport.GoMailReportColumn.eVarType.Stringa, "", False, "", "", False, "", False, "", 0))
+            GoMail.TableColumnAdd(New GoMailReport.GoMailReportColumn("YDoc", "N.documento", "30%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+            GoMail.TableColumnAdd(New GoMailReport.GoMailReportColumn("RagSoc", "Ragione sociale", "70%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
             Using cn As New SqlConnection(Azienda.ConnectionStringAzienda)
                 cn.Open()
                 sSQLAz = ""

@@ -372,7 +372,7 @@ Partial Public Class GoPlusService
 			GoMailReport.Title = MailObj
 			GoMailReport.Message = MailMsg
 			GoMailReport.TableWidth = "1200px"
-			GoMailReport.TableColumnAdd(New GoMailReportColumn("DesErrore", "Errore", "100%", GoMailReportColumn.eVarType.None, "", False, "", "", False, "", False, "", 0))
+			GoMailReport.TableColumnAdd(New GoMailReportColumn("DesErrore", "Errore", "100%", GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
 			GoMailReport.TableTitleBackColor = "#dc143c"
 			GoMailReport.TableTitleForeColor = "#ffffff"
 			GoMailReport.TableRowBackColor = "#f7f7f7"

@@ -157,8 +157,8 @@ Public Class GoPlusServiceDogane
                         myReport.ConnectionString = m_Azienda.ConnectionString
                         myReport.DataBaseName = m_Azienda.NomeDb
                         myReport.TableWidth = "1200px"
-                        myReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("CodFlusso", "Codice flusso", "5%", GoMailReport.GoMailReportColumn.eVarType.Testo, "", False, "", "", False, "", False, "", 0))
-                        myReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesEsito", "Esito", "95%", GoMailReport.GoMailReportColumn.eVarType.Testo, "", False, "", "", False, "", False, "", 0))
+                        myReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("CodFlusso", "Codice flusso", "5%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+                        myReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesEsito", "Esito", "95%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
                         myReport.CssClassAdd(".reportrowerr {font-size: 12px; font-weight: normal; color: #ffffff; background-color: #ff0000;}")
                         myReport.TableTitleBackColor = "#6b8e23"
                         myReport.TableTitleForeColor = "#ffffff"

@@ -130,10 +130,10 @@ Partial Public Class GoPlusService
                 .TableWidth = "1500px"
                 .ReportTotalFirstRow = True
 
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("JConto", "Codice", "10", GoMailReport.GoMailReportColumn.eVarType.ADOInteger, "", False, "", "", True))
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("RagSoc", "Ragione sociale", "40", GoMailReport.GoMailReportColumn.eVarType.ADOString, "", False, "", "", False, "", False, "TOTALE"))
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("Citta", "Città", "30", GoMailReport.GoMailReportColumn.eVarType.ADOString))
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("Provincia", "Provincia", "10", GoMailReport.GoMailReportColumn.eVarType.ADOString))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("JConto", "Codice", "10", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "", False, "", "", True))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("RagSoc", "Ragione sociale", "40", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "TOTALE"))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("Citta", "Città", "30", GoMailReport.GoMailReportColumn.eVarType.VarString))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("Provincia", "Provincia", "10", GoMailReport.GoMailReportColumn.eVarType.VarString))
 
                 .TableColumnHeaderAdd(New GoMailReport.GoMailReportColumnHeader("CLIENTE", 4))
                 ' The total group is the sum of the five product lines, computed in the sheet. For
@@ -144,10 +144,10 @@ Partial Public Class GoPlusService
                 ' (1.2 - 1) * 100 = 20.
                 QtPercDelta = "IFERROR((([QtAtt0]/[QtPer0])-1)*100,0)"
                 QtDelta = "[QtAtt0]-[QtPer0]"
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("QtAtt0", Rapp.GoDataToText(DDocAttFin), "", GoMailReport.GoMailReportColumn.eVarType.ADOInteger, 2, True, "", "", False, QtAtt, True))
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("QtPer0", Rapp.GoDataToText(DDocPerFin), "", GoMailReport.GoMailReportColumn.eVarType.ADOInteger, 2, True, "", "", False, QtPer, True))
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("PerQtPer0", "%", "10", GoMailReport.GoMailReportColumn.eVarType.ADOInteger, 2, False, "", "", False, QtPercDelta))
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("DeltaQtPer0", "Delta", "", GoMailReport.GoMailReportColumn.eVarType.ADOInteger, 2, True, "", "", False, QtDelta, False))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("QtAtt0", Rapp.GoDataToText(DDocAttFin), "", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, 2, True, "", "", False, QtAtt, True))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("QtPer0", Rapp.GoDataToText(DDocPerFin), "", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, 2, True, "", "", False, QtPer, True))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("PerQtPer0", "%", "10", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, 2, False, "", "", False, QtPercDelta))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("DeltaQtPer0", "Delta", "", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, 2, True, "", "", False, QtDelta, False))
                 .TableColumnHeaderAdd(New GoMailReport.GoMailReportColumnHeader(ColumnHeaders(0), 4))
 
                 ' Inside the loop QtAtt holds the percentage formula and QtPer holds the delta
@@ -156,12 +156,12 @@ Partial Public Class GoPlusService
                     ColumnName = ColumnNum.ToString
                     QtAtt = "IFERROR((([QtAtt" & ColumnName & "]/[QtPer" & ColumnName & "])-1)*100,0)"
                     QtPer = "[QtAtt" & ColumnName & "]-[QtPer" & ColumnName & "]"
-                    .TableColumnAdd(New GoMailReport.GoMailReportColumn("QtAtt" & ColumnName, Rapp.GoDataToText(DDocAttFin), "", GoMailReport.GoMailReportColumn.eVarType.ADOInteger, 2, True, "", "", False, "", True))
-                    .TableColumnAdd(New GoMailReport.GoMailReportColumn("QtPer" & ColumnName, Rapp.GoDataToText(DDocPerFin), "", GoMailReport.GoMailReportColumn.eVarType.ADOInteger, 2, True, "", "", False, "", True))
-                    .TableColumnAdd(New GoMailReport.GoMailReportColumn("PerQtPer" & ColumnName, "%", "10", GoMailReport.GoMailReportColumn.eVarType.ADOInteger, 2, False, "", "", False, QtAtt, False))
+                    .TableColumnAdd(New GoMailReport.GoMailReportColumn("QtAtt" & ColumnName, Rapp.GoDataToText(DDocAttFin), "", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, 2, True, "", "", False, "", True))
+                    .TableColumnAdd(New GoMailReport.GoMailReportColumn("QtPer" & ColumnName, Rapp.GoDataToText(DDocPerFin), "", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, 2, True, "", "", False, "", True))
+                    .TableColumnAdd(New GoMailReport.GoMailReportColumn("PerQtPer" & ColumnName, "%", "10", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, 2, False, "", "", False, QtAtt, False))
                     ' In this report the delta column heading is the DDocPreFin date text. The
                     ' total group and the value report use "Delta".
-                    .TableColumnAdd(New GoMailReport.GoMailReportColumn("DeltaQtPer" & ColumnName, Rapp.GoDataToText(DDocPreFin), "", GoMailReport.GoMailReportColumn.eVarType.ADOInteger, 2, True, "", "", False, QtPer, False))
+                    .TableColumnAdd(New GoMailReport.GoMailReportColumn("DeltaQtPer" & ColumnName, Rapp.GoDataToText(DDocPreFin), "", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, 2, True, "", "", False, QtPer, False))
                     .TableColumnHeaderAdd(New GoMailReport.GoMailReportColumnHeader(ColumnHeaders(ColumnNum), 4))
                 Next
 
@@ -240,20 +240,20 @@ Partial Public Class GoPlusService
                 .TableWidth = "1500px"
                 .ReportTotalFirstRow = True
 
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("JConto", "Codice", "10", GoMailReport.GoMailReportColumn.eVarType.ADOInteger, "", False, "", "", True))
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("RagSoc", "Ragione sociale", "40", GoMailReport.GoMailReportColumn.eVarType.ADOString, "", False, "", "", False, "", False, "TOTALE"))
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("Citta", "Città", "30", GoMailReport.GoMailReportColumn.eVarType.ADOString))
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("Provincia", "Provincia", "10", GoMailReport.GoMailReportColumn.eVarType.ADOString))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("JConto", "Codice", "10", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "", False, "", "", True))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("RagSoc", "Ragione sociale", "40", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "TOTALE"))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("Citta", "Città", "30", GoMailReport.GoMailReportColumn.eVarType.VarString))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("Provincia", "Provincia", "10", GoMailReport.GoMailReportColumn.eVarType.VarString))
 
                 .TableColumnHeaderAdd(New GoMailReport.GoMailReportColumnHeader("CLIENTE", 4))
                 QtAtt = "[ValAtt1]+[ValAtt2]+[ValAtt3]+[ValAtt4]+[ValAtt5]"
                 QtPer = "[ValPer1]+[ValPer2]+[ValPer3]+[ValPer4]+[ValPer5]"
                 QtPercDelta = "IFERROR((([ValAtt0]/[ValPer0])-1)*100,0)"
                 QtDelta = "[ValAtt0]-[ValPer0]"
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("ValAtt0", Rapp.GoDataToText(DDocAttFin), "", GoMailReport.GoMailReportColumn.eVarType.ADOInteger, 2, True, "", "", False, QtAtt, True))
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("ValPer0", Rapp.GoDataToText(DDocPerFin), "", GoMailReport.GoMailReportColumn.eVarType.ADOInteger, 2, True, "", "", False, QtPer, True))
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("PerValPer0", "%", "10", GoMailReport.GoMailReportColumn.eVarType.ADOInteger, 2, False, "", "", False, QtPercDelta))
-                .TableColumnAdd(New GoMailReport.GoMailReportColumn("DeltaValPer0", "Delta", "", GoMailReport.GoMailReportColumn.eVarType.ADOInteger, 2, True, "", "", False, QtDelta, False))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("ValAtt0", Rapp.GoDataToText(DDocAttFin), "", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, 2, True, "", "", False, QtAtt, True))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("ValPer0", Rapp.GoDataToText(DDocPerFin), "", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, 2, True, "", "", False, QtPer, True))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("PerValPer0", "%", "10", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, 2, False, "", "", False, QtPercDelta))
+                .TableColumnAdd(New GoMailReport.GoMailReportColumn("DeltaValPer0", "Delta", "", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, 2, True, "", "", False, QtDelta, False))
                 .TableColumnHeaderAdd(New GoMailReport.GoMailReportColumnHeader(ColumnHeaders(0), 4))
                 For ColumnNum As Short = 1 To 5
                     ColumnName = ColumnNum.ToString
@@ -262,11 +262,11 @@ Partial Public Class GoPlusService
                     ' Share of the year's total for this product line. For example, ValAtt2 = 30
                     ' with ValAtt0 = 120 gives 25. With ValAtt0 = 0, IFERROR gives 0.
                     QtPercDelta = "IFERROR([ValAtt" & ColumnName & "]/[ValAtt0]*100,0)"
-                    .TableColumnAdd(New GoMailReport.GoMailReportColumn("ValAtt" & ColumnName, Rapp.GoDataToText(DDocAttFin), "", GoMailReport.GoMailReportColumn.eVarType.ADOInteger, 2, True, "", "", False, "", True))
-                    .TableColumnAdd(New GoMailReport.GoMailReportColumn("ValPer" & ColumnName, Rapp.GoDataToText(DDocPerFin), "", GoMailReport.GoMailReportColumn.eVarType.ADOInteger, 2, True, "", "", False, "", True))
-                    .TableColumnAdd(New GoMailReport.GoMailReportColumn("PerValPer" & ColumnName, "%", "10", GoMailReport.GoMailReportColumn.eVarType.ADOInteger, 2, False, "", "", False, QtAtt))
-                    .TableColumnAdd(New GoMailReport.GoMailReportColumn("DeltaValPer" & ColumnName, "Delta", "", GoMailReport.GoMailReportColumn.eVarType.ADOInteger, 2, True, "", "", False, QtPer))
-                    .TableColumnAdd(New GoMailReport.GoMailReportColumn("PerIncTot" & ColumnName, "% Inc.", "10", GoMailReport.GoMailReportColumn.eVarType.ADOInteger, 2, False, "", "", False, QtPercDelta))
+                    .TableColumnAdd(New GoMailReport.GoMailReportColumn("ValAtt" & ColumnName, Rapp.GoDataToText(DDocAttFin), "", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, 2, True, "", "", False, "", True))
+                    .TableColumnAdd(New GoMailReport.GoMailReportColumn("ValPer" & ColumnName, Rapp.GoDataToText(DDocPerFin), "", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, 2, True, "", "", False, "", True))
+                    .TableColumnAdd(New GoMailReport.GoMailReportColumn("PerValPer" & ColumnName, "%", "10", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, 2, False, "", "", False, QtAtt))
+                    .TableColumnAdd(New GoMailReport.GoMailReportColumn("DeltaValPer" & ColumnName, "Delta", "", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, 2, True, "", "", False, QtPer))
+                    .TableColumnAdd(New GoMailReport.GoMailReportColumn("PerIncTot" & ColumnName, "% Inc.", "10", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, 2, False, "", "", False, QtPercDelta))
                     ' Five columns per product line here, against four in the quantity report, so
                     ' the span is 5.
                     .TableColumnHeaderAdd(New GoMailReport.GoMailReportColumnHeader(ColumnHeaders(ColumnNum), 5))

@@ -273,13 +273,13 @@ Public Class GoPlusServiceReWiDe
       MailReport.TableWidth = "1500px"
       MailReport.TableTitleBackColor = "#5c9ea4"
       MailReport.TableRowBackColor = "#fef8e2"
-      MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesDep", "Deposito", "15%", GoMailReport.GoMailReportColumn.eVarType.Text, "", False, "", "", False, "", False, "", 0))
-      MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("CodICQRF", "Codice ICQRF", "5%", GoMailReport.GoMailReportColumn.eVarType.Text, "", False, "", "", False, "", False, "", 0))
-      MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("Ca", "Codice articolo", "15%", GoMailReport.GoMailReportColumn.eVarType.Text, "", False, "", "", False, "", False, "", 0))
-      MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesArt", "Descrizione articolo", "30%", GoMailReport.GoMailReportColumn.eVarType.Text, "", False, "", "", False, "", False, "", 0))
-      MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("Um", "UM", "5%", GoMailReport.GoMailReportColumn.eVarType.Text, "", False, "", "", False, "", False, "", 0))
-      MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("QtEsiPlus", "Esistenza PLUS", "15%", GoMailReport.GoMailReportColumn.eVarType.Money, "Q:UM", True, "", "Ordinato", False, "", False, "", 0))
-      MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("QtEsiReWiDe", "Esistenza REWIDE", "15%", GoMailReport.GoMailReportColumn.eVarType.Money, "Q:UM", True, "", "Ordinato", False, "", False, "", 0))
+      MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesDep", "Deposito", "15%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+      MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("CodICQRF", "Codice ICQRF", "5%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+      MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("Ca", "Codice articolo", "15%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+      MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesArt", "Descrizione articolo", "30%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+      MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("Um", "UM", "5%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+      MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("QtEsiPlus", "Esistenza PLUS", "15%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "Q:UM", True, "", "Ordinato", False, "", False, "", 0))
+      MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("QtEsiReWiDe", "Esistenza REWIDE", "15%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "Q:UM", True, "", "Ordinato", False, "", False, "", 0))
       MailReport.Query = Query
 
       Call MailReport.ReportHtmlExecuteQuery()

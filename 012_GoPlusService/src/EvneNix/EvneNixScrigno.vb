@@ -495,15 +495,15 @@ Public Class EvneNixScrigno
                         l_GoMailReport.DataBaseName = m_Azienda.NomeDb
 
                         l_GoMailReport.TableWidth = "1200px"
-                        l_GoMailReport.TableColumnAdd(New GoMailReportColumn("RigaMov", "Riga file", "5%", GoMailReportColumn.eVarType.tpNumber))
-                        l_GoMailReport.TableColumnAdd(New GoMailReportColumn("JHotel", "Codice Hotel", "4%", GoMailReportColumn.eVarType.tpString))
-                        l_GoMailReport.TableColumnAdd(New GoMailReportColumn("DReg", "Data registrazione", "5%", GoMailReportColumn.eVarType.tpDate, , , , , True))
-                        l_GoMailReport.TableColumnAdd(New GoMailReportColumn("CodOpe", "Tipo operazione", "4%", GoMailReportColumn.eVarType.tpString))
-                        l_GoMailReport.TableColumnAdd(New GoMailReportColumn("CodDoc", "Tipo documento", "4%", GoMailReportColumn.eVarType.tpString))
-                        l_GoMailReport.TableColumnAdd(New GoMailReportColumn("CodPag", "Tipo pagamento", "4%", GoMailReportColumn.eVarType.tpString))
-                        l_GoMailReport.TableColumnAdd(New GoMailReportColumn("TpOpe", "Operazione", "4%", GoMailReportColumn.eVarType.tpString))
-                        l_GoMailReport.TableColumnAdd(New GoMailReportColumn("YDoc", "Numero documento", "10%", GoMailReportColumn.eVarType.tpString))
-                        l_GoMailReport.TableColumnAdd(New GoMailReportColumn("DesLog", "Errore", "60%", GoMailReportColumn.eVarType.tpString))
+                        l_GoMailReport.TableColumnAdd(New GoMailReportColumn("RigaMov", "Riga file", "5%", GoMailReportColumn.eVarType.VarNumeric))
+                        l_GoMailReport.TableColumnAdd(New GoMailReportColumn("JHotel", "Codice Hotel", "4%", GoMailReportColumn.eVarType.VarString))
+                        l_GoMailReport.TableColumnAdd(New GoMailReportColumn("DReg", "Data registrazione", "5%", GoMailReportColumn.eVarType.VarDate, , , , , True))
+                        l_GoMailReport.TableColumnAdd(New GoMailReportColumn("CodOpe", "Tipo operazione", "4%", GoMailReportColumn.eVarType.VarString))
+                        l_GoMailReport.TableColumnAdd(New GoMailReportColumn("CodDoc", "Tipo documento", "4%", GoMailReportColumn.eVarType.VarString))
+                        l_GoMailReport.TableColumnAdd(New GoMailReportColumn("CodPag", "Tipo pagamento", "4%", GoMailReportColumn.eVarType.VarString))
+                        l_GoMailReport.TableColumnAdd(New GoMailReportColumn("TpOpe", "Operazione", "4%", GoMailReportColumn.eVarType.VarString))
+                        l_GoMailReport.TableColumnAdd(New GoMailReportColumn("YDoc", "Numero documento", "10%", GoMailReportColumn.eVarType.VarString))
+                        l_GoMailReport.TableColumnAdd(New GoMailReportColumn("DesLog", "Errore", "60%", GoMailReportColumn.eVarType.VarString))
 
                         l_GoMailReport.TableTitleBackColor = "#dc143c"
                         l_GoMailReport.TableTitleForeColor = "#ffffff"
@@ -542,17 +542,17 @@ Public Class EvneNixScrigno
                         l_GoMailReport.DataBaseName = m_Azienda.NomeDb
 
                         l_GoMailReport.TableWidth = "1200px"
-                        l_GoMailReport.TableColumnAdd(New GoMailReportColumn("RigaMov", "Riga file", "5%", GoMailReportColumn.eVarType.tpNumber))
-                        l_GoMailReport.TableColumnAdd(New GoMailReportColumn("JHotel", "Codice Hotel", "4%", GoMailReportColumn.eVarType.tpString))
-                        l_GoMailReport.TableColumnAdd(New GoMailReportColumn("DReg", "Data registrazione", "5%", GoMailReportColumn.eVarType.tpDate, , , , , True))
-                        l_GoMailReport.TableColumnAdd(New GoMailReportColumn("CodOpe", "Tipo operazione", "4%", GoMailReportColumn.eVarType.tpString))
-                        l_GoMailReport.TableColumnAdd(New GoMailReportColumn("CodDoc", "Tipo documento", "4%", GoMailReportColumn.eVarType.tpString))
-                        l_GoMailReport.TableColumnAdd(New GoMailReportColumn("CodPag", "Tipo pagamento", "4%", GoMailReportColumn.eVarType.tpString))
-                        l_GoMailReport.TableColumnAdd(New GoMailReportColumn("TpOpe", "Operazione", "4%", GoMailReportColumn.eVarType.tpString))
-                        l_GoMailReport.TableColumnAdd(New GoMailReportColumn("YDoc", "Numero documento", "10%", GoMailReportColumn.eVarType.tpString))
-                        l_GoMailReport.TableColumnAdd(New GoMailReportColumn("RagSoc", "Cliente", "20%", GoMailReportColumn.eVarType.tpString))
-                        l_GoMailReport.TableColumnAdd(New GoMailReportColumn("TotMov", "Importo movimento", "10%", GoMailReportColumn.eVarType.tpNumber, 2, True))
-                        l_GoMailReport.TableColumnAdd(New GoMailReportColumn("DesLog", "Note", "30%", GoMailReportColumn.eVarType.tpString))
+                        l_GoMailReport.TableColumnAdd(New GoMailReportColumn("RigaMov", "Riga file", "5%", GoMailReportColumn.eVarType.VarNumeric))
+                        l_GoMailReport.TableColumnAdd(New GoMailReportColumn("JHotel", "Codice Hotel", "4%", GoMailReportColumn.eVarType.VarString))
+                        l_GoMailReport.TableColumnAdd(New GoMailReportColumn("DReg", "Data registrazione", "5%", GoMailReportColumn.eVarType.VarDate, , , , , True))
+                        l_GoMailReport.TableColumnAdd(New GoMailReportColumn("CodOpe", "Tipo operazione", "4%", GoMailReportColumn.eVarType.VarString))
+                        l_GoMailReport.TableColumnAdd(New GoMailReportColumn("CodDoc", "Tipo documento", "4%", GoMailReportColumn.eVarType.VarString))
+                        l_GoMailReport.TableColumnAdd(New GoMailReportColumn("CodPag", "Tipo pagamento", "4%", GoMailReportColumn.eVarType.VarString))
+                        l_GoMailReport.TableColumnAdd(New GoMailReportColumn("TpOpe", "Operazione", "4%", GoMailReportColumn.eVarType.VarString))
+                        l_GoMailReport.TableColumnAdd(New GoMailReportColumn("YDoc", "Numero documento", "10%", GoMailReportColumn.eVarType.VarString))
+                        l_GoMailReport.TableColumnAdd(New GoMailReportColumn("RagSoc", "Cliente", "20%", GoMailReportColumn.eVarType.VarString))
+                        l_GoMailReport.TableColumnAdd(New GoMailReportColumn("TotMov", "Importo movimento", "10%", GoMailReportColumn.eVarType.VarNumeric, 2, True))
+                        l_GoMailReport.TableColumnAdd(New GoMailReportColumn("DesLog", "Note", "30%", GoMailReportColumn.eVarType.VarString))
 
                         l_GoMailReport.TableTitleBackColor = "#6495ed"
                         l_GoMailReport.TableTitleForeColor = "#ffffff"

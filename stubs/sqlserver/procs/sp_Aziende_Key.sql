@@ -1,0 +1,2 @@
+-- 012 GoPlusService: company @Azienda of Plus.Aziende.
+SELECT * FROM Aziende WHERE Azienda = @Azienda;

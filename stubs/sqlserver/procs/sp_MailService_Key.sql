@@ -1,0 +1,2 @@
+-- 012 GoPlusService: the settings of mail service @ServiceId.
+SELECT * FROM MailService WHERE ServiceId = @ServiceId;

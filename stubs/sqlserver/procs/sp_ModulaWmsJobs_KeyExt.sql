@@ -1,0 +1,2 @@
+-- 012 GoPlusService: the mail settings of WMS job @TpJob.
+SELECT * FROM ModulaWmsJobs WHERE TpJob = @TpJob;

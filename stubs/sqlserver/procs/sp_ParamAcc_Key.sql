@@ -1,0 +1,2 @@
+-- 012 GoPlusService: the company's ParamAcc settings (no row: the job has nothing to do).
+SELECT * FROM ParamAcc;
