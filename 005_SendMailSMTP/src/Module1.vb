@@ -135,7 +135,8 @@ Module Module1
             If (String.IsNullOrEmpty(m_MailTo)) Then Exit Sub
 
             ' .Controlla gli allegati:
-            Dim l_Attach As String() = m_MailAttachments.Split(";"c)
+            ' An empty field means no attachment at all.
+            Dim l_Attach As String() = If(String.IsNullOrEmpty(m_MailAttachments), New String() {}, m_MailAttachments.Split(";"c))
             ' The index is 1-based: with Id "ABC", the second attachment is read from "ABC2.att"
             ' next to the request file.
             For l_Index As Short = 1 To l_Attach.Length
@@ -293,7 +294,7 @@ Module Module1
 
                 ' .Spedisce l'e-mail:
                 GoSendMessageSMTP.SendMessageSMTP( _
-                    l_MailServer, l_MailUser, l_MailPassword, l_MailPort, l_MailSsl, l_MailImpSsl, _
+                    l_MailServer, l_MailUser, l_MailPassword, l_MailPort, l_MailSsl, l_MailImpSsl, "", _
                     l_MailFrom, _
                     m_MailTo, m_MailCC, m_MailBcc, _
                     m_MailSubject, m_MailBody, True, _

@@ -5,7 +5,7 @@ using Microsoft.VisualBasic;
 
 namespace GoSendMailMessage
 {
-	internal static class GoSendMessageSMTP
+	public static class GoSendMessageSMTP
 	{
 		public static void SendMessageSMTP(string MailServer, string MailUser, string MailPassword, short MailPort, bool MailSsl, bool MailImpSsl, string MailProtocol, string MailFrom,
 			string MailTo, string MailCC, string MailBcc, string MailSubject, string MailBody, bool MailBodyHtml, string MailAttachments, bool MailDeleteAttachments)

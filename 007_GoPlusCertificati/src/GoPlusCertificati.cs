@@ -252,7 +252,7 @@ namespace GoPlusCertificati
                                 {
                                     using (var reader = new PdfReader(item))
                                     {
-                                        copy.AddDocument(reader);
+                                        AddDocument(copy, reader);
                                     }
                                 }
                             }

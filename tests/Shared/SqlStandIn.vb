@@ -29,6 +29,7 @@ Public Class SqlStandIn
     ''' <summary>Writes a value under HKLM\Software\TelmeRix\Plus\Parametri (Mono's file registry).</summary>
     Public Shared Sub SetParameter(Name As String, Value As Object)
         Microsoft.Win32.Registry.SetValue(RegistryKey, Name, Value)
+        Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\TelmeRix\Plus\Parametri").Flush()
     End Sub
 
     ''' <summary>Runs SQL text (seeding) in database Db; returns the rows affected.</summary>
