@@ -1,0 +1,2 @@
+-- 012 GoPlusService (Scrigno): clears the movements staged by host @HostId.
+DELETE FROM ScrignoMov WHERE HostId = @HostId;
