@@ -45,12 +45,12 @@ Partial Public Class GoPlusServiceFatSdi
 
                 oMailReport.TableWidth = "1200px"
 
-                oMailReport.TableColumnAdd(New GoMailReportColumn("YFat", "Numero fattura", "10%", GoMailReportColumn.eVarType.eString, "", False, "", "", False, "", False, "", 0))
-                oMailReport.TableColumnAdd(New GoMailReportColumn("DFat", "Data fattura", "5%", GoMailReportColumn.eVarType.eDate, "", False, "", "", True, "", False, "", 0))
-                oMailReport.TableColumnAdd(New GoMailReportColumn("RagSoc", "Ragione sociale", "35%", GoMailReportColumn.eVarType.eString, "", False, "", "", False, "", False, "", 0))
-                oMailReport.TableColumnAdd(New GoMailReportColumn("Citta", "Città", "20%", GoMailReportColumn.eVarType.eString, "", False, "", "", False, "", False, "", 0))
-                oMailReport.TableColumnAdd(New GoMailReportColumn("PartitaIva", "ID fiscale", "15%", GoMailReportColumn.eVarType.eString, "", False, "", "", False, "", False, "", 0))
-                oMailReport.TableColumnAdd(New GoMailReportColumn("TotFattura", "Importo Fattura", "15%", GoMailReportColumn.eVarType.eDouble, "2", True, "", "", True, "", False, "", 0))
+                oMailReport.TableColumnAdd(New GoMailReportColumn("YFat", "Numero fattura", "10%", GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+                oMailReport.TableColumnAdd(New GoMailReportColumn("DFat", "Data fattura", "5%", GoMailReportColumn.eVarType.VarDate, "", False, "", "", True, "", False, "", 0))
+                oMailReport.TableColumnAdd(New GoMailReportColumn("RagSoc", "Ragione sociale", "35%", GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+                oMailReport.TableColumnAdd(New GoMailReportColumn("Citta", "Città", "20%", GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+                oMailReport.TableColumnAdd(New GoMailReportColumn("PartitaIva", "ID fiscale", "15%", GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+                oMailReport.TableColumnAdd(New GoMailReportColumn("TotFattura", "Importo Fattura", "15%", GoMailReportColumn.eVarType.VarNumeric, "2", True, "", "", True, "", False, "", 0))
 
                 oMailReport.CssClassAdd(".reportrowerr {font-size: 12px; font-weight: normal; color: #ffffff; background-color: #ff0000;}")
 

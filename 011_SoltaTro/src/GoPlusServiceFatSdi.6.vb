@@ -49,14 +49,14 @@ Partial Public Class GoPlusServiceFatSdi
       MailReport.ConnectionString = m_Azienda.ConnectionString
       MailReport.DataBaseName = m_Azienda.NomeDb
       MailReport.TableWidth = "1200px"
-      MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("YFat",         "Numero fattura",   "10%", GoMailReport.GoMailReportColumn.eVarType.Testo, "", False, "", "", False, "", False, "", 0))
-      MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DFat",         "Data fattura",     "5%", GoMailReport.GoMailReportColumn.eVarType.Data, "", False, "", "", False, "", False, "", 0))
-      MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("RagSoc",       "Ragione sociale",  "25%", GoMailReport.GoMailReportColumn.eVarType.Testo, "", False, "", "", False, "", False, "", 0))
-      MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("Citta",        "Città",           "20%", GoMailReport.GoMailReportColumn.eVarType.Testo, "", False, "", "", False, "", False, "", 0))
-      MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("PartitaIva",   "ID fiscale",       "15%", GoMailReport.GoMailReportColumn.eVarType.Testo, "", False, "", "", False, "", False, "", 0))
-      MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("TotFattura",   "Importo Fattura",  "15%", GoMailReport.GoMailReportColumn.eVarType.Numero, "2", True, "", "", False, "", False, "", 0))
-      MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DRicezione",   "Data ricezione",    "5%", GoMailReport.GoMailReportColumn.eVarType.Data, "", False, "", "", False, "", False, "", 0))
-      MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("TRicezione",   "Ora ricezione",     "5%", GoMailReport.GoMailReportColumn.eVarType.Ora, "", False, "", "", False, "", False, "", 0))
+      MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("YFat",         "Numero fattura",   "10%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+      MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DFat",         "Data fattura",     "5%", GoMailReport.GoMailReportColumn.eVarType.VarDate, "", False, "", "", False, "", False, "", 0))
+      MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("RagSoc",       "Ragione sociale",  "25%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+      MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("Citta",        "Città",           "20%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+      MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("PartitaIva",   "ID fiscale",       "15%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+      MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("TotFattura",   "Importo Fattura",  "15%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "2", True, "", "", False, "", False, "", 0))
+      MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DRicezione",   "Data ricezione",    "5%", GoMailReport.GoMailReportColumn.eVarType.VarDate, "", False, "", "", False, "", False, "", 0))
+      MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("TRicezione",   "Ora ricezione",     "5%", GoMailReport.GoMailReportColumn.eVarType.VarTimeShort, "", False, "", "", False, "", False, "", 0))
       MailReport.CssClassAdd(".reportrowerr {font-size: 12px; font-weight: normal; color: #ffffff; background-color: #ff0000;}")
       MailReport.TableTitleBackColor = "#cd853f"
       MailReport.TableTitleForeColor = "#ffffff"

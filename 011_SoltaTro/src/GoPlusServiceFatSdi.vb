@@ -82,9 +82,9 @@ Partial Public Class GoPlusServiceFatSdi
             MailReport.ConnectionString = m_Azienda.ConnectionString
             MailReport.DataBaseName = m_Azienda.NomeDb
             MailReport.TableWidth = "1200px"
-            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DLog", "Data", "15%", GoMailReport.GoMailReportColumn.eVarType.tbData))
-            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("TLog", "Ora", "15%", GoMailReport.GoMailReportColumn.eVarType.tbOra))
-            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesLog", "Errore", "70%", GoMailReport.GoMailReportColumn.eVarType.tbTesto))
+            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DLog", "Data", "15%", GoMailReport.GoMailReportColumn.eVarType.VarDate))
+            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("TLog", "Ora", "15%", GoMailReport.GoMailReportColumn.eVarType.VarTimeShort))
+            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesLog", "Errore", "70%", GoMailReport.GoMailReportColumn.eVarType.VarString))
             MailReport.TableTitleBackColor = "#ff4500"
             MailReport.TableTitleForeColor = "#ffffff"
             MailReport.TableRowBackColor = "#f7f7f7"
@@ -356,7 +356,7 @@ Partial Public Class GoPlusServiceFatSdi
                 strSql += "AND       CliFor.JConto  = FattureTx.JConto "
                 ' Both bounds are inclusive and are compared with DFat in its stored integer form.
                 ' Because they are Integer parameters, only digits reach the SQL text.
-                strSql += "WHERE     FattureTx.DFat BETWEEN " + DFatIni.ToString + "AND " + DFatFin.ToString + " "
+                strSql += "WHERE     FattureTx.DFat BETWEEN " + DFatIni.ToString + " AND " + DFatFin.ToString + " "
                 strSql += "AND (     CliFor.TpAllegatoXmlPA <> 'N' "
                 ' Only invoices whose customer wants the PDF embedded in the XML (TpAllegatoXmlPA
                 ' not 'N'), or mailed as a PDF (MailToPA set and TpMailAttachPA = 'P'), are

@@ -4,7 +4,7 @@ Imports System.IO.Compression
 Imports System.Xml.Serialization
 Imports System.Data.SqlClient
 
-Partial Public Class LorsaVanServiceFatSdi
+Partial Public Class GoPlusServiceFatSdi
 
     Public Sub PutFattureTxV10()
         Dim ErrMsg As String = ""
@@ -27,7 +27,7 @@ Partial Public Class LorsaVanServiceFatSdi
                 PrepararaFattureDaTrasmettere()
                 ' When nothing is queued for the web service, the service client is never
                 ' configured.
-                If Not FS.ExistsTx(LorsaVanServiceFatSdi.eFatSdiKeyTx.DaTrasmettere) Then Return
+                If Not FS.ExistsTx(GoPlusServiceFatSdi.eFatSdiKeyTx.DaTrasmettere) Then Return
                 '
                 Dim PaeseCodTrasmittente As String = FS.ParamFat("PaeseTrasmittente") & FS.ParamFat("CodTrasmittente")
                 Dim mFatt As FatSdi.FatturaTxV10_Type() = Nothing
@@ -121,7 +121,7 @@ Partial Public Class LorsaVanServiceFatSdi
                     ' error record.
                     If Not String.IsNullOrEmpty(FS_out.MsgErrore) Then
                         For Indice = 0 To mFatt.Length - 1
-                            FS.WriteLog("T", mFatt(Indice).FatturaIdCli, LorsaVanServiceFatSdi.eFatSdiCodErrore.Trasmissione, "Errore nella trasmissione del file " & mFatt(Indice).NomeFile & " al SdI - Errore: " & FS_out.MsgErrore)
+                            FS.WriteLog("T", mFatt(Indice).FatturaIdCli, GoPlusServiceFatSdi.eFatSdiCodErrore.Trasmissione, "Errore nella trasmissione del file " & mFatt(Indice).NomeFile & " al SdI - Errore: " & FS_out.MsgErrore)
                             FS.WriteTx(mFatt(Indice).FatturaIdCli, -1, -1, "", "", -1, "", "", "", -1, -1, -1, -1, "", -1, -1, "", "", -1, 1, -1, -1, -1)
                         Next
                     Else
@@ -129,11 +129,11 @@ Partial Public Class LorsaVanServiceFatSdi
                         ' belong to mFatt(i). The loop length comes from the reply, not from the
                         ' request.
                         For Indice = 0 To FS_out.FattureTx.Length - 1
-                            FS.WriteTx(mFatt(Indice).FatturaIdCli, FS_out.FattureTx(Indice).FatturaId, -1, "", "", eStatoFatSdi.Trasmessa, "", "", FS_out.FattureTx(Indice).NomeFile, -1, -1, -1, -1, "", -1, -1, "", "", -1, 0, -1, -1, -1)
+                            FS.WriteTx(mFatt(Indice).FatturaIdCli, FS_out.FattureTx(Indice).FatturaId, -1, "", "", eFatSdiStatoTx.Trasmessa, "", "", FS_out.FattureTx(Indice).NomeFile, -1, -1, -1, -1, "", -1, -1, "", "", -1, 0, -1, -1, -1)
                             ' 
-                            CopiaFatturaTrasmessa(FS, mFatt(Indice).FatturaIdCli, eStatoFatSdi.Trasmessa)
+                            CopiaFatturaTrasmessa(FS, mFatt(Indice).FatturaIdCli, eFatSdiStatoTx.Trasmessa)
                             '
-                            FS.WriteLog("T", mFatt(Indice).FatturaIdCli, LorsaVanServiceFatSdi.eFatSdiCodErrore.Messaggio, "Il file " & mFatt(Indice).NomeFile & " e' stato trasmesso al SdI")
+                            FS.WriteLog("T", mFatt(Indice).FatturaIdCli, GoPlusServiceFatSdi.eFatSdiCodErrore.Messaggio, "Il file " & mFatt(Indice).NomeFile & " e' stato trasmesso al SdI")
                         Next
                     End If
                 End While
@@ -165,7 +165,7 @@ Partial Public Class LorsaVanServiceFatSdi
                 '
                 PrepararaFattureDaTrasmettere()
                 ' When nothing is queued for certified mail, no connection is opened.
-                If Not FS.ExistsTx(LorsaVanServiceFatSdi.eFatSdiKeyTx.DaTrasmetterePEC) Then Return
+                If Not FS.ExistsTx(GoPlusServiceFatSdi.eFatSdiKeyTx.DaTrasmetterePEC) Then Return
                 '
                 Using ConnAz As New SqlConnection(m_Azienda.ConnectionStringAzienda)
                     ConnAz.Open()
@@ -206,15 +206,15 @@ Partial Public Class LorsaVanServiceFatSdi
                             ' One mail is sent per invoice, with the file at PathFileTx as
                             ' attachment. The result code decides between the success and error
                             ' records below.
-                            ErrMail = LorsaVanServiceModule.MailSendExt(m_Azienda, FS.ParamFat("SmtpUserPec"), "", MailTo, "", "", Subject, Subject, PathFileTx, "", LorsaVanServiceModule.eLogLevel.Nessuno)
-                            If ErrMail = LorsaVanServiceModule.eErrorMail.Successo Then
-                                FS.WriteTx(RsAz("FatturaId"), -1, -1, "", "", eStatoFatSdi.InviatoPec, "", "", "", -1, -1, -1, -1, "", -1, -1, "", "", -1, 0, -1, -1, -1)
+                            ErrMail = GoPlusServiceModule.MailSendExt(m_Azienda, FS.ParamFat("SmtpUserPec"), "", MailTo, "", "", Subject, Subject, PathFileTx, "", GoPlusServiceModule.eLogLevel.Nessuno)
+                            If ErrMail = GoPlusServiceModule.eErrorMail.Successo Then
+                                FS.WriteTx(RsAz("FatturaId"), -1, -1, "", "", eFatSdiStatoTx.InviatoPec, "", "", "", -1, -1, -1, -1, "", -1, -1, "", "", -1, 0, -1, -1, -1)
                                 ' 
-                                CopiaFatturaTrasmessa(FS, RsAz("FatturaId"), eStatoFatSdi.InviatoPec)
+                                CopiaFatturaTrasmessa(FS, RsAz("FatturaId"), eFatSdiStatoTx.InviatoPec)
                                 '
-                                FS.WriteLog("T", RsAz("FatturaId"), LorsaVanServiceFatSdi.eFatSdiCodErrore.Messaggio, "Il file " & Path.GetFileName(PathFileTx) & " e' stato inviato tramite PEC " & MailTo & " al SdI")
+                                FS.WriteLog("T", RsAz("FatturaId"), GoPlusServiceFatSdi.eFatSdiCodErrore.Messaggio, "Il file " & Path.GetFileName(PathFileTx) & " e' stato inviato tramite PEC " & MailTo & " al SdI")
                             Else
-                                FS.WriteLog("T", RsAz("FatturaId"), LorsaVanServiceFatSdi.eFatSdiCodErrore.Trasmissione, "Errore nell'invio del file " & Path.GetFileName(PathFileTx) & " tramite PEC " & MailTo & " al SdI - Errore " & ErrMail.ToString)
+                                FS.WriteLog("T", RsAz("FatturaId"), GoPlusServiceFatSdi.eFatSdiCodErrore.Trasmissione, "Errore nell'invio del file " & Path.GetFileName(PathFileTx) & " tramite PEC " & MailTo & " al SdI - Errore " & ErrMail.ToString)
                                 ' The failed send is logged before the error record is written.
                                 ' This is the reverse of the order used on success.
                                 FS.WriteTx(RsAz("FatturaId"), -1, -1, "", "", -1, "", "", "", -1, -1, -1, -1, "", -1, -1, "", "", -1, 1, -1, -1, -1)

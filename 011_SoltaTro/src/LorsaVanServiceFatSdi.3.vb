@@ -11,7 +11,7 @@ Imports System.Web.Services.Protocols
 Imports SoltaTro.FatSdi
 
 
-Partial Public Class LorsaVanServiceFatSdi
+Partial Public Class GoPlusServiceFatSdi
 
 #Region "Ricezione messaggi esito dal SdI - Trasmittente"
 
@@ -301,7 +301,7 @@ BackupTx:
                         End With
                     End Using
                 End Using
-                objFatSdi.WriteLog("T", 0, TabValori("FatturaId"), "Messaggio della fattura ricevuto dal SdI")
+                objFatSdi.WriteLog("T", TabValori("FatturaId"), eFatSdiCodErrore.Messaggio, "Messaggio della fattura ricevuto dal SdI")
 Commit:
                 Dim objCommit As New CommitMessaggioTxV10_Type
                 ' The commit echoes the server's FatturaId and TpMsg, not the local record found

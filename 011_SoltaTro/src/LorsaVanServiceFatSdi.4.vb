@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.Xml
 
-Partial Public Class LorsaVanServiceFatSdi
+Partial Public Class GoPlusServiceFatSdi
 
     ''' <summary>
     ''' Imports the outgoing invoices found in PathImportTx. StatoTxImportTx and JContoTx are passed
@@ -44,12 +44,12 @@ Partial Public Class LorsaVanServiceFatSdi
             MailReport.ConnectionString = m_Azienda.ConnectionString
             MailReport.DataBaseName = m_Azienda.NomeDb
             MailReport.TableWidth = "1200px"
-            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("YFat", "Numero fattura", "10%", GoMailReport.GoMailReportColumn.eVarType.Text, "", False, "", "", False, "", False, "", 0))
-            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DFat", "Data fattura", "5%", GoMailReport.GoMailReportColumn.eVarType.DoV, "", False, "", "", True, "", False, "", 0))
-            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("RagSoc", "Ragione sociale", "35%", GoMailReport.GoMailReportColumn.eVarType.Text, "", False, "", "", False, "", False, "", 0))
-            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("Citta", "Città", "20%", GoMailReport.GoMailReportColumn.eVarType.Text, "", False, "", "", False, "", False, "", 0))
-            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("PartitaIva", "ID fiscale", "15%", GoMailReport.GoMailReportColumn.eVarType.Text, "", False, "", "", False, "", False, "", 0))
-            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("TotFattura", "Importo Fattura", "15%", GoMailReport.GoMailReportColumn.eVarType.Money, "2", True, "", "", True, "", False, "", 0))
+            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("YFat", "Numero fattura", "10%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DFat", "Data fattura", "5%", GoMailReport.GoMailReportColumn.eVarType.VarDate, "", False, "", "", True, "", False, "", 0))
+            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("RagSoc", "Ragione sociale", "35%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("Citta", "Città", "20%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("PartitaIva", "ID fiscale", "15%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("TotFattura", "Importo Fattura", "15%", GoMailReport.GoMailReportColumn.eVarType.VarNumeric, "2", True, "", "", True, "", False, "", 0))
             MailReport.CssClassAdd(".reportrowerr {font-size:  12px; font-weight: normal; color: #ffffff; background-color: #ff0000;}")
             MailReport.TableTitleBackColor = "#4169e1"
             MailReport.TableTitleForeColor = "#ffffff"
@@ -83,7 +83,7 @@ Partial Public Class LorsaVanServiceFatSdi
                     MailReport.ReportHtmlRowValue("PartitaIva", "")
                     MailReport.ReportHtmlRowValue("TotFattura", 0)
                     MailReport.ReportHtmlRow("reportrowerr")
-                    FatSdi.WriteLog("T", 0, LorsaVanServiceFatSdi.eFatSdiCodErrore.Messaggio, TxMsg)
+                    FatSdi.WriteLog("T", 0, GoPlusServiceFatSdi.eFatSdiCodErrore.Messaggio, TxMsg)
                     File.Delete(NomeFileCorrente)
                 End If
             Next
@@ -179,7 +179,7 @@ Partial Public Class LorsaVanServiceFatSdi
                     MailReport.ReportHtmlRowValue("PartitaIva", "")
                     MailReport.ReportHtmlRowValue("TotFattura", 0)
                     MailReport.ReportHtmlRow("reportrowerr")
-                    FatSdi.WriteLog("T", 0, LorsaVanServiceFatSdi.eFatSdiCodErrore.Messaggio, TxMsgErr)
+                    FatSdi.WriteLog("T", 0, GoPlusServiceFatSdi.eFatSdiCodErrore.Messaggio, TxMsgErr)
                     File.Delete(NomeFileCorrente)
                     Continue For
                 End If
@@ -370,7 +370,7 @@ Partial Public Class LorsaVanServiceFatSdi
                         MailReport.ReportHtmlRowValue("PartitaIva", "")
                         MailReport.ReportHtmlRowValue("TotFattura", 0)
                         MailReport.ReportHtmlRow("reportrowerr")
-                        FatSdi.WriteLog("T", 0, LorsaVanServiceFatSdi.eFatSdiCodErrore.Messaggio, TxMsgErr)
+                        FatSdi.WriteLog("T", 0, GoPlusServiceFatSdi.eFatSdiCodErrore.Messaggio, TxMsgErr)
                     Else
                         If CopiaFatturaPerFirma Then
                             CopiaFatturaPerFirma = False
@@ -446,7 +446,7 @@ Partial Public Class LorsaVanServiceFatSdi
                         MailReport.ReportHtmlRowValue("PartitaIva", PartitaIva)
                         MailReport.ReportHtmlRowValue("TotFattura", TotFattura)
                         MailReport.ReportHtmlRow("")
-                        FatSdi.WriteLog("T", FatturaId, LorsaVanServiceFatSdi.eFatSdiCodErrore.Messaggio, "La fattura N. " & YFat & " (" & NomeFileCorrente & ") e' stata importata correttamente")
+                        FatSdi.WriteLog("T", FatturaId, GoPlusServiceFatSdi.eFatSdiCodErrore.Messaggio, "La fattura N. " & YFat & " (" & NomeFileCorrente & ") e' stata importata correttamente")
                     End If
                 Next
 

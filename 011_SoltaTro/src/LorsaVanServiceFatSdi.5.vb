@@ -3,9 +3,10 @@ Imports System.IO
 Imports System.Xml
 Imports System.Xml.Xsl
 
-Partial Public Class LorsaVanServiceFatSdi
+Partial Public Class GoPlusServiceFatSdi
 
-    Private m_DirProgrammi As String
+    ' m_DirProgrammi is declared once, in GoPlusServiceFatSdi.vb (the two halves of the class are joined).
+    'Private m_DirProgrammi As String
 
 #Region "Ricezione dei file fatture XML"
 
@@ -256,13 +257,13 @@ Partial Public Class LorsaVanServiceFatSdi
 
             MailReport.TableWidth = "1200px"
 
-            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesTpMsg", "Notifica", "25%", GoMailReport.GoMailReportColumn.eVarType.tString, "", False, "", "", False, "", False, "", 0S))
-            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("YFat", "Numero fattura", "10%", GoMailReport.GoMailReportColumn.eVarType.tString, "", False, "", "", False, "", False, "", 0S))
-            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DFat", "Data fattura", "5%", GoMailReport.GoMailReportColumn.eVarType.tDate, "", False, "", "", False, "", False, "", 0S))
-            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("RagSoc", "Cliente", "20%", GoMailReport.GoMailReportColumn.eVarType.tString, "", False, "", "", False, "", False, "", 0S))
-            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesMsg", "Esito", "30%", GoMailReport.GoMailReportColumn.eVarType.tString, "", False, "", "", False, "", False, "", 0S))
-            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DMsg", "Data", "5%", GoMailReport.GoMailReportColumn.eVarType.tDate, "", False, "", "", False, "", False, "", 0S))
-            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("TMsg", "Ora", "5%", GoMailReport.GoMailReportColumn.eVarType.tTime, "", False, "", "", False, "", False, "", 0S))
+            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesTpMsg", "Notifica", "25%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0S))
+            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("YFat", "Numero fattura", "10%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0S))
+            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DFat", "Data fattura", "5%", GoMailReport.GoMailReportColumn.eVarType.VarDate, "", False, "", "", False, "", False, "", 0S))
+            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("RagSoc", "Cliente", "20%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0S))
+            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesMsg", "Esito", "30%", GoMailReport.GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0S))
+            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DMsg", "Data", "5%", GoMailReport.GoMailReportColumn.eVarType.VarDate, "", False, "", "", False, "", False, "", 0S))
+            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("TMsg", "Ora", "5%", GoMailReport.GoMailReportColumn.eVarType.VarTimeShort, "", False, "", "", False, "", False, "", 0S))
 
             MailReport.CssClassAdd(".reportrowerr {font-size: 12px; font-weight: normal; color: #ffffff; background-color: #ff0000;}")
 

@@ -15,7 +15,7 @@ Imports Microsoft.VisualBasic.FileIO.FileSystem
 Imports System.Drawing
 
 
-Partial Public Class LorsaVanServiceFatSdi
+Partial Public Class GoPlusServiceFatSdi
 
 #Region "MailInoltroCliente"
     Public Sub MailInoltroCliente()
@@ -232,12 +232,12 @@ Partial Public Class LorsaVanServiceFatSdi
                 MailRep.ConnectionString = m_Azienda.ConnectionString
                 MailRep.DataBaseName = m_Azienda.NomeDb
                 MailRep.TableWidth = "1200px"                             '    definizioni delle colonne
-                MailRep.TableColumnAdd(New GoMailReportColumn("YFat", "Numero fattura", "10%", GoMailReportColumn.eVarType.Testo, "", False, "", "", False, "", False, "", 0))
-                MailRep.TableColumnAdd(New GoMailReportColumn("DFat", "Data fattura", "5%", GoMailReportColumn.eVarType.Data, "", False, "", "", False, "", False, "", 0))
-                MailRep.TableColumnAdd(New GoMailReportColumn("RagSoc", "Ragione sociale", "35%", GoMailReportColumn.eVarType.Testo, "", False, "", "", False, "", False, "", 0))
-                MailRep.TableColumnAdd(New GoMailReportColumn("Citta", "Città", "20%", GoMailReportColumn.eVarType.Testo, "", False, "", "", False, "", False, "", 0))
-                MailRep.TableColumnAdd(New GoMailReportColumn("PartitaIva", "ID fiscale", "15%", GoMailReportColumn.eVarType.Testo, "", False, "", "", False, "", False, "", 0))
-                MailRep.TableColumnAdd(New GoMailReportColumn("TotFattura", "Importo Fattura", "15%", GoMailReportColumn.eVarType.Numero, "2", True, "", "", False, "", False, "", 0))
+                MailRep.TableColumnAdd(New GoMailReportColumn("YFat", "Numero fattura", "10%", GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+                MailRep.TableColumnAdd(New GoMailReportColumn("DFat", "Data fattura", "5%", GoMailReportColumn.eVarType.VarDate, "", False, "", "", False, "", False, "", 0))
+                MailRep.TableColumnAdd(New GoMailReportColumn("RagSoc", "Ragione sociale", "35%", GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+                MailRep.TableColumnAdd(New GoMailReportColumn("Citta", "Città", "20%", GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+                MailRep.TableColumnAdd(New GoMailReportColumn("PartitaIva", "ID fiscale", "15%", GoMailReportColumn.eVarType.VarString, "", False, "", "", False, "", False, "", 0))
+                MailRep.TableColumnAdd(New GoMailReportColumn("TotFattura", "Importo Fattura", "15%", GoMailReportColumn.eVarType.VarNumeric, "2", True, "", "", False, "", False, "", 0))
                 MailRep.CssClassAdd(".reportrowerr {font-size: 12px; font-weight: normal; color: #ffffff; background-color: #ff0000;}")              'colori dell'intestazione sono già definiti con una classe
                 MailRep.TableTitleBackColor = "#cd5c5c"
                 MailRep.TableTitleForeColor = "#ffffff"

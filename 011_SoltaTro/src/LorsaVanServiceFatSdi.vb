@@ -3,12 +3,13 @@ Imports System.Security.Cryptography.X509Certificates
 Imports System.Data.SqlClient
 Imports System.IO.Compression
 
-Partial Public Class LorsaVanServiceFatSdi
+Partial Public Class GoPlusServiceFatSdi
 ''' <summary>
 ''' Company whose connection string and database name every method below uses. Each method builds
 ''' its own GoFatSdi and does nothing at all when that constructor reports an error in sErr.
 ''' </summary>
-Private m_Azienda As GoAzienda
+' m_Azienda is declared once, in GoPlusServiceFatSdi.vb (the two halves of the class are joined).
+'Private m_Azienda As GoAzienda
 
     ''' <summary>
     ''' Picks up invoices signed by hand. A .xml.p7m dropped next to the .xml in PathDaFirmare is
@@ -59,7 +60,7 @@ Private m_Azienda As GoAzienda
                             If File.Exists(sFileXml) And File.Exists(sFileFirmato) Then
                                 ' A signed file already in PathFirmate also counts, whether it was
                                 ' moved just now or placed there directly.
-                                oFat.WriteTx(oReader("FatturaId"), -1, -1, "", "", eFatSdiStato.Firmata, "", Path.GetFileName(sFileFirmato), "", -1, 1, -1, -1, "", -1, -1, "", "", -1, -1, -1, -1, -1)
+                                oFat.WriteTx(oReader("FatturaId"), -1, -1, "", "", eFatSdiStatoTx.Firmata, "", Path.GetFileName(sFileFirmato), "", -1, 1, -1, -1, "", -1, -1, "", "", -1, -1, -1, -1, -1)
                                 oFat.WriteLog("T", oReader("FatturaId"), eFatSdiCodErrore.Messaggio, "Il file" & sFileOnly & " e' stato trovato firmato manualmente")
                             End If
                         End While
@@ -155,7 +156,7 @@ Public Sub FirmaFattureAutomatica()
                                 Using signedDocStream As FileStream = File.OpenWrite(sFileFirmato)
                                     documentSigned.OpenStream().CopyTo(signedDocStream)
                                 End Using
-                                oFat.WriteTx(oReader("FatturaId"), -1, -1, "", "", eFatSdiStato.Firmata, "", Path.GetFileName(sFileFirmato), "", -1, 1, -1, -1, "", -1, -1, "", "", -1, -1, -1, -1, -1)
+                                oFat.WriteTx(oReader("FatturaId"), -1, -1, "", "", eFatSdiStatoTx.Firmata, "", Path.GetFileName(sFileFirmato), "", -1, 1, -1, -1, "", -1, -1, "", "", -1, -1, -1, -1, -1)
                                 oFat.WriteLog("T", oReader("FatturaId"), eFatSdiCodErrore.Messaggio, "Il file" & sFileOnly & " e' stato firmato correttamente")
                             Else
                                 ' According to the log text below, "M" switches this invoice to

@@ -161,7 +161,7 @@ Partial Public Class GoPlusService
       Query += "OR (      CliFor.MailOrdRitGgAnt <> 0 AND dbo.GoDataToConsegna(" & DOggi.ToString & ") BETWEEN                       DocRig.DConsegna                           AND dbo.GoDataConsegnaAdd(DocRig.DConsegna,  CliFor.MailOrdRitGgPos)))" & vbCrLf
       If TpDoc = "OFN" And MailType = "S" Then
         If ScorteDeposito = True Then
-          Query += "AND       ArticoliContGen.QtEsi <= ArticoliScorte.ScortaMin" & vbCrLf
+          Query += "AND       ArticoliContGen.QtEsi <= ScorteDeposito.ScortaMin" & vbCrLf
         Else
           Query += "AND       ArticoliContGen.QtEsi <= Articoli.ScortaMin" & vbCrLf
         End If

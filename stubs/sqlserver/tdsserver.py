@@ -96,7 +96,143 @@ def open_db(name):
             master.close()
     conn = sqlite3.connect(path, timeout=30, isolation_level=None, check_same_thread=False,
                            detect_types=sqlite3.PARSE_DECLTYPES | sqlite3.PARSE_COLNAMES)
+    add_functions(conn)
     return conn
+
+
+# ---- T-SQL functions and the ERP's SQL functions (dates are text 'YYYY-MM-DD hh:mm:ss.fff',
+# the ERP's dates integers yyyymmdd) ----
+def _dt(v):
+    if v is None:
+        return None
+    if isinstance(v, (int, float)):  # a number is a day count from 1900-01-01, as in T-SQL
+        return datetime.datetime(1900, 1, 1) + datetime.timedelta(days=v)
+    s = str(v).strip().replace("T", " ")
+    if re.match(r"\d{8}$", s):
+        return datetime.datetime.strptime(s, "%Y%m%d")
+    return datetime.datetime.fromisoformat(s[:26])
+
+
+def _txt(d):
+    return None if d is None else d.isoformat(" ", "milliseconds")
+
+
+PARTS = {"year": "y", "yy": "y", "yyyy": "y", "quarter": "q", "qq": "q", "q": "q", "month": "m", "mm": "m", "m": "m",
+         "dayofyear": "dy", "dy": "dy", "y": "dy", "day": "d", "dd": "d", "d": "d", "week": "wk", "wk": "wk", "ww": "wk",
+         "weekday": "dw", "dw": "dw", "hour": "hh", "hh": "hh", "minute": "mi", "mi": "mi", "n": "mi",
+         "second": "ss", "ss": "ss", "s": "ss", "millisecond": "ms", "ms": "ms"}
+
+
+def _addmonths(d, n):
+    y, m = divmod(d.month - 1 + n, 12)
+    y += d.year
+    last = (datetime.date(y + (m + 1) // 12, (m + 1) % 12 + 1, 1) - datetime.timedelta(days=1)).day
+    return d.replace(year=y, month=m + 1, day=min(d.day, last))
+
+
+def dateadd(part, n, v):
+    d = _dt(v)
+    if d is None or n is None:
+        return None
+    p, n = PARTS[part.lower()], int(n)
+    if p in ("y", "q", "m"):
+        return _txt(_addmonths(d, n * {"y": 12, "q": 3, "m": 1}[p]))
+    secs = {"dy": 86400, "d": 86400, "dw": 86400, "wk": 7 * 86400, "hh": 3600, "mi": 60, "ss": 1, "ms": 0.001}[p]
+    return _txt(d + datetime.timedelta(seconds=n * secs))
+
+
+def datediff(part, a, b):
+    a, b = _dt(a), _dt(b)
+    if a is None or b is None:
+        return None
+    p = PARTS[part.lower()]
+    if p == "y":
+        return b.year - a.year
+    if p == "q":
+        return (b.year - a.year) * 4 + (b.month - 1) // 3 - (a.month - 1) // 3
+    if p == "m":
+        return (b.year - a.year) * 12 + b.month - a.month
+    if p == "wk":
+        return ((b.date() - datetime.date(1900, 1, 7)).days // 7) - ((a.date() - datetime.date(1900, 1, 7)).days // 7)
+    if p in ("d", "dy", "dw"):
+        return (b.date() - a.date()).days
+    unit = {"hh": 3600, "mi": 60, "ss": 1, "ms": 0.001}[p]
+    trunc = lambda d: (d - datetime.datetime(1900, 1, 1)).total_seconds() // unit
+    return int(trunc(b) - trunc(a))
+
+
+def datepart(part, v, datefirst=7):
+    d = _dt(v)
+    if d is None:
+        return None
+    p = PARTS[part.lower()]
+    if p == "dw":
+        return (d.isoweekday() - datefirst) % 7 + 1
+    if p == "wk":
+        jan1 = datetime.date(d.year, 1, 1)
+        return ((d.date() - jan1).days + (jan1.isoweekday() - datefirst) % 7) // 7 + 1
+    return {"y": d.year, "q": (d.month - 1) // 3 + 1, "m": d.month, "dy": d.timetuple().tm_yday, "d": d.day,
+            "hh": d.hour, "mi": d.minute, "ss": d.second, "ms": d.microsecond // 1000}[p]
+
+
+STYLES = {101: "%m/%d/%Y", 103: "%d/%m/%Y", 104: "%d.%m.%Y", 105: "%d-%m-%Y", 108: "%H:%M:%S", 112: "%Y%m%d",
+          1: "%m/%d/%y", 3: "%d/%m/%y", 4: "%d.%m.%y", 5: "%d-%m-%y", 12: "%y%m%d", 23: "%Y-%m-%d", 120: "%Y-%m-%d %H:%M:%S"}
+
+
+def convert(typ, v, style=None):
+    """T-SQL CONVERT(type, value[, style])."""
+    if v is None:
+        return None
+    t = typ.lower()
+    if t in ("varchar", "nvarchar", "char", "nchar", "text", "ntext", "sysname"):
+        if isinstance(v, str) and style is not None and DATETEXT.match(v):
+            return _dt(v).strftime(STYLES.get(int(style), "%Y-%m-%d %H:%M:%S"))
+        if isinstance(v, float) and v == int(v) and abs(v) < 1e15:
+            return str(int(v)) if style is None else str(v)
+        return str(v)
+    if t in ("int", "smallint", "tinyint", "bigint"):
+        return int(float(v))
+    if t == "bit":
+        return 1 if float(v) else 0
+    if t in ("decimal", "numeric", "money", "float", "real"):
+        return float(v)
+    if t in ("datetime", "smalldatetime", "datetime2", "date"):
+        d = _dt(v)
+        return _txt(datetime.datetime(d.year, d.month, d.day) if t == "date" else d)
+    return v
+
+
+def godata_to_date(n):
+    return None if n is None or int(n) == 0 else _txt(datetime.datetime.strptime("%08d" % int(n), "%Y%m%d"))
+
+
+def date_to_godata(v):
+    d = _dt(v)
+    return None if d is None else d.year * 10000 + d.month * 100 + d.day
+
+
+def add_functions(conn, session=None):
+    f = conn.create_function
+    f("DATEADD", 3, dateadd, deterministic=True)
+    f("DATEDIFF", 3, datediff, deterministic=True)
+    f("DATEPART", 2, lambda p, v: datepart(p, v, session.datefirst if session else 7))
+    f("YEAR", 1, lambda v: datepart("yy", v), deterministic=True)
+    f("MONTH", 1, lambda v: datepart("mm", v), deterministic=True)
+    f("DAY", 1, lambda v: datepart("dd", v), deterministic=True)
+    f("CONVERT", 2, convert, deterministic=True)
+    f("CONVERT", 3, convert, deterministic=True)
+    f("LEFT", 2, lambda s, n: None if s is None else str(s)[:max(int(n), 0)], deterministic=True)
+    f("RIGHT", 2, lambda s, n: None if s is None else (str(s)[-int(n):] if int(n) > 0 else ""), deterministic=True)
+    f("CHARINDEX", 2, lambda a, b: None if a is None or b is None else str(b).find(str(a)) + 1, deterministic=True)
+    # the ERP's date functions in their plainest form: a delivery date (DConsegna) is kept as
+    # yyyymmdd like any other date, and adding days to it is calendar arithmetic
+    f("GoDataToDate", 1, godata_to_date, deterministic=True)
+    f("DateToGoData", 1, date_to_godata, deterministic=True)
+    f("GoDataToConsegna", 1, lambda n: n, deterministic=True)
+    # the ERP's kind of product on a transport document (MVV), plainest form: the item's category
+    f("GetTipoProdottoMvv", 1, lambda caid: (conn.execute("SELECT CodCategoria FROM Articoli WHERE CaId = ?", (caid,)).fetchone() or [None])[0])
+    f("GoDataConsegnaAdd", 2, lambda n, g: None if n is None or g is None else
+      (0 if int(n) == 0 else date_to_godata(dateadd("d", g, godata_to_date(n)))), deterministic=True)
 
 
 def run_schema(conn, stmt):
@@ -127,7 +263,49 @@ SIMPLE = [
     (re.compile(r"\bWITH\s*\(\s*NOLOCK\s*\)|\(\s*NOLOCK\s*\)", re.I), ""),
     (re.compile(r"\bCOLLATE\s+\w+", re.I), "COLLATE NOCASE"),
     (re.compile(r"\bTRAN\b", re.I), "TRANSACTION"),
+    (re.compile(r"\b(DATEADD|DATEDIFF|DATEPART)\s*\(\s*(\w+)\s*,", re.I), r"\1('\2',"),
+    (re.compile(r"\bCONVERT\s*\(\s*(\w+)\s*(?:\(\s*[\w\s,]*\))?\s*,", re.I), r"CONVERT('\1',"),
+    (re.compile(r"\b(LEFT|RIGHT)\s*\(", re.I), r'"\1"('),  # keywords in SQLite: called by quoted name
 ]
+STRINGY = re.compile(r"\x00\d+\x00$|(CONVERT\('n?(var)?char|CONVERT\('text|CAST\b.*\bAS\s+n?(var)?char|L?R?TRIM|LEFT|RIGHT|SUBSTR(ING)?|REPLACE|UPPER|LOWER|IFNULL\(\x00|DATENAME)\b", re.I)
+ATOM = re.compile(r"\s*(\x00\d+\x00|[\w.\"]+(?:\x01\d+\x01)?|\x01\d+\x01|\d+(?:\.\d+)?)\s*")
+
+
+def concat(s):
+    """T-SQL's string +: a chain of operands joined by + where one operand is a string literal or
+    a string function becomes a chain joined by ||. Works from the innermost parentheses out."""
+    groups = []
+
+    def inner(m):
+        groups.append(fix(m.group(1)))
+        return "\x01%d\x01" % (len(groups) - 1)
+
+    def expand(t):
+        return re.sub("\x01(\\d+)\x01", lambda m: "(" + expand(groups[int(m.group(1))]) + ")", t)
+
+    def stringy(atom):
+        a = atom.strip()
+        g = re.search("\x01(\\d+)\x01$", a)
+        if g and "||" in groups[int(g.group(1))] and a.startswith("\x01"):
+            return True
+        return bool(STRINGY.match(expand(a)))
+
+    def fix(t):
+        if "+" not in t:
+            return t
+        out, pos = [], 0
+        for m in re.finditer(r"(?:%s)(?:\+(?:%s))+" % (ATOM.pattern, ATOM.pattern), t):
+            atoms = re.split(r"\+", m.group(0))
+            if (m.start() == 0 or t[m.start() - 1] not in "*/%-") and any(stringy(a) for a in atoms):
+                out.append(t[pos:m.start()] + "||".join(atoms))
+                pos = m.end()
+        return "".join(out) + t[pos:]
+    while True:
+        n = re.sub(r"\(([^()]*)\)", inner, s)
+        if n == s:
+            break
+        s = n
+    return expand(fix(s))
 
 
 def mask(sql):
@@ -163,6 +341,8 @@ def translate(sql, session):
         session.attach(db)
         return '"%s".' % db.lower()
     s = DBPREFIX.sub(prefix, s)
+    if "+" in s:
+        s = concat(s)
     s = re.sub(r'(?<![\w."\]])[\["]?dbo[\]"]?\s*\.', "", s, flags=re.I)
     while True:
         m = TOP.search(s)
@@ -428,6 +608,11 @@ def out_kind(info):
     return "nvarchar", 0
 
 
+def has_proc(name):
+    return os.path.exists(os.path.join(HERE, "procs", name.split(".")[-1].strip('[]"') + ".sql")) or \
+        (name.split(".")[-1].strip('[]"').lower() + ".sql") in (f.lower() for f in os.listdir(os.path.join(HERE, "procs")))
+
+
 # ---- sessions ----
 class Failure(Exception):
     def __init__(self, number, message):
@@ -438,11 +623,14 @@ class Failure(Exception):
 class Session:
     def __init__(self):
         self.db = "master"
+        self.datefirst = 7
         self.conn = open_db("master")
+        add_functions(self.conn, self)
         self.attached = set()
 
     def use(self, name):
         conn = open_db(name)
+        add_functions(conn, self)
         self.conn.close()
         self.conn, self.db, self.attached = conn, name, set()
 
@@ -460,7 +648,25 @@ class Session:
                 self.use(m.group(1))
                 out += token_envchange(1, bvarchar(m.group(1)), bvarchar(self.db))
                 continue
-            if re.match(r"\s*SET\s", stmt, re.I):
+            while re.match(r"\s*SET\s", stmt, re.I):  # SET lines (NOCOUNT, DATEFIRST ...) are skipped
+                first, _, stmt = stmt.lstrip().partition("\n")
+                m = re.match(r"SET\s+DATEFIRST\s+(\d+)", first, re.I)
+                if m:
+                    self.datefirst = int(m.group(1))
+            if not stmt.strip():
+                continue
+            m = re.match(r"\s*(?:EXEC(?:UTE)?\s+)?([\w\[\]]+(?:\.[\w\[\]]*)*)(\s+[^;]*)?$", stmt, re.I | re.S)
+            if m and (re.match(r"\s*EXEC", stmt, re.I) or has_proc(m.group(1))):
+                # a batch naming a procedure (EXEC name, or the name first), with its arguments
+                # by position (as the procedure file's "PARAMS: @A, @B" line names them) or by name
+                args, lits = mask(m.group(2) or "")
+                values = {}
+                for i, a in enumerate(x.strip() for x in args.split(",") if x.strip()):
+                    n, _, v = a.rpartition("=")
+                    v = unmask(v.strip(), lits)
+                    v = v[1:-1].replace("''", "'") if v.startswith("'") else (None if v.upper() == "NULL" else float(v) if "." in v else int(v))
+                    values[n.strip().lstrip("@").lower() if n else i] = v
+                self.run_proc(m.group(1), values, inproc, outputs, out)
                 continue
             s = translate(stmt, self)
             names = {}
@@ -492,6 +698,28 @@ class Session:
         except Failure as e:
             return bytes(out) + token_error(e.number, str(e)) + token_done(0xFD, 0x02, 0, 0)
 
+    def run_proc(self, name, values, inproc, outputs, out):
+        """Runs procs/<name>.sql (in database Db for Db.dbo.name)."""
+        parts = [p.strip('[]"') for p in name.split(".")]
+        proc = parts[-1]
+        scripts = {f.lower(): f for f in os.listdir(os.path.join(HERE, "procs"))}
+        if proc.lower() + ".sql" not in scripts:
+            raise Failure(2812, "Could not find stored procedure '%s'." % proc)
+        with open(os.path.join(HERE, "procs", scripts[proc.lower() + ".sql"]), encoding="utf-8") as f:
+            text = f.read()
+        declared = re.search(r"PARAMS:\s*(@\w+(?:\s*,\s*@\w+)*)", text)
+        for i, n in enumerate(re.findall(r"@(\w+)", declared.group(1)) if declared else []):
+            if i in values:
+                values[n.lower()] = values.pop(i)
+        current = self.db
+        if len(parts) == 3 and parts[0] and parts[0].lower() != current.lower():
+            self.use(parts[0])
+        try:
+            self.run(text, values, inproc, outputs, out)
+        finally:
+            if self.db != current:
+                self.use(current)
+
     def rpc(self, name, params):
         """params: list of (name, value, is_output, typeinfo)."""
         parts = [p.strip('[]"') for p in name.split(".")]
@@ -504,19 +732,7 @@ class Session:
                 values = {n.lstrip("@").lower(): v for n, v, o, i in params[2:]}
                 self.run(sql, values, True, outputs, out)
             else:
-                scripts = {f.lower(): f for f in os.listdir(os.path.join(HERE, "procs"))}
-                if proc.lower() + ".sql" not in scripts:
-                    raise Failure(2812, "Could not find stored procedure '%s'." % proc)
-                with open(os.path.join(HERE, "procs", scripts[proc.lower() + ".sql"]), encoding="utf-8") as f:
-                    text = f.read()
-                current = self.db
-                if len(parts) == 3 and parts[0] and parts[0].lower() != current.lower():
-                    self.use(parts[0])
-                try:
-                    self.run(text, values, True, outputs, out)
-                finally:
-                    if self.db != current:
-                        self.use(current)
+                self.run_proc(name, values, True, outputs, out)
         except Failure as e:
             return bytes(out) + token_error(e.number, str(e), proc) + token_done(0xFE, 0x02, 0, 0)
         ret = outputs.get("@return_value") or 0

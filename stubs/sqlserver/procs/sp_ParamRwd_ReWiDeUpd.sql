@@ -1,0 +1,2 @@
+-- 012 GoPlusService (ReWiDe): the registry's SIAN dates (real and test).
+UPDATE ParamRwd SET DSianProd = @DSianProd, DSianTest = @DSianTest;

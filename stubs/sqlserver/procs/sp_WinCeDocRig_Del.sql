@@ -1,0 +1,2 @@
+-- 013 PlusCE: deletes document row @RigaId.
+DELETE FROM DocRig WHERE RigaId = @RigaId;

@@ -1,0 +1,20 @@
+-- 013 PlusCE: row @RigaId (@TpRiga U: the last row of document @DocId) for the row fields; @RigaOutId 0 when there is none.
+SELECT COALESCE(t.RigaId, 0) AS "@RigaOutId",
+       COALESCE(t.RigaRifId, 0) AS "@RigaRifId",
+       COALESCE(t.JDep, '') AS "@JDep",
+       COALESCE(t.CaId, 0) AS "@CaId",
+       COALESCE(t.VarId, 0) AS "@VarId",
+       COALESCE(t.Ca, '') AS "@Ca",
+       COALESCE(t.DesArt, '') AS "@DesArt",
+       COALESCE(t.Um, '') AS "@Um",
+       COALESCE(t.TpLotto, '') AS "@TpLotto",
+       COALESCE(t.YLotto, '') AS "@YLotto",
+       COALESCE(t.DScadenza, 0) AS "@DScadenza",
+       COALESCE(t.Qt, 0) AS "@Qt",
+       COALESCE((SELECT SUM(QtEsi) FROM Esistenze e WHERE e.CaId = t.CaId AND e.JDep = @JDepKey), 0) AS "@QtEsi",
+       COALESCE(t.PzNetto, 0) AS "@PzNetto",
+       COALESCE(t.ATotale, 0) AS "@ATotale",
+       COALESCE(t.PesoLordo, 0) AS "@PesoLordo",
+       COALESCE(t.PesoNetto, 0) AS "@PesoNetto",
+       COALESCE(t.Marca, '') AS "@Marca"
+FROM (SELECT 1) one LEFT JOIN DocRig t ON t.RigaId = CASE WHEN @TpRiga = 'U' THEN (SELECT MAX(RigaId) FROM DocRig WHERE DocId = @DocId) ELSE @RigaId END;

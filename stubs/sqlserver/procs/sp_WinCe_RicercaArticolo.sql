@@ -1,0 +1,37 @@
+-- 013 PlusCE: the item read on the handheld: @CaKey is its code or a barcode linked to it (BarCode); with its lot @YLottoKey (@ErrLotto 1 when the item has no such lot), stock in depot @JDepKey, list price at @DPrezzo and, when @DocRifId is set, the open row of that order (@RigaRifId -1 when the order has none). @CaId 0 when nothing is found.
+WITH b AS (SELECT * FROM BarCode WHERE CaBarCode = @CaKey),
+     a AS (SELECT * FROM Articoli WHERE Ca = @CaKey OR CaId = (SELECT CaId FROM b)
+           OR (COALESCE(@CaKey, '') = '' AND CaId = @CaIdKey) LIMIT 1),
+     o AS (SELECT * FROM DocRig WHERE DocId = @DocRifId AND CaId = (SELECT CaId FROM a) AND Evaso = 'N' ORDER BY RigaId LIMIT 1),
+     l AS (SELECT * FROM Lotti WHERE CaId = (SELECT CaId FROM a) AND YLotto = @YLottoKey)
+SELECT EXISTS (SELECT 1 FROM a) AS "@CompleteRead",
+       EXISTS (SELECT 1 FROM b) AS "@BarCodeType",
+       COALESCE((SELECT IdBarCode FROM b), '') AS "@IdBarCode",
+       COALESCE((SELECT CaBarCode FROM b), '') AS "@CaBarCode",
+       COALESCE((SELECT Um FROM b), '') AS "@UmBarCode",
+       '' AS "@YLottoBarCode", 0 AS "@DScadenzaBarCode",
+       COALESCE((SELECT QtCartone FROM b), 0) AS "@QtCartoneBarCode", 0 AS "@PesoNettoBarCode",
+       CASE WHEN COALESCE(@DocRifId, 0) = 0 THEN 0 ELSE COALESCE((SELECT RigaId FROM o), -1) END AS "@RigaRifId",
+       COALESCE((SELECT DScadenza FROM o), 0) AS "@DScadenzaRif",
+       COALESCE(@JDepKey, '') AS "@JDep",
+       COALESCE(a.CaId, 0) AS "@CaId", COALESCE(a.VarId, 0) AS "@VarId", COALESCE(a.UmId, 0) AS "@UmId",
+       COALESCE(a.Ca, @CaKey, '') AS "@Ca", COALESCE(a.DesArt, '') AS "@DesArt",
+       COALESCE(a.JUbiArt, '') AS "@JUbiArt", COALESCE(a.WmsUdc, '') AS "@WmsUdc", COALESCE(a.WmsPos, '') AS "@WmsPos",
+       COALESCE(a.ScortaMin, 0) AS "@ScortaMin", COALESCE(a.ScortaMax, 0) AS "@ScortaMax", COALESCE(a.ScortaSic, 0) AS "@ScortaSic",
+       CASE WHEN COALESCE(@YLottoKey, '') <> '' AND NOT EXISTS (SELECT 1 FROM l) THEN 1 ELSE 0 END AS "@ErrLotto",
+       COALESCE(a.TpLotto, '') AS "@TpLotto", COALESCE(@YLottoKey, '') AS "@YLotto",
+       COALESCE((SELECT DScadenza FROM l), @DScadenzaKey, 0) AS "@DScadenza",
+       COALESCE(a.Um, '') AS "@Um",
+       0 AS "@Qt",
+       COALESCE((SELECT Qt - QtEvaso FROM o), 0) AS "@QtRif",
+       COALESCE((SELECT SUM(QtEsi) FROM Esistenze e WHERE e.JDep = @JDepKey AND e.CaId = a.CaId
+                 AND (COALESCE(@YLottoKey, '') = '' OR e.YLotto = @YLottoKey)), 0) AS "@QtEsi",
+       0 AS "@QtRil",
+       COALESCE(a.QtCartone, 0) AS "@QtCartone", COALESCE(a.QtCartoneAcq, 0) AS "@QtCartoneAcq", COALESCE(a.QtCartoneVen, 0) AS "@QtCartoneVen",
+       COALESCE(a.DCheckEsi, 0) AS "@DCheckEsi",
+       'N' AS "@TpPrezzo",
+       COALESCE((SELECT Pz FROM Listini l WHERE l.JValuta = @JValuta AND l.JListino = @JListino AND l.CaId = a.CaId AND l.VarId = a.VarId AND l.DValidita <= @DPrezzo ORDER BY l.DValidita DESC LIMIT 1), 0) AS "@PzNetto", 0 AS "@PzOfferta",
+       COALESCE(a.JImballoPck, '') AS "@JImballoPck",
+       COALESCE(a.PesoLordo, 0) AS "@PesoLordo", COALESCE(a.PesoNetto, 0) AS "@PesoNetto", COALESCE(a.QtMul, 0) AS "@QtMul",
+       COALESCE(a.GgPreScadenza, 0) AS "@GgPreScadenza", COALESCE(a.GgPreScadenzaCar, 0) AS "@GgPreScadenzaCar"
+FROM (SELECT 1) one LEFT JOIN a;
