@@ -27,9 +27,9 @@ Namespace Global.GoPlusService
             ErroreInvio = 5
         End Enum
 
-        ''' <summary>Sends a mail with the SMTP profile SmtpUser; see MailSendExt.</summary>
-        Public Function MailSend(ByRef Azienda As GoAzienda, ByVal SmtpUser As String, ByVal MailFrom As String, ByVal MailTo As String, ByVal MailCc As String, ByVal MailCcn As String, ByVal Subject As String, ByVal Body As String, ByVal Attachments As String, ByVal MailReplyTo As String, ByVal LogLevel As eLogLevel) As Short
-            Return MailSendExt(Azienda, SmtpUser, MailFrom, MailTo, MailCc, MailCcn, Subject, Body, Attachments, MailReplyTo, LogLevel)
+        ''' <summary>Sends a mail with the SMTP profile SmtpUser; see MailSendExt. TpDoc and DocId name the document it goes with, if any.</summary>
+        Public Function MailSend(ByRef Azienda As GoAzienda, ByVal SmtpUser As String, ByVal MailFrom As String, ByVal MailTo As String, ByVal MailCc As String, ByVal MailCcn As String, ByVal Subject As String, ByVal Body As String, ByVal Attachments As String, ByVal TpDoc As String, ByVal DocId As Integer) As Short
+            Return MailSendExt(Azienda, SmtpUser, MailFrom, MailTo, MailCc, MailCcn, Subject, Body, Attachments, "", eLogLevel.Nessuno)
         End Function
 
         ''' <summary>

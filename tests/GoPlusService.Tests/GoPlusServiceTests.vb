@@ -36,9 +36,8 @@ Public Class GoPlusServiceTests
                       "MailPresenze", "MailEsistenzeNegativeGiornaliere", "MailSottoScorta", "MailControlloFatturazioneElettronica", "WebEdiOrdiniClienti",
                       "WebServiceDoganeSync", "ImportDaaSync", "ImportScrignoSync", "DocumentiImpiantiSync", "ProductionManagerSync", "ProduzioneTranciatiSync",
                       "ImportAllegatiSync", "FatSdiSync", "ReWiDeSync", "ReWiDeMailControlloEsistenzePlusReWiDe", "MailErroriProgramma"}, Jobs)
-        ' With no settings rows every job ends quietly. (MailLettereIntento's query needs T-SQL's
-        ' DATEADD and the ERP's date functions, which the SQL Server stand-in does not have yet.)
-        Assert.DoesNotContain(Logged(), Function(M) M.Contains("Errore") AndAlso Not M.StartsWith("MailLettereIntento"))
+        ' With no settings rows every job ends quietly.
+        Assert.DoesNotContain(Logged(), Function(M) M.Contains("Errore"))
         Assert.DoesNotContain(Logged(), Function(M) M.Contains("Spenta") OrElse M.Contains("Mancante"))
         ' The timer re-arms after each scan (1 s here); OnStop ends the scans.
         Assert.True(WaitFor(Function() Seen("MailErroriProgramma (Ditta) - Start") >= 2))

@@ -12,7 +12,7 @@ Public Class MailReportsTests
 
     Private Const Db As String = "Ditta"
     Private ReadOnly m_Sql As New SqlStandIn()
-    Private ReadOnly m_Smtp As New LongLinesSmtpSink()
+    Private ReadOnly m_Smtp As New SmtpSink()
     Private ReadOnly m_Service As New Global.GoPlusService.GoPlusService()
     Private ReadOnly m_Dir As String = NewTempDir()
     Private ReadOnly m_Today As Integer = Now.Year * 10000 + Now.Month * 100 + Now.Day
@@ -500,30 +500,5 @@ Public Class MailReportsTests
     Public Sub Dispose() Implements IDisposable.Dispose
         m_Sql.Dispose()
         m_Smtp.Dispose()
-    End Sub
-End Class
-
-''' <summary>
-''' TestHost's SmtpSink taking lines longer than RFC 5321's 1000 characters, as the ERP's mail
-''' servers do: Mono's SmtpClient sends an ASCII HTML body unwrapped (one report line per row).
-''' </summary>
-Public Class LongLinesSmtpSink
-    Implements IDisposable
-
-    Public ReadOnly Port As Integer = FreePort()
-    Public ReadOnly MailDir As String = Path.Combine(NewTempDir(), "maildir")
-    Private ReadOnly m_Process As Process
-
-    Public Sub New()
-        m_Process = StartListening(Python, "-c ""import sys, aiosmtpd.smtp, aiosmtpd.main; aiosmtpd.smtp.SMTP.line_length_limit = 1 << 24; sys.argv[0] = 'aiosmtpd'; aiosmtpd.main.main()"" -n -l 127.0.0.1:" & Port & " -c aiosmtpd.handlers.Mailbox " & MailDir, Port)
-    End Sub
-
-    Public Function Messages() As List(Of String)
-        Dim NewDir As String = Path.Combine(MailDir, "new")
-        Return If(Directory.Exists(NewDir), Directory.GetFiles(NewDir).Select(Function(F) File.ReadAllText(F)).ToList(), New List(Of String))
-    End Function
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        StopProcess(m_Process)
     End Sub
 End Class

@@ -83,7 +83,6 @@ Public Class SyncsTests
 
     <Fact>
     Public Sub J12_23_DueWmsJobsRunTheirProceduresAndMailTheOutcome()
-        Dim Now As Integer = DateTime.Now.Hour * 10000 + DateTime.Now.Minute * 100
         m_Sql.Execute(Db, "INSERT INTO ModulaWmsJobs (TpJob, TExecIni, TExecFin, DLastExec, MailFrom, MailTo, MailObj, MailMsg) VALUES " &
                       "('EXPART', 0, 235959, 0, 'wms@ditta.example', 'magazzino@ditta.example', 'Export articoli', 'Esito: [PROCERR]')," &
                       "('IMPMOV', 0, 235959, 0, 'wms@ditta.example', 'magazzino@ditta.example', 'Import movimenti', 'Esito: [PROCERR]')," &

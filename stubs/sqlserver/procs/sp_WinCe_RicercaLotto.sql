@@ -7,4 +7,4 @@ SELECT CASE WHEN NOT EXISTS (SELECT 1 FROM l) THEN 1
        COALESCE((SELECT DScadenza FROM l), @DScadenzaKey, 0) AS "@DScadenza",
        COALESCE((SELECT MIN(RigaId) FROM DocRig WHERE DocId = @DocRifId AND CaId = @CaId AND YLotto = @YLottoKey AND Evaso = 'N'), 0) AS "@RigaRifId",
        COALESCE((SELECT SUM(QtEsi) FROM Esistenze WHERE JDep = @JDep AND CaId = @CaId AND YLotto = @YLottoKey), 0) AS "@QtEsi",
-       0 AS "@QtRil";
+       COALESCE((SELECT SUM(Qt) FROM WinCeInventario WHERE DDoc = @DEsi AND JDep = @JDep AND CaId = @CaId AND YLotto = @YLottoKey), 0) AS "@QtRil";
