@@ -1,13 +1,20 @@
 ' Stand-in for GoPlusPrintApp.exe, the ERP program that renders a document to PDF (not here).
 ' Called as: Caller,SBP,Debug,Azienda,Utente,PdfFile,Printer,Layout,Kind,DocId (one argument,
 ' comma-separated). It writes a one-page PDF at PdfFile naming the document, which is what the
-' caller waits for.
+' caller waits for. Caller,SDS,Debug,Azienda,Utente,Printer,Layout,Kind,DocId (print to a printer)
+' is recorded in GoPlusPrintApp.log beside the program.
 Imports System.IO
 Imports System.Text
 
 Module GoPlusPrintApp
     Function Main(Args As String()) As Integer
         Dim V As String() = String.Join(" ", Args).Split(","c)
+        If V.Length = 9 AndAlso V(1) = "SDS" Then
+            ' Printing to a printer (a device, not here): the request is kept as a line of
+            ' GoPlusPrintApp.log beside the program.
+            File.AppendAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "GoPlusPrintApp.log"), String.Join(",", V) & vbLf)
+            Return 0
+        End If
         If V.Length < 10 OrElse V(1) <> "SBP" Then
             Console.Error.WriteLine("Uso: Programma,SBP,Debug,Azienda,Utente,FilePdf,Stampante,Modulo,Tipo,DocId")
             Return 1
