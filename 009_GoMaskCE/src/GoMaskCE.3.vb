@@ -144,8 +144,8 @@ Partial Public Class GoMaskCE
                 AddHandler cTabPage.Paint, AddressOf cTabPage_Paint
 
                 With m_ControlsPage.Item(intCounterPage)
-                    .Height = cTabPage.ClientSize.Height
-                    .Width = cTabPage.ClientSize.Width
+                    .Height = cTabControl.DisplayRectangle.Height - 24
+                    .Width = cTabControl.DisplayRectangle.Width
                 End With
 
             Next intCounterPage

@@ -144,6 +144,7 @@ Partial Public Class GoMaskCE
             ' Clear the old row selection before moving to row 0, so only the new current row is
             ' selected.
             If GridTable.CurrentRowIndex <> -1 Then GridTable.UnSelect(GridTable.CurrentRowIndex)
+            If Not GridTable.IsHandleCreated Then GridTable.Handle.ToString()
             GridTable.CurrentRowIndex = 0
             GridSelectCurrentRow(GridControlCE)
             ' More rows than fit means the vertical scroll bar shows, so the first visible column

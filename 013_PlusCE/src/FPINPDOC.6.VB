@@ -83,7 +83,7 @@ Partial Public Class fpInpDoc
             '
             '-- Non abilita inserimento manuale in DesArt solo se non prevista inset. manuale ricerca art.
             If Not m_RstApp.InsCaRem Then
-                .ControlType("DesArt") = GoMaskCE.GoMaskCE.eControlType.ccMemoEdtUpper
+                .ControlType("DesArt") = GoMaskCE.GoMaskCE.eControlType.TextBox
             End If
             .ControlHeight("DesArt", "") = m_RstApp.HtDesArt.ToString & "X"
             '

@@ -105,7 +105,7 @@ Partial Public Class fpInpDoc
             End If
             ' The mask is put in modify state before the loaded values are written. The title
             ' shows the key, e.g. "MODIFICA BO/1/42".
-            GM.ProcState = GoMaskCE.GoMaskCE.eProcState.modify
+            GM.ProcState = GoMaskCE.GoMaskCE.eProcState.Update
             Text = "MODIFICA " + TpDoc + "/" + JSeqDoc + "/" + YDoc.ToString
             With GM
                 'CAMPI NASCOSTI

@@ -321,7 +321,7 @@ Partial Public Class GoPlusCe
         Get
             ' Folder of the running assembly. PlusCE.xml and the Sound subfolder are looked up
             ' here.
-            Return Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.GetName().CodeBase)
+            Return Path.GetDirectoryName(New Uri(System.Reflection.Assembly.GetExecutingAssembly.GetName().CodeBase).LocalPath)
         End Get
     End Property
 
@@ -1065,27 +1065,27 @@ Partial Public Class GoPlusCe
                 Case "T"
                     .Enabled("YLotto") = True
                     .Enabled("DScadenza") = False
-                    .VarType("DScadenza") = GoMaskCE.GoMaskCE.eVarType.Date
+                    .VarType("DScadenza") = GoMaskCE.GoMaskCE.eVarType.VarDate
                 Case "L"
                     .Enabled("YLotto") = True
                     .Enabled("DScadenza") = True
-                    .VarType("DScadenza") = GoMaskCE.GoMaskCE.eVarType.DateShort
+                    .VarType("DScadenza") = GoMaskCE.GoMaskCE.eVarType.VarDateShort
                 Case "E"
                     .Enabled("YLotto") = True
                     .Enabled("DScadenza") = True
-                    .VarType("DScadenza") = GoMaskCE.GoMaskCE.eVarType.Date
+                    .VarType("DScadenza") = GoMaskCE.GoMaskCE.eVarType.VarDate
                 Case "D"
                     .Enabled("YLotto") = False
                     .Enabled("DScadenza") = True
-                    .VarType("DScadenza") = GoMaskCE.GoMaskCE.eVarType.Date
+                    .VarType("DScadenza") = GoMaskCE.GoMaskCE.eVarType.VarDate
                 Case "M"
                     .Enabled("YLotto") = True
                     .Enabled("DScadenza") = False
-                    .VarType("DScadenza") = GoMaskCE.GoMaskCE.eVarType.Date
+                    .VarType("DScadenza") = GoMaskCE.GoMaskCE.eVarType.VarDate
                 Case Else
                     .Enabled("YLotto") = False
                     .Enabled("DScadenza") = False
-                    .VarType("DScadenza") = GoMaskCE.GoMaskCE.eVarType.Date
+                    .VarType("DScadenza") = GoMaskCE.GoMaskCE.eVarType.VarDate
             End Select
         End With
 
@@ -1128,9 +1128,9 @@ Partial Public Class GoPlusCe
             Case "T", "M"
                 Return ""
             Case "L"
-                Return GoMaskObj.FormatText(GoMaskCE.GoMaskCE.eVarType.DateShort, DScadenza)
+                Return GoMaskObj.FormatText(GoMaskCE.GoMaskCE.eVarType.VarDateShort, DScadenza)
             Case Else
-                Return GoMaskObj.FormatText(GoMaskCE.GoMaskCE.eVarType.Date, DScadenza)
+                Return GoMaskObj.FormatText(GoMaskCE.GoMaskCE.eVarType.VarDate, DScadenza)
         End Select
 
     End Function

@@ -967,6 +967,10 @@ Partial Public Class GoPlusCe
     ''' </summary>
     Public Class GoLottoCE
         Private m_PlusCE As GoPlusCe
+        ' ErrLotto: 0 found, 1 not found, 2 expiry date differs.
+        Public Enum eLottoLettoStato As Short
+            Trovato = 0
+        End Enum
         Private m_HostId As String = ""
         Private m_AppId As Integer = 0
         Private m_DocRifId As Integer = 0

@@ -174,9 +174,9 @@ Public Class fpArtAna
 
         Select Case Name
             Case "Ca"
-                ' The returned eValidating is tested as a Boolean here. Validating is set to No
+                ' The returned eValidating is tested as a Boolean here. Validating is set to Cancel
                 ' whenever that conversion gives True.
-                If RicercaArticolo() Then Validating = GoMaskCE.GoMaskCE.eValidating.No
+                If RicercaArticolo() Then Validating = GoMaskCE.GoMaskCE.eValidating.Cancel
         End Select
 
     End Sub
@@ -260,7 +260,7 @@ Public Class fpArtAna
 
         ' When the article search shows a message, the form fields are left as they were and
         ' validation is refused.
-        If Articolo.MsgBoxArticolo Then Return GoMaskCE.GoMaskCE.eValidating.No
+        If Articolo.MsgBoxArticolo Then Return GoMaskCE.GoMaskCE.eValidating.Cancel
 
         With GM
             ' CaId and VarId must be written to the mask before the price lookups below, because
@@ -326,7 +326,7 @@ Public Class fpArtAna
         ' gestione record detail
         GM.SearchTableControls()
 
-        Return GoMaskCE.GoMaskCE.eValidating.Yes
+        Return GoMaskCE.GoMaskCE.eValidating.Ok
 
     End Function
 

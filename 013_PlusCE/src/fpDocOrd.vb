@@ -133,17 +133,17 @@ Partial Public Class fpDocOrd
 
         ' Hiding is allowed only when TpRigaPrelOrd is "D"; otherwise the delete key does nothing.
         If m_RstApp.TpRigaPrelOrd <> "D" Then
-            Deleting = GoMaskCE.GoMaskCE.eDeleting.eNo
+            Deleting = GoMaskCE.GoMaskCE.eDeleting.Cancel
             Exit Sub
         End If
 
         ' No is the default button, so an accidental confirm keeps the row.
         If m_PlusCe.MsgBoxErr("Nascondo la riga ?", "Nascondo la riga ?", MsgBoxStyle.DefaultButton2 + MsgBoxStyle.YesNo) = MsgBoxResult.No Then
-            Deleting = GoMaskCE.GoMaskCE.eDeleting.eNo
+            Deleting = GoMaskCE.GoMaskCE.eDeleting.Cancel
             Exit Sub
         End If
 
-        Deleting = GoMaskCE.GoMaskCE.eDeleting.eOk
+        Deleting = GoMaskCE.GoMaskCE.eDeleting.Ok
 
     End Sub
     Private Sub GM_RowSelected(ByVal Name As String, ByRef Sender As System.Windows.Forms.DataGrid, ByRef Cancel As Boolean) Handles GM.RowSelected

@@ -27,7 +27,7 @@ Partial Public Class fpInpDoc
             ' leave them filled. A missing document stops entry.
             If Not cmd.Parameters("@Exists").Value Then
                 m_PlusCe.MsgBoxErr("Documento " & m_PlusCe.GetDesBas("DREWCE", m_RstApp.TpDocRif) & " non presente", _
-                                   m_PlusCe.GetDesBas("DREWCE", m_RstApp.TpDocRif) & " not found")
+                                   m_PlusCe.GetDesBas("DREWCE", m_RstApp.TpDocRif) & " not found", MsgBoxStyle.OkOnly)
                 Return True
             End If
 
@@ -36,19 +36,19 @@ Partial Public Class fpInpDoc
                 ' And does not short-circuit, so @Evaso is compared for every document type, not
                 ' only order types.
                 If CheckTpDocOrd(CStr(GM.Value("TpDocRif"))) And .Parameters("@Evaso").Value = True Then
-                    m_PlusCe.MsgBoxErr("Ordine già evaso", "Order already shipped")
+                    m_PlusCe.MsgBoxErr("Ordine già evaso", "Order already shipped", MsgBoxStyle.OkOnly)
                     Return True
                 End If
 
                 If CheckTpDocSpe(CStr(GM.Value("TpDocRif"))) Then
                     If CBool(.Parameters("@Evaso").Value) Then
-                        m_PlusCe.MsgBoxErr("Spedizione completata", "Picking completed")
+                        m_PlusCe.MsgBoxErr("Spedizione completata", "Picking completed", MsgBoxStyle.OkOnly)
                         Return True
                     End If
                     ' This is only a warning. Loading continues with the same picking destination.
                     If CBool(.Parameters("@SpeRecapito").Value) Then
                         m_PlusCe.MsgBoxErr("E' già presente un prelievo per la destinazione " & .Parameters("@RagSocRec").Value, _
-                                           "There is already a picking for the end customer " & .Parameters("@RagSocRec").Value)
+                                           "There is already a picking for the end customer " & .Parameters("@RagSocRec").Value, MsgBoxStyle.OkOnly)
                     End If
                 End If
 
@@ -70,7 +70,7 @@ Partial Public Class fpInpDoc
                         Me.GM.Value("JConto", 0, -1, "") = cmd.Parameters("@JConto").Value.ToString
                         ' GetConto runs after JConto is assigned. A True result aborts with the
                         ' header only partly filled.
-                        If GetConto(True) Then Return True
+                        If GetConto(True, False) Then Return True
                         If Me.m_RstCma.JDepDaDocRif Then
                             Me.GM.Value("JDepPri", True, -1, "") = cmd.Parameters("@JDepPri").Value
                             Me.GM.Value("JDepSec", True, -1, "") = cmd.Parameters("@JDepSec").Value
@@ -168,19 +168,19 @@ Partial Public Class fpInpDoc
             End If
             With cmd
                 If CheckTpDocOrd(TpDoc) And .Parameters("@Evaso").Value = True Then
-                    m_PlusCe.MsgBoxErr("Ordine già evaso", "Order already shipped")
+                    m_PlusCe.MsgBoxErr("Ordine già evaso", "Order already shipped", MsgBoxStyle.OkOnly)
                     Return True
                 End If
 
                 If CheckTpDocSpe(TpDoc) And .Parameters("@Evaso").Value = True Then
-                    m_PlusCe.MsgBoxErr("Spedizione chiusa", "The picking is closed")
+                    m_PlusCe.MsgBoxErr("Spedizione chiusa", "The picking is closed", MsgBoxStyle.OkOnly)
                     Return True
                 End If
 
                 ' The account is compared as a string. A document for another customer or supplier
                 ' is always refused.
                 If Me.GM.Value("JConto") <> .Parameters("@JConto").Value.ToString Then
-                    m_PlusCe.MsgBoxErr("Cliente/fornitore incongruente", "Customer/Supplier inconsistent")
+                    m_PlusCe.MsgBoxErr("Cliente/fornitore incongruente", "Customer/Supplier inconsistent", MsgBoxStyle.OkOnly)
                     Return True
                 End If
 

@@ -105,11 +105,11 @@ Partial Public Class fpInpDoc
             GM.Value("Ca") = ""
 
             If GetDocRifRiga(CShort(GM.Value("AnnoRifRiga")), CStr(GM.Value("TpDocRif")), CStr(GM.Value("JSeqDocRifRiga")), RigaRifId) Then
-                Return GoMaskCE.GoMaskCE.eValidating.FocusStayHere
+                Return GoMaskCE.GoMaskCE.eValidating.Cancel
             Else
                 ImpostaTastiFunzioneRiga()
                 GM.KeyFunctionRedraw(Me.Name)
-                Return GoMaskCE.GoMaskCE.eValidating.FocusStayHere
+                Return GoMaskCE.GoMaskCE.eValidating.Cancel
             End If
 
         Else
@@ -175,19 +175,19 @@ Partial Public Class fpInpDoc
                     Case "S" 'Si
                         If m_PlusCe.MsgBoxErr(MsgIt & " - Proseguo ?", MsgEn & " - Do I go on ?", MsgBoxStyle.YesNo) = MsgBoxResult.No Then
                             GM.Value("Ca") = ""
-                            Return GoMaskCE.GoMaskCE.eValidating.FocusStayHere
+                            Return GoMaskCE.GoMaskCE.eValidating.Cancel
                         End If
 
                     Case "N" 'No
                         If m_PlusCe.MsgBoxErr(MsgIt & " - Proseguo ?", MsgEn & " - Do I go on ?", MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton2) = MsgBoxResult.No Then
                             GM.Value("Ca") = ""
-                            Return GoMaskCE.GoMaskCE.eValidating.FocusStayHere
+                            Return GoMaskCE.GoMaskCE.eValidating.Cancel
                         End If
 
                     Case Else
-                        m_PlusCe.MsgBoxErr(MsgIt, MsgEn)
+                        m_PlusCe.MsgBoxErr(MsgIt, MsgEn, MsgBoxStyle.OkOnly)
                         GM.Value("Ca") = ""
-                        Return GoMaskCE.GoMaskCE.eValidating.FocusStayHere
+                        Return GoMaskCE.GoMaskCE.eValidating.Cancel
 
                 End Select
 
@@ -201,12 +201,12 @@ Partial Public Class fpInpDoc
                 ' keeps the order row despite the different date.
                 If Articolo.RigaRifId <> -1 And m_RstApp.ChkDScadenzaRif And Articolo.DScadenza <> Articolo.DScadenzaRif Then
 
-                    MsgIt = "Data scadenza " & GM.FormatText(GoMaskCE.GoMaskCE.eVarType.Data, Articolo.DScadenza) _
-                        & " non corrispondente con la data " & GM.FormatText(GoMaskCE.GoMaskCE.eVarType.Data, Articolo.DScadenzaRif) _
+                    MsgIt = "Data scadenza " & GM.FormatText(GoMaskCE.GoMaskCE.eVarType.VarDate, Articolo.DScadenza) _
+                        & " non corrispondente con la data " & GM.FormatText(GoMaskCE.GoMaskCE.eVarType.VarDate, Articolo.DScadenzaRif) _
                         & " presente nell'ordine " & GM.Value("YDocRifRiga").ToString
 
-                    MsgEn = "Expiration date " & GM.FormatText(GoMaskCE.GoMaskCE.eVarType.Data, Articolo.DScadenza) _
-                        & " not corresponding with the date " & GM.FormatText(GoMaskCE.GoMaskCE.eVarType.Data, Articolo.DScadenzaRif) _
+                    MsgEn = "Expiration date " & GM.FormatText(GoMaskCE.GoMaskCE.eVarType.VarDate, Articolo.DScadenza) _
+                        & " not corresponding with the date " & GM.FormatText(GoMaskCE.GoMaskCE.eVarType.VarDate, Articolo.DScadenzaRif) _
                         & " in the order " & GM.Value("YDocRifRiga").ToString
 
                     Select Case m_RstApp.TpMsgRigaNoOrd
@@ -214,19 +214,19 @@ Partial Public Class fpInpDoc
                         Case "S" 'Si
                             If m_PlusCe.MsgBoxErr(MsgIt & " - Proseguo ?", MsgEn & " - Do I go on ?", MsgBoxStyle.YesNo) = MsgBoxResult.No Then
                                 GM.Value("RigaRifId") = 0
-                                Return GoMaskCE.GoMaskCE.eValidating.FocusStayHere
+                                Return GoMaskCE.GoMaskCE.eValidating.Cancel
                             End If
 
                         Case "N" 'No
                             If m_PlusCe.MsgBoxErr(MsgIt & " - Proseguo ?", MsgEn & " - Do I go on ?", MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton2) = MsgBoxResult.No Then
                                 GM.Value("RigaRifId") = 0
-                                Return GoMaskCE.GoMaskCE.eValidating.FocusStayHere
+                                Return GoMaskCE.GoMaskCE.eValidating.Cancel
                             End If
 
                         Case Else
-                            m_PlusCe.MsgBoxErr(MsgIt, MsgEn)
+                            m_PlusCe.MsgBoxErr(MsgIt, MsgEn, MsgBoxStyle.OkOnly)
                             GM.Value("RigaRifId") = 0
-                            Return GoMaskCE.GoMaskCE.eValidating.FocusStayHere
+                            Return GoMaskCE.GoMaskCE.eValidating.Cancel
 
                     End Select
 
@@ -241,17 +241,17 @@ Partial Public Class fpInpDoc
             End If
 
             ' A True result means the item message stops the entry.
-            If Articolo.MsgBoxArticolo() Then Return GoMaskCE.GoMaskCE.eValidating.FocusStayHere
+            If Articolo.MsgBoxArticolo() Then Return GoMaskCE.GoMaskCE.eValidating.Cancel
 
             ' The lot message is shown only when lots are active, ChkLotto is set and the lot was
             ' not found.
-            If IsLotti() AndAlso Articolo.ErrLotto <> GoPlusCe.GoLottoCE.eLottoLettoStato.Trovato AndAlso m_RstCma.ChkLotto Then If Articolo.MsgBoxLotto(GM) Then Return GoMaskCE.GoMaskCE.eValidating.FocusStayHere
+            If IsLotti() AndAlso Articolo.ErrLotto <> GoPlusCe.GoLottoCE.eLottoLettoStato.Trovato AndAlso m_RstCma.ChkLotto Then If Articolo.MsgBoxLotto(GM) Then Return GoMaskCE.GoMaskCE.eValidating.Cancel
 
             ' Only real items (CaId > 0) are blocked at zero price. Ids of zero or below pass.
             If m_RstCma.ChkPzInsDoc And Articolo.PzNetto = 0 And Articolo.CaId > 0 Then
-                m_PlusCe.MsgBoxErr("Articolo con prezzo a zero", "Item with zero price")
+                m_PlusCe.MsgBoxErr("Articolo con prezzo a zero", "Item with zero price", MsgBoxStyle.OkOnly)
                 GM.Value("Ca") = ""
-                Return GoMaskCE.GoMaskCE.eValidating.FocusStayHere
+                Return GoMaskCE.GoMaskCE.eValidating.Cancel
             End If
 
             Dim PzOffOk As Boolean = False
@@ -261,12 +261,12 @@ Partial Public Class fpInpDoc
             If m_RstCma.ChkPzOff And Articolo.TpPrezzo = "O" Then
                 If m_PlusCe.MsgBoxErr(
                             "ATTENZIONE - PREZZO IN OFFERTA" & vbCr _
-                                & "Prezzo offerta: " & GM.FormatText(GoMaskCE.GoMaskCE.eVarType.Valuta, Articolo.PzOfferta, m_PlusCe.GetNumberDecimals("P", CStr(GM.Value("JVALUTA"))), True) & vbCr _
-                                & "Prezzo normale: " & GM.FormatText(GoMaskCE.GoMaskCE.eVarType.Valuta, Articolo.PzNetto, m_PlusCe.GetNumberDecimals("P", CStr(GM.Value("JVALUTA"))), True) & vbCr _
+                                & "Prezzo offerta: " & GM.FormatText(GoMaskCE.GoMaskCE.eVarType.VarNumberDecimal, Articolo.PzOfferta, m_PlusCe.GetNumberDecimals("P", CStr(GM.Value("JVALUTA"))), True) & vbCr _
+                                & "Prezzo normale: " & GM.FormatText(GoMaskCE.GoMaskCE.eVarType.VarNumberDecimal, Articolo.PzNetto, m_PlusCe.GetNumberDecimals("P", CStr(GM.Value("JVALUTA"))), True) & vbCr _
                                 & "ASSEGNO IL PREZZO IN OFFERTA ?",
                             "SPECIAL PRICE" & vbCr _
-                                & "Price: " & GM.FormatText(GoMaskCE.GoMaskCE.eVarType.Valuta, Articolo.PzOfferta, m_PlusCe.GetNumberDecimals("P", CStr(GM.Value("JVALUTA"))), True) & vbCr _
-                                & "Prezzo normale: " & GM.FormatText(GoMaskCE.GoMaskCE.eVarType.Valuta, Articolo.PzNetto, m_PlusCe.GetNumberDecimals("P", CStr(GM.Value("JVALUTA"))), True) & vbCr _
+                                & "Price: " & GM.FormatText(GoMaskCE.GoMaskCE.eVarType.VarNumberDecimal, Articolo.PzOfferta, m_PlusCe.GetNumberDecimals("P", CStr(GM.Value("JVALUTA"))), True) & vbCr _
+                                & "Prezzo normale: " & GM.FormatText(GoMaskCE.GoMaskCE.eVarType.VarNumberDecimal, Articolo.PzNetto, m_PlusCe.GetNumberDecimals("P", CStr(GM.Value("JVALUTA"))), True) & vbCr _
                                 & "DO I SET THE SPECIAL PRICE ?",
                             MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton2) = MsgBoxResult.Yes Then
                     Articolo.PzNetto = Articolo.PzOfferta
@@ -333,22 +333,22 @@ Partial Public Class fpInpDoc
                             If Articolo.QtMul <> 0 And Articolo.Qt < Articolo.QtMul Then
                                 m_PlusCe.MsgBoxErr(
                                             "ATTENZIONE QUANTITA'" & vbCrLf _
-                                                & "Ho inserito " & GM.FormatText(GoMaskCE.GoMaskCE.eVarType.Valuta, Articolo.Qt, 0) & " pezzo/i" & vbCrLf _
-                                                & "Il cartone contiene " & GM.FormatText(GoMaskCE.GoMaskCE.eVarType.Valuta, Articolo.QtMul, 0) & " pezzi",
+                                                & "Ho inserito " & GM.FormatText(GoMaskCE.GoMaskCE.eVarType.VarNumberDecimal, Articolo.Qt, 0) & " pezzo/i" & vbCrLf _
+                                                & "Il cartone contiene " & GM.FormatText(GoMaskCE.GoMaskCE.eVarType.VarNumberDecimal, Articolo.QtMul, 0) & " pezzi",
                                             "ATTENTION QUANTITY" & vbCrLf _
-                                                & "I've inserted " & GM.FormatText(GoMaskCE.GoMaskCE.eVarType.Valuta, Articolo.Qt, 0) & " pieces" & vbCrLf _
-                                                & "Il cartone contiene " & GM.FormatText(GoMaskCE.GoMaskCE.eVarType.Valuta, Articolo.QtMul, 0) & " pezzi"
+                                                & "I've inserted " & GM.FormatText(GoMaskCE.GoMaskCE.eVarType.VarNumberDecimal, Articolo.Qt, 0) & " pieces" & vbCrLf _
+                                                & "Il cartone contiene " & GM.FormatText(GoMaskCE.GoMaskCE.eVarType.VarNumberDecimal, Articolo.QtMul, 0) & " pezzi", MsgBoxStyle.OkOnly
                                             )
                             End If
                             ' Both quantity warnings are advisory and the line is still inserted.
                             ' This one shows only when QtMul is nonzero.
                             If Articolo.QtMul <> 0 And Articolo.Qt > Articolo.QtRif Then m_PlusCe.MsgBoxErr(
                                             "ATTENZIONE QUANTITA'" & vbCrLf _
-                                                & "Ho inserito " & GM.FormatText(GoMaskCE.GoMaskCE.eVarType.Valuta, Articolo.Qt, 0) & " pezzo/i" & vbCrLf _
-                                                & "Il residuo ordine è " & GM.FormatText(GoMaskCE.GoMaskCE.eVarType.Valuta, Articolo.QtRif, 0) & " pezzi",
+                                                & "Ho inserito " & GM.FormatText(GoMaskCE.GoMaskCE.eVarType.VarNumberDecimal, Articolo.Qt, 0) & " pezzo/i" & vbCrLf _
+                                                & "Il residuo ordine è " & GM.FormatText(GoMaskCE.GoMaskCE.eVarType.VarNumberDecimal, Articolo.QtRif, 0) & " pezzi",
                                             "ATTENTION QUANTITY" & vbCrLf _
-                                                & "I've inserted " & GM.FormatText(GoMaskCE.GoMaskCE.eVarType.Valuta, Articolo.Qt, 0) & " pieces" & vbCrLf _
-                                                & "The residual order is " & GM.FormatText(GoMaskCE.GoMaskCE.eVarType.Valuta, Articolo.QtRif, 0) & " pieces"
+                                                & "I've inserted " & GM.FormatText(GoMaskCE.GoMaskCE.eVarType.VarNumberDecimal, Articolo.Qt, 0) & " pieces" & vbCrLf _
+                                                & "The residual order is " & GM.FormatText(GoMaskCE.GoMaskCE.eVarType.VarNumberDecimal, Articolo.QtRif, 0) & " pieces", MsgBoxStyle.OkOnly
                                             )
                         Else
 
@@ -368,7 +368,7 @@ Partial Public Class fpInpDoc
 
                         If ControlloEsistenza() Then
                             GM.Value("Ca") = ""
-                            Return GoMaskCE.GoMaskCE.eValidating.FocusStayHere
+                            Return GoMaskCE.GoMaskCE.eValidating.Cancel
                         Else
                             ' Qt may have just been set to QtMul or 1, so the total is recomputed
                             ' from the mask, not from Articolo.Qt.
@@ -379,7 +379,7 @@ Partial Public Class fpInpDoc
                         m_PlusCe.PlayBeep(GoPlusCe.PlayBeepTypes.PlayBeepOk)
 
                         ' After a save, the mask restarts from the first field and validates it.
-                        Return GoMaskCE.GoMaskCE.eValidating.GotoFirstFieldAndValidateIt
+                        Return GoMaskCE.GoMaskCE.eValidating.OkAndNotExit
 
                     Else
 
@@ -452,19 +452,19 @@ Partial Public Class fpInpDoc
                 Case "S" 'Si
                     If m_PlusCe.MsgBoxErr(MsgIt & " - Proseguo ?", MsgEn & " - Do I go on ?", MsgBoxStyle.YesNo) = MsgBoxResult.No Then
                         GM.Value("YLotto") = ""
-                        Return GoMaskCE.GoMaskCE.eValidating.FocusStayHere
+                        Return GoMaskCE.GoMaskCE.eValidating.Cancel
                     End If
 
                 Case "N" 'No
                     If m_PlusCe.MsgBoxErr(MsgIt & " - Proseguo ?", MsgEn & " - Do I go on ?", MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton2) = MsgBoxResult.No Then
                         GM.Value("YLotto") = ""
-                        Return GoMaskCE.GoMaskCE.eValidating.FocusStayHere
+                        Return GoMaskCE.GoMaskCE.eValidating.Cancel
                     End If
 
                 Case Else
-                    m_PlusCe.MsgBoxErr(MsgIt, MsgEn)
+                    m_PlusCe.MsgBoxErr(MsgIt, MsgEn, MsgBoxStyle.OkOnly)
                     GM.Value("YLotto") = ""
-                    Return GoMaskCE.GoMaskCE.eValidating.FocusStayHere
+                    Return GoMaskCE.GoMaskCE.eValidating.Cancel
 
             End Select
 
@@ -479,7 +479,7 @@ Partial Public Class fpInpDoc
         ' A found lot overwrites lot and expiry in the mask, then checks the pre-expiry days.
         If Lotto.ErrLotto <> GoPlusCe.GoLottoCE.eLottoLettoStato.Trovato Then
 
-            If m_RstCma.ChkLotto Then If Lotto.MsgBoxLotto() Then Return GoMaskCE.GoMaskCE.eValidating.FocusStayHere
+            If m_RstCma.ChkLotto Then If Lotto.MsgBoxLotto() Then Return GoMaskCE.GoMaskCE.eValidating.Cancel
 
         Else
 
@@ -529,8 +529,8 @@ Partial Public Class fpInpDoc
             If m_RstCma.ChkLotto Then
                 ' When ChkLotto is set, a True answer from either check keeps the focus on the
                 ' expiry field.
-                If Lotto.MsgBoxLotto Then Return GoMaskCE.GoMaskCE.eValidating.FocusStayHere
-                If Lotto.MsgBoxScadenza(GM) Then Return GoMaskCE.GoMaskCE.eValidating.FocusStayHere
+                If Lotto.MsgBoxLotto Then Return GoMaskCE.GoMaskCE.eValidating.Cancel
+                If Lotto.MsgBoxScadenza(GM) Then Return GoMaskCE.GoMaskCE.eValidating.Cancel
             End If
 
         Else

@@ -190,8 +190,8 @@ Partial Public Class fpInpDoc
             GM.Value("DPartenza") = DateNow
             GM.Value("OraPartenza") = TimeNow
         End If
-        GM.Value("CaUltRead") = GM.Value("Ca") + " - Qty " + GM.FormatText(eVarType.cvFP3, GM.Value("Qt")) + _
-                                " - Res " + GM.FormatText(eVarType.cvFP3, QtResiduo) + " - " + GM.Value("DesArt")
+        GM.Value("CaUltRead") = GM.Value("Ca") + " - Qty " + GM.FormatText(eVarType.VarNumberDecimal, GM.Value("Qt")) + _
+                                " - Res " + GM.FormatText(eVarType.VarNumberDecimal, QtResiduo) + " - " + GM.Value("DesArt")
         ' With TpLotto "N", the last-lot line is blanked just as when lots are off.
         If IsLotti() And GM.Value("TpLotto") <> "N" Then
             GM.Value("YLottoUltRead") = "Lot " + GM.Value("YLotto") + " - Exp " + m_PlusCe.DScadenzaLottoToText(GM, GM.Value("TpLotto"), GM.Value("DSCadenza"))
@@ -238,7 +238,7 @@ Partial Public Class fpInpDoc
                         DScadenza = .Parameters("@DScadenza").Value
                         Qt = .Parameters("@Qt").Value
                     End With
-                    GM.Value("CaNext") = Ca + " (" + Marca + ")" + " - Qty " + GM.FormatText(eVarType.cvFP3, Qt) + " - " + DesArt
+                    GM.Value("CaNext") = Ca + " (" + Marca + ")" + " - Qty " + GM.FormatText(eVarType.VarNumberDecimal, Qt) + " - " + DesArt
                     If IsLotti() And TpLotto <> "N" Then
                         GM.Value("YLottoNext") = "Lot " + YLotto + " - Exp " + m_PlusCe.DScadenzaLottoToText(GM, TpLotto, DScadenza)
                     Else

@@ -361,7 +361,7 @@ Partial Public Class fpInpDoc
     Private Sub ImpostaValoriDefault()
 
         ' Insert state is set before the controls are reset and the defaults are written.
-        GM.ProcState = GoMaskCE.GoMaskCE.eProcState.Inserimento
+        GM.ProcState = GoMaskCE.GoMaskCE.eProcState.Insert
 
         Text = m_RstApp.DesMenu
 

@@ -269,7 +269,7 @@ Partial Public Class fpInpDoc : Inherits System.Windows.Forms.Form
         ' cancellation.
         If GM.Value("DocId", True, -1, "") Then
             Select Case GM.ProcState
-                Case GoMaskCE.GoMaskCE.eProcState.Modify
+                Case GoMaskCE.GoMaskCE.eProcState.Update
                     ' DefaultButton2 makes No the default, so pressing Enter by mistake keeps the
                     ' user on the form.
                     If m_PlusCe.MsgBoxStd("Il documento è già stato inserito nel sistema. Sei sicuro di voler uscire ?" _

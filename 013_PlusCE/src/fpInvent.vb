@@ -200,10 +200,10 @@ Public Class fpInvent
 
         ' A True from the message-box checks stops before any mask field is overwritten. The lot
         ' check is skipped when NoChkEsiLotto is set.
-        If RstArticolo.MsgBoxArticolo() Then Return GoMaskCE.GoMaskCE.eValidating.eSkipNextValidating
+        If RstArticolo.MsgBoxArticolo() Then Return GoMaskCE.GoMaskCE.eValidating.OkAndExit
 
         If Not m_RstApp.NoChkEsiLotto Then
-            If RstArticolo.MsgBoxLotto(GM) Then Return GoMaskCE.GoMaskCE.eValidating.eSkipNextValidating
+            If RstArticolo.MsgBoxLotto(GM) Then Return GoMaskCE.GoMaskCE.eValidating.OkAndExit
         End If
 
         With GM
@@ -267,12 +267,12 @@ Public Class fpInvent
 
                     m_PlusCe.PlayBeep(GoPlusCe.PlayBeepTypes.PlayBeepOk)
 
-                    Return GoMaskCE.GoMaskCE.eValidating.eSkipAllValidating
+                    Return GoMaskCE.GoMaskCE.eValidating.OkAndExit
                 End If
 
         End Select
 
-        Return GoMaskCE.GoMaskCE.eValidating.eDefault
+        Return GoMaskCE.GoMaskCE.eValidating.Ok
 
     End Function
 
@@ -294,7 +294,7 @@ Public Class fpInvent
         End With
 
         If Not m_RstApp.NoChkEsiLotto Then
-            If RstLotto.MsgBoxLotto() Then Return GoMaskCE.GoMaskCE.eValidating.eSkipNextValidating
+            If RstLotto.MsgBoxLotto() Then Return GoMaskCE.GoMaskCE.eValidating.OkAndExit
         End If
 
         With GM
@@ -307,7 +307,7 @@ Public Class fpInvent
             .Value("QtRil") = RstLotto.QtRil
         End With
 
-        Return GoMaskCE.GoMaskCE.eValidating.eDefault
+        Return GoMaskCE.GoMaskCE.eValidating.Ok
     End Function
 
     ''' <summary>
@@ -332,11 +332,11 @@ Public Class fpInvent
         End With
 
         If Not m_RstApp.NoChkEsiLotto Then
-            If RstLotto.MsgBoxLotto() Then Return GoMaskCE.GoMaskCE.eValidating.eSkipNextValidating
-            If RstLotto.MsgBoxScadenza(GM) Then Return GoMaskCE.GoMaskCE.eValidating.eSkipNextValidating
+            If RstLotto.MsgBoxLotto() Then Return GoMaskCE.GoMaskCE.eValidating.OkAndExit
+            If RstLotto.MsgBoxScadenza(GM) Then Return GoMaskCE.GoMaskCE.eValidating.OkAndExit
         End If
 
-        Return GoMaskCE.GoMaskCE.eValidating.eDefault
+        Return GoMaskCE.GoMaskCE.eValidating.Ok
 
     End Function
 
@@ -367,11 +367,11 @@ Public Class fpInvent
         ' DETECTED is this reading plus what was already counted, e.g. Qt 3 and QtRil 7 give 10.
         ' QtRil still holds the value loaded before this reading.
         GM.Value("CaUltRead") = ("QTY " & _
-                        GM.FormatText(GoMaskCE.GoMaskCE.eVarType.eTypeNumber, GM.Value("Qt")) & " - " & _
+                        GM.FormatText(GoMaskCE.GoMaskCE.eVarType.VarNumberDecimal, GM.Value("Qt")) & " - " & _
                         "DETECTED " & _
-                        GM.FormatText(GoMaskCE.GoMaskCE.eVarType.eTypeNumber, GM.Value("Qt") + GM.Value("QtRil")) & " - " & _
+                        GM.FormatText(GoMaskCE.GoMaskCE.eVarType.VarNumberDecimal, GM.Value("Qt") + GM.Value("QtRil")) & " - " & _
                         "STOCK " & _
-                        GM.FormatText(GoMaskCE.GoMaskCE.eVarType.eTypeNumber, GM.Value("QtEsi")) & _
+                        GM.FormatText(GoMaskCE.GoMaskCE.eVarType.VarNumberDecimal, GM.Value("QtEsi")) & _
                         vbNewLine) + GM.Value("Ca") + vbNewLine + GM.Value("DesArt")
 
         GM.Value("YLottoUltRead") = GM.TextValue("YLotto") & " - " & m_PlusCe.DScadenzaLottoToText(GM, GM.Value("TpLotto"), GM.Value("DScadenza"))

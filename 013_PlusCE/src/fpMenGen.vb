@@ -301,7 +301,7 @@ Public Class fpMenGen
                 ' Ora Lancio PocketVNC
                 Dim VNCPath As String
                 ' PocketVNC is expected in a "VNC" folder beside the executable.
-                VNCPath = IO.Path.Combine(System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase), "VNC")
+                VNCPath = IO.Path.Combine(System.IO.Path.GetDirectoryName(New Uri(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase).LocalPath), "VNC")
                 Dim Process As New Process
                 With Process
                     .StartInfo.FileName = IO.Path.Combine(VNCPath, "PocketVNC.exe")

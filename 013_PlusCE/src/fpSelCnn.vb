@@ -36,7 +36,7 @@ Public Class fpSelCnn
         Dim oGx As Generic.List(Of String)
         oGx = New Generic.List(Of String)
         ' The configuration files are looked up in the directory of the running assembly.
-        cDir = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase)
+        cDir = System.IO.Path.GetDirectoryName(New Uri(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase).LocalPath)
         With New System.IO.DirectoryInfo(cDir)
             oFis = .GetFiles("PlusCE?.xml")
             For Each oFi As System.IO.FileInfo In oFis
@@ -111,7 +111,7 @@ Public Class fpSelCnn
         cTag = cButton.Tag.ToString
         aTag = cTag.Split(New Char() {"@"c})
         m_ActiveMenuIndex = Int16.Parse(aTag(0))
-        cDir = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase)
+        cDir = System.IO.Path.GetDirectoryName(New Uri(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase).LocalPath)
         ' Overwrites any existing PlusCE.xml.
         System.IO.File.Copy(System.IO.Path.Combine(cDir, aTag(1)), System.IO.Path.Combine(cDir, "PlusCE.xml"), True)
         Me.Close()
@@ -126,7 +126,7 @@ Public Class fpSelCnn
                 cButton = DirectCast(sender, Windows.Forms.Button)
                 aTag = cButton.Tag.ToString.Split(New Char() {"@"c})
                 m_ActiveMenuIndex = Int16.Parse(aTag(0))
-                cDir = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase)
+                cDir = System.IO.Path.GetDirectoryName(New Uri(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase).LocalPath)
                 System.IO.File.Copy(System.IO.Path.Combine(cDir, aTag(1)), System.IO.Path.Combine(cDir, "PlusCE.xml"), True)
                 Me.Close()
             ' Escape closes without copying, so the current PlusCE.xml stays in place.

@@ -145,7 +145,7 @@ Public Class fpStaEti
     Private Sub GM_Validating2(ByVal Name As String, ByRef FocusNextControl As String, ByRef Validating As GoMaskCE.GoMaskCE.eValidating) Handles GM.Validating2
 
         Select Case Name
-            Case "Ca" : If RicercaArticolo() Then Validating = GoMaskCE.GoMaskCE.eValidating.CONTINUE_EDIT_CONTROL
+            Case "Ca" : If RicercaArticolo() Then Validating = GoMaskCE.GoMaskCE.eValidating.Cancel
         End Select
 
     End Sub
@@ -226,7 +226,7 @@ Public Class fpStaEti
         '---------------------------
         ' Articolo non trovato 
         '---------------------------
-        If GoArticolo.MsgBoxArticolo Then Return GoMaskCE.GoMaskCE.eValidating.CONTINUE_EDIT_CONTROL
+        If GoArticolo.MsgBoxArticolo Then Return GoMaskCE.GoMaskCE.eValidating.Cancel
 
         '---------------------------
         ' Carica i  valori

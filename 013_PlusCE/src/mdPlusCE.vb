@@ -7,7 +7,7 @@ Imports System.Reflection
 Module mdPlusCE
 
     Sub Main()
-        Dim ActualDirectory As New DirectoryInfo(Path.GetDirectoryName([Assembly].GetExecutingAssembly().GetName().CodeBase))
+        Dim ActualDirectory As New DirectoryInfo(Path.GetDirectoryName(New Uri([Assembly].GetExecutingAssembly().GetName().CodeBase).LocalPath))
         Dim oFileInfo() As FileInfo
 
         Dim fpSel As fpSelCnn
