@@ -24,7 +24,7 @@ Public Class CaldaNexTests
         SqlStandIn.SetParameter("DirProgrammi", NewTempDir())
         SqlStandIn.SetParameter("CaldaNexDebug", "1")
         SqlStandIn.SetParameter("CaldaNexScanTime", 1)
-        m_LogStart = Log().Count
+        m_LogStart = EventLogMessages().Count
         m_Sql.Execute("Plus", "INSERT INTO Aziende (Azienda, RagSoc, Iso, PartitaIva, CodFiscale, NomeDb, GoPlusService) VALUES ('01', 'Officina', 'IT', '01234567890', '01234567890', '" & Db & "', 1)")
     End Sub
 
@@ -175,22 +175,7 @@ Public Class CaldaNexTests
     End Function
 
     Private Function Logged() As List(Of String)
-        Return Log().Skip(m_LogStart).ToList()
-    End Function
-
-    ''' <summary>The messages of the event log (MONO_EVENTLOG_TYPE), oldest first.</summary>
-    Private Shared Function Log() As List(Of String)
-        For Attempt As Integer = 1 To 5
-            Try
-                Using Events As New EventLog("Application")
-                    Return Events.Entries.Cast(Of EventLogEntry)().Select(Function(E) E.Message.Trim()).ToList()
-                End Using
-            Catch ex As Exception When Attempt < 5
-                Threading.Thread.Sleep(100)     ' an entry being written meanwhile
-            Catch ex As InvalidOperationException
-            End Try
-        Next
-        Return New List(Of String)
+        Return EventLogMessages().Skip(m_LogStart).ToList()
     End Function
 
     Private Sub Publish(Topic As String, Payload As String)
@@ -217,15 +202,6 @@ Public Class CaldaNexTests
             Started.WaitForExit()
             Return Output.Trim()
         End Using
-    End Function
-
-    Private Shared Function WaitFor(Condition As Func(Of Boolean)) As Boolean
-        Dim Deadline As DateTime = DateTime.Now.AddSeconds(20)
-        Do
-            If Condition() Then Return True
-            If DateTime.Now > Deadline Then Return False
-            Threading.Thread.Sleep(200)
-        Loop
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -16,7 +16,7 @@ Public Class GoPlusServiceTests
         SqlStandIn.SetParameter("DirProgrammi", NewTempDir())
         SqlStandIn.SetParameter("GoPlusServiceDebug", "1")
         SqlStandIn.SetParameter("GoPlusServiceScanTime", 1)
-        m_LogStart = Log().Count
+        m_LogStart = EventLogMessages().Count
         m_Sql.Execute("Plus", "INSERT INTO Aziende (Azienda, RagSoc, Iso, PartitaIva, CodFiscale, NomeDb, GoPlusService) VALUES ('01', 'Ditta Spa', 'IT', '01234567890', '01234567890', '" & Db & "', 1)")
         m_Sql.Execute(Db, "DELETE FROM TipiAllegati")
     End Sub
@@ -124,27 +124,7 @@ Public Class GoPlusServiceTests
     End Function
 
     Private Function Logged() As List(Of String)
-        Return Log().Skip(m_LogStart).ToList()
-    End Function
-
-    ''' <summary>The messages of the event log (MONO_EVENTLOG_TYPE), oldest first.</summary>
-    Private Shared Function Log() As List(Of String)
-        Try
-            Using Events As New EventLog("Application")
-                Return Events.Entries.Cast(Of EventLogEntry)().Select(Function(E) E.Message.Trim()).ToList()
-            End Using
-        Catch ex As InvalidOperationException
-            Return New List(Of String)
-        End Try
-    End Function
-
-    Private Shared Function WaitFor(Condition As Func(Of Boolean)) As Boolean
-        Dim Deadline As DateTime = DateTime.Now.AddSeconds(40)
-        Do
-            If Condition() Then Return True
-            If DateTime.Now > Deadline Then Return False
-            Threading.Thread.Sleep(200)
-        Loop
+        Return EventLogMessages().Skip(m_LogStart).ToList()
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -154,9 +134,9 @@ Public Class GoPlusServiceTests
         ' Let a scan in progress end before its database goes (it logs at every job).
         Dim Entries As Integer
         Do
-            Entries = Log().Count
+            Entries = EventLogMessages().Count
             Threading.Thread.Sleep(1000)
-        Loop Until Log().Count = Entries
+        Loop Until EventLogMessages().Count = Entries
         m_Sql.Dispose()
     End Sub
 End Class

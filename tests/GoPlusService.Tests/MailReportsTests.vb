@@ -387,12 +387,12 @@ Public Class MailReportsTests
         SqlStandIn.SetParameter("GoPlusServiceDebug", "1")
         SqlStandIn.SetParameter("GoPlusServiceScanTime", 3600)
         Dim Service As Type = GetType(Global.GoPlusService.GoPlusService)
-        Dim Before As Integer = Log().Count
+        Dim Before As Integer = EventLogMessages().Count
         Service.GetMethod("OnStart", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(m_Service, New Object() {New String() {}})
         Try
             Dim Deadline As DateTime = Now.AddSeconds(60)
             ' The scan ends with MailErroriProgramma and MailPrisaViaReport.
-            While Not Log().Skip(Before).Contains("MailErroriProgramma (Ditta) - Start") AndAlso Now < Deadline
+            While Not EventLogMessages().Skip(Before).Contains("MailErroriProgramma (Ditta) - Start") AndAlso Now < Deadline
                 Threading.Thread.Sleep(200)
             End While
             Threading.Thread.Sleep(1000)
@@ -416,9 +416,9 @@ Public Class MailReportsTests
     ''' <summary>Runs a job Sub for the company as EseguiServizi does.</summary>
     Private Sub Run(Job As String, ParamArray Args As Object())
         Dim Azienda As New GoAzienda("01", "Ditta Spa", "IT", "01234567890", "01234567890", Db, m_Dir, m_Sql.ConnectionString, 900, True)
-        Dim Before As Integer = Log().Count
+        Dim Before As Integer = EventLogMessages().Count
         GetType(Global.GoPlusService.GoPlusService).GetMethod(Job, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(m_Service, New Object() {Azienda}.Concat(Args).ToArray())
-        Dim Errors = Log().Skip(Before).Where(Function(M) M.Contains("Errore")).ToList()
+        Dim Errors = EventLogMessages().Skip(Before).Where(Function(M) M.Contains("Errore")).ToList()
         Assert.True(Errors.Count = 0, String.Join(vbLf, Errors))
     End Sub
 
@@ -435,16 +435,6 @@ Public Class MailReportsTests
     Private Sub SetField(Name As String, Value As Object)
         GetType(Global.GoPlusService.GoPlusService).GetField(Name, BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(m_Service, Value)
     End Sub
-
-    Private Shared Function Log() As List(Of String)
-        Try
-            Using Events As New EventLog("Application")
-                Return Events.Entries.Cast(Of EventLogEntry)().Select(Function(E) E.Message.Trim()).ToList()
-            End Using
-        Catch ex As InvalidOperationException
-            Return New List(Of String)
-        End Try
-    End Function
 
     ''' <summary>A received mail: its headers and its decoded text parts (HTML body, attachment names).</summary>
     Private Class Mail

@@ -19,7 +19,7 @@ Public Class SyncsTests
     Public Sub New()
         ' As the service runs from its folder: GoPlusPrintApp.exe is found beside it.
         Environment.CurrentDirectory = Path.GetDirectoryName(GetType(Global.GoPlusService.GoPlusService).Assembly.Location)
-        m_LogStart = Log().Count
+        m_LogStart = EventLogMessages().Count
         ' What OnStart reads from the registry.
         SetField("m_ConnectionString", m_Sql.ConnectionString)
         SetField("m_DirProgrammi", m_Dir)
@@ -329,17 +329,7 @@ Public Class SyncsTests
     End Function
 
     Private Function Logged() As List(Of String)
-        Return Log().Skip(m_LogStart).ToList()
-    End Function
-
-    Private Shared Function Log() As List(Of String)
-        Try
-            Using Events As New EventLog("Application")
-                Return Events.Entries.Cast(Of EventLogEntry)().Select(Function(E) E.Message.Trim()).ToList()
-            End Using
-        Catch ex As InvalidOperationException
-            Return New List(Of String)
-        End Try
+        Return EventLogMessages().Skip(m_LogStart).ToList()
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose

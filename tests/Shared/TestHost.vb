@@ -62,6 +62,31 @@ Public Module TestHost
         If Started IsNot Nothing AndAlso Not Started.HasExited Then Started.Kill()
     End Sub
 
+    ''' <summary>Waits (at most Seconds) until Condition holds; False when it never did.</summary>
+    Public Function WaitFor(Condition As Func(Of Boolean), Optional Seconds As Integer = 40) As Boolean
+        Dim Deadline As DateTime = DateTime.Now.AddSeconds(Seconds)
+        Do
+            If Condition() Then Return True
+            If DateTime.Now > Deadline Then Return False
+            Threading.Thread.Sleep(200)
+        Loop
+    End Function
+
+    ''' <summary>The messages of the services' event log (MONO_EVENTLOG_TYPE), oldest first.</summary>
+    Public Function EventLogMessages() As List(Of String)
+        For Attempt As Integer = 1 To 5
+            Try
+                Using Events As New EventLog("Application")
+                    Return Events.Entries.Cast(Of EventLogEntry)().Select(Function(E) E.Message.Trim()).ToList()
+                End Using
+            Catch ex As Exception When Attempt < 5
+                Threading.Thread.Sleep(100)     ' an entry being written meanwhile
+            Catch ex As InvalidOperationException
+            End Try
+        Next
+        Return New List(Of String)
+    End Function
+
     ''' <summary>Runs a program to its end (under Mono for .exe files) and returns what it printed.</summary>
     Public Function RunProgram(Exe As String, Arguments As String, Optional WorkDir As String = Nothing) As String
         Dim Info As New ProcessStartInfo("mono", """" & Exe & """ " & Arguments) With {
