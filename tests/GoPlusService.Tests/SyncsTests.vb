@@ -324,8 +324,7 @@ Public Class SyncsTests
         Do While m_Smtp.Messages().Count < Count AndAlso DateTime.Now < Deadline
             Threading.Thread.Sleep(200)
         Loop
-        Return m_Smtp.Messages().Select(Function(Raw) Text.RegularExpressions.Regex.Replace(Raw, "(?s)(Content-Transfer-Encoding: base64\r?\n(?:[^\r\n]+\r?\n)*\r?\n)([A-Za-z0-9+/=\r\n]+)",
-            Function(M) M.Groups(1).Value & Text.Encoding.UTF8.GetString(Convert.FromBase64String(M.Groups(2).Value.Replace(vbCr, "").Replace(vbLf, ""))))).ToList()
+        Return m_Smtp.DecodedMessages()
     End Function
 
     Private Function Logged() As List(Of String)

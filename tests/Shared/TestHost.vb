@@ -124,12 +124,18 @@ Public Class SmtpSink
         Return Result
     End Function
 
+    ''' <summary>Every mail received so far, with its base64 parts decoded (UTF-8).</summary>
+    Public Function DecodedMessages() As List(Of String)
+        Return Messages().Select(Function(Raw) Text.RegularExpressions.Regex.Replace(Raw, "(?s)(Content-Transfer-Encoding: base64\r?\n(?:[^\r\n]+\r?\n)*\r?\n)([A-Za-z0-9+/=\r\n]+)",
+            Function(M) M.Groups(1).Value & Text.Encoding.UTF8.GetString(Convert.FromBase64String(M.Groups(2).Value.Replace(vbCr, "").Replace(vbLf, ""))))).ToList()
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         StopProcess(m_Process)
     End Sub
 End Class
 
-''' <summary>Answers every message box that code shows while Run is running, and keeps their texts.</summary>
+''' <summary>Answers every message box that code shows while Run is running (Yes where it asks, else closes it), and keeps their texts.</summary>
 Public Class MessageBoxes
     Public ReadOnly Texts As New List(Of String)
 
@@ -147,11 +153,13 @@ Public Class MessageBoxes
 
     Private Sub CloseBoxes(sender As Object, e As EventArgs)
         For Each Box As Windows.Forms.Form In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).ToList()
-            If Box.GetType().Name = "MessageBoxForm" Then
-                Dim TextField = Box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
-                Texts.Add(CStr(TextField.GetValue(Box)))
-                Box.Close()
-            End If
+            If Box.GetType().Name <> "MessageBoxForm" Then Continue For
+            Dim Buttons = Box.Controls.OfType(Of Windows.Forms.Button)().ToList()
+            ' A box still being built has no buttons yet: it is answered on a later tick.
+            If Not Box.Visible OrElse Buttons.Count = 0 Then Continue For
+            Texts.Add(CStr(Box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Box)))
+            Dim Yes As Windows.Forms.Button = Buttons.FirstOrDefault(Function(b) b.DialogResult = Windows.Forms.DialogResult.Yes)
+            If Yes IsNot Nothing Then Yes.PerformClick() Else Box.Close()
         Next
     End Sub
 End Class

@@ -37,7 +37,7 @@ Public Class FrmMainTests
     Public Sub RigeneraWritesTheMissingPdfsOfTheRange()
         Directory.CreateDirectory(Path.Combine(m_Dir, "Tx", "2026", "03"))
         File.WriteAllText(Pdf("03", "IT01234567890_00013"), "esistente")
-        Dim Boxes As New AnsweredBoxes()
+        Dim Boxes As New MessageBoxes()
         Using Form As New FrmMain()
             Form.Show()
             Boxes.Run(Sub() CType(Form.Controls.Find("btnRigenera", True)(0), Button).PerformClick())
@@ -54,34 +54,5 @@ Public Class FrmMainTests
     Public Sub Dispose() Implements IDisposable.Dispose
         Thread.CurrentThread.CurrentCulture = m_Culture
         m_Sql.Dispose()
-    End Sub
-End Class
-
-''' <summary>Answers Yes to every Yes/No message box shown while Run runs (OK to the others), keeping their texts.</summary>
-Public Class AnsweredBoxes
-    Public ReadOnly Texts As New List(Of String)
-
-    Public Sub Run(Action As Action)
-        Dim Timer As New Windows.Forms.Timer With {.Interval = 100}
-        AddHandler Timer.Tick, AddressOf Answer
-        Timer.Start()
-        Try
-            Action()
-        Finally
-            Timer.Stop()
-            Timer.Dispose()
-        End Try
-    End Sub
-
-    Private Sub Answer(sender As Object, e As EventArgs)
-        For Each Box As Form In Application.OpenForms.Cast(Of Form).ToList()
-            If Box.GetType().Name <> "MessageBoxForm" Then Continue For
-            Dim Buttons = Box.Controls.OfType(Of Button)().ToList()
-            ' A box still being built has no buttons yet: it is answered on a later tick.
-            If Not Box.Visible OrElse Buttons.Count = 0 Then Continue For
-            Texts.Add(CStr(Box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Box)))
-            Dim Yes As Button = Buttons.FirstOrDefault(Function(b) b.DialogResult = DialogResult.Yes)
-            If Yes IsNot Nothing Then Yes.PerformClick() Else Box.Close()
-        Next
     End Sub
 End Class
