@@ -20,6 +20,7 @@ Partial Public Class GoPlusService
     Private m_ScanTimeStart As Integer
     Private m_CommandTimeout As Int16
     Private m_Timer As System.Threading.Timer
+    Private m_Stopped As Boolean
 
     Public Sub New()
         InitializeComponent()
@@ -32,6 +33,7 @@ Partial Public Class GoPlusService
         m_Debug = False
         m_ScanTimeDefault = 60
         m_ScanTimeStart = 3
+        m_Stopped = False
         Try
             ' Missing values are created so they show up for editing.
             If My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\TelmeRix\Plus\Parametri", "DirProgrammi", Nothing) Is Nothing Then
@@ -83,16 +85,19 @@ Partial Public Class GoPlusService
     End Sub
 
     Protected Overrides Sub OnStop()
+        m_Stopped = True
         If m_Timer IsNot Nothing Then
             m_Timer.Change(Timeout.Infinite, Timeout.Infinite)
         End If
     End Sub
 
     ''' <summary>
-    ''' Fired by the one-shot timer: stopped first and re-armed at the end, so scans never overlap.
+    ''' Fired by the one-shot timer: stopped first and re-armed at the end, so scans never overlap;
+    ''' a scan running when the service stops does not re-arm it.
     ''' </summary>
     Private Sub ServiceTimerFired(ByVal state As Object)
         m_Timer.Change(Timeout.Infinite, Timeout.Infinite)
+        If m_Stopped Then Return
         Try
             If m_Aziende.Count = 0 Then
                 Using db As SqlClient.SqlConnection = New SqlClient.SqlConnection(m_ConnectionString & "Database=Plus" & ";")
@@ -127,7 +132,9 @@ Partial Public Class GoPlusService
         Catch ex As Exception
             EventLog.WriteEntry("GoPlusService-Error - ServiceTimerFired: " & ex.Message)
         End Try
-        m_Timer.Change(m_ScanTime, Timeout.Infinite)
+        If Not m_Stopped Then
+            m_Timer.Change(m_ScanTime, Timeout.Infinite)
+        End If
     End Sub
 
     ''' <summary>

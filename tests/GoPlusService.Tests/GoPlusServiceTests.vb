@@ -128,8 +128,6 @@ Public Class GoPlusServiceTests
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        ' A scan still running re-arms the timer when it ends: make that re-arm never fire.
-        GetType(Global.GoPlusService.GoPlusService).GetField("m_ScanTime", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(m_Service, Threading.Timeout.Infinite)
         [Stop]()
         ' Let a scan in progress end before its database goes (it logs at every job).
         Dim Entries As Integer
