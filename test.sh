@@ -4,6 +4,9 @@
 # ./test.sh NAME...     only tests/NAME (e.g. ./test.sh GoMailReport.Tests)
 set -u
 cd "$(dirname "$0")"
+# One X server for the whole run; -noreset keeps it from dropping a client that connects
+# while it resets after the last one left.
+[ -n "${TEST_SH_XVFB:-}" ] || TEST_SH_XVFB=1 exec xvfb-run -a -s "-screen 0 1024x768x24 -noreset" "$0" "$@"
 export MONO_IOMAP=all
 export MONO_REGISTRY_PATH="${MONO_REGISTRY_PATH:-$(mktemp -d)/registry}"
 export MONO_EVENTLOG_TYPE="${MONO_EVENTLOG_TYPE:-local:$(mktemp -d)}"
@@ -18,7 +21,7 @@ runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.conso
 results=$(mktemp -d)
 for p in "${projects[@]}"; do
   name=$(basename "$p")
-  xvfb-run -a -s "-screen 0 1024x768x24" mono "$runner" "$p/bin/Debug/net48/$name.dll" \
+  mono "$runner" "$p/bin/Debug/net48/$name.dll" \
     -parallel none -noshadow -xml "$results/$name.xml"
 done
 python3 - "$results" <<'PY'
