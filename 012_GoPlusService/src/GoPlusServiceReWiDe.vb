@@ -105,6 +105,7 @@ Public Class GoPlusServiceReWiDe
     SyncReWiDeInsMvv(Url, CodUtente, PswUtente, CodDominio, CodAzienda)
     ' Same rule for transport documents: removals follow the insert pass.
     SyncReWiDeDelMvv(Url, CodUtente, PswUtente, CodDominio, CodAzienda)
+    SyncReWiDeTraMvv(Url, CodUtente, PswUtente, CodDominio, CodAzienda)
 
     ' ***********************************************
     ' *** Legge da WebService PLUS i movimenti validi

@@ -12,7 +12,7 @@ Usage: /usr/bin/python3 rewidews.py PORT DATADIR
 - Plus* operations (PlusInsProdotti[V1|V2], PlusInsDoc, PlusDelDoc, PlusUpdMvv, PlusParamRwd,
   PlusGiacenze) hand out the rows a run places in DATADIR/pull/<Operation>.json (a list of row
   objects), as a table with the columns the client reads (COLUMNS). What is handed out is
-  dropped, except PlusGiacenze and PlusParamRwd (state, not a queue).
+  dropped, except PlusGiacenze (state, not a queue).
 """
 import json
 import os
@@ -25,7 +25,7 @@ from xml.sax.saxutils import escape
 NS = "https://rewide.it/"
 DATADIR = None
 LOCK = threading.Lock()
-KEEP = ("PlusGiacenze", "PlusParamRwd")
+KEEP = ("PlusGiacenze",)
 # The columns of each table handed out (s string, i int, d decimal, b boolean), as the client reads them.
 COLUMNS = {
     "PlusInsProdottiV2": "ProdottoId:i CodProdotto DesProdotto1 DesProdotto2 UmMaga CodCategoria CodClassificazione CodStatoFisico "

@@ -191,7 +191,7 @@ Public Class SyncsTests
                       "INSERT INTO Sequenze (TpSeq, JSeq) VALUES ('DDT', 'A');" &
                       "INSERT INTO DocTes (DocId, TpDoc, JSeqDoc, Anno, YDoc, DDoc, JCauMaga, JDepPri, TpConto, JConto) VALUES (60, 'DDT', 'A', 2026, 3, 20261214, 'VEN', 'D1', 'C', 7);" &
                       "INSERT INTO DocRig (DocId, Riga, CaId, JCauMaga, JDep, Qt) VALUES (60, 1, 5, 'VEN', 'D1', 6);" &
-                      "INSERT INTO ReWiDeSync (OpItem, TpItem, IdItem) VALUES ('I', 'M', 0), ('I', 'C', 7), ('I', 'A', 5), ('I', 'D', 60)")
+                      "INSERT INTO ReWiDeSync (OpItem, TpItem, IdItem) VALUES ('I', 'M', 0), ('I', 'C', 7), ('I', 'A', 5), ('I', 'D', 60), ('T', 'V', 60)")
         File.WriteAllText(Path.Combine(Rwd, "pull", "PlusInsProdottiV2.json"), "[{""ProdottoId"": 31, ""CodProdotto"": ""BIANCO"", ""DesProdotto1"": ""Vino bianco"", ""DesProdotto2"": """", " &
             """UmMaga"": ""LT"", ""CodCategoria"": ""VIN"", ""CodClassificazione"": ""D"", ""CodStatoFisico"": ""L"", ""CodCapacita"": ""075"", ""CodColore"": ""B"", ""CodAnnata"": 2025, " &
             """CodZonaViticola"": ""C2"", ""CodDopIgp"": """", ""AttoCert"": """", ""NumCertDOP"": """", ""DataCertDOP"": 0, ""Lotti"": false, ""CodPraticaEno"": """", ""CodProdottoGes"": """", ""TitoloAlcolEff"": 12.5}]")
@@ -199,21 +199,26 @@ Public Class SyncsTests
             """CodCauPlus"": ""VEN"", ""NumDoc"": 12, ""DataDoc"": 20261214, ""NumGiustificativo"": ""B-5"", ""DataGiustificativo"": 20261213, ""CodCliente"": """", ""CodFornitore"": ""F1"", " &
             """CodCommittente"": """", ""RigaId"": 1, ""Sezione"": 1, ""Riga"": 1, ""CodProdotto"": ""VINO75"", ""UmMaga"": ""LT"", ""QtMaga"": 45.5, ""UmPerdita"": """", ""QtPerdita"": 0.0, ""Lotto"": """"}]")
 
-        RunJob("ReWiDeSync")
+        File.WriteAllText(Path.Combine(Rwd, "pull", "PlusParamRwd.json"), "[{""SianProdData"": 20261201, ""SianTestData"": 20261130}]")
+
+        ' The pulls ask until the registry has nothing more: the run must end.
+        Assert.True(Task.Run(Sub() RunJob("ReWiDeSync")).Wait(60000))
 
         Assert.Empty(Logged().Where(Function(M) M.Contains("Errore")))
-        ' Pushed: the causal, the customer, the item and the stock document, each queue row committed.
+        ' Pushed: the causal, the customer, the item, the stock document and the transfer, each queue row committed.
         Assert.Contains("""SC""", File.ReadAllText(Path.Combine(Rwd, "pushed", "ReWiDeInsCausaliMaga.json")))
         Assert.Contains("Enoteca Spa", File.ReadAllText(Path.Combine(Rwd, "pushed", "ReWiDeInsSoggetti.json")))
         Assert.Contains("VINO75", File.ReadAllText(Path.Combine(Rwd, "pushed", "ReWiDeInsProdottiV1.json")))
         Dim DocPushed As String = File.ReadAllText(Path.Combine(Rwd, "pushed", "ReWiDeInsDoc.json"))
         Assert.Contains("""DocId"": ""60""", DocPushed)
         Assert.Contains("""CodICQRF"": ""IT001""", DocPushed)
+        Assert.Contains("""DocId"": ""60""", File.ReadAllText(Path.Combine(Rwd, "pushed", "ReWiDeTraMvv.json")))
         Assert.Empty(m_Sql.Query(Db, "SELECT * FROM ReWiDeSync").Rows)
         ' Pulled: the registry's product and its stock document.
         Assert.Equal(12.5D, CDec(m_Sql.Query(Db, "SELECT Gradazione FROM Articoli WHERE Ca = 'BIANCO'").Rows(0)(0)))
         Dim Doc As DataRow = m_Sql.Query(Db, "SELECT DocTes.YDoc, DocRig.Ca, DocRig.Qt FROM DocTes INNER JOIN DocRig ON DocRig.DocId = DocTes.DocId WHERE DocTes.DocRwdId = 900").Rows(0)
         Assert.Equal({"12", "VINO75", "45.5"}, Doc.ItemArray.Select(Function(V) Convert.ToString(V, Globalization.CultureInfo.InvariantCulture)).ToArray())
+        Assert.Equal(20261201, CInt(m_Sql.Query(Db, "SELECT DSianProd FROM ParamRwd").Rows(0)(0)))
         Assert.Contains("ReWiDeSync (Ditta) - OK", Logged())
     End Sub
 
