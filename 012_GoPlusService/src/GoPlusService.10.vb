@@ -219,7 +219,7 @@ Partial Public Class GoPlusService
                             ' would otherwise still be in place.
                             .TableColumnCellSumText("JGruppo") = "TOTALE"
                             .TableColumnCellSumTextSpan("JGruppo") = 1
-                            .ReportExcelTotal(GoMailReport.GoMailReport.eExcelTotalStyle.TotalNormal)
+                            .ReportExcelTotal(GoMailReport.GoMailReport.eExcelTotalStyle.TotalSheet)
                         End Using
                     End Using
                 Next
@@ -328,7 +328,7 @@ Partial Public Class GoPlusService
 
                             .TableColumnCellSumText("JGruppo") = "TOTALE"
                             .TableColumnCellSumTextSpan("JGruppo") = 1
-                            .ReportExcelTotal(GoMailReport.GoMailReport.eExcelTotalStyle.TotalNormal)
+                            .ReportExcelTotal(GoMailReport.GoMailReport.eExcelTotalStyle.TotalSheet)
                         End Using
                     End Using
                 Next

@@ -355,10 +355,10 @@ Public Class MailReportsTests
         For Id As Short = 24 To 28
             Plan(Id)
         Next
-        m_Sql.Execute(Db, "INSERT INTO Articoli (Ca, CaId, DesArt, Reparto, JClasse, JGruppo) VALUES ('MOLA', 1, 'Mola', 1, 'UT', 'G1')")
+        m_Sql.Execute(Db, "INSERT INTO Articoli (Ca, CaId, DesArt, Reparto, JClasse, JGruppo) VALUES ('MOLA', 1, 'Mola', 1, 'UT', 'G1'), ('DISCO', 2, 'Disco', 1, 'AB', 'G1')")
         m_Sql.Execute(Db, "INSERT INTO TabDes (TpTab, JTab, DesTab) VALUES ('GRU', 'G1', 'Mole diamantate')")
         m_Sql.Execute(Db, "INSERT INTO DocTes (DocId, TpDoc, TpConto, JConto, JAgente, DDoc, YFat) VALUES (1, 'FVE', 'C', 1, 7, " & m_Today & ", 1), (2, 'FVE', 'C', 1, 7, " & (m_Today - 10000) & ", 5)")
-        m_Sql.Execute(Db, "INSERT INTO DocRig (DocId, Riga, CaId, Qt, PzNetto) VALUES (1, 1, 1, 3, 100), (2, 1, 1, 2, 90)")
+        m_Sql.Execute(Db, "INSERT INTO DocRig (DocId, Riga, CaId, Qt, PzNetto) VALUES (1, 1, 1, 3, 100), (2, 1, 1, 2, 90), (2, 2, 2, 4, 0)")
         Run("MailPrisaViaReport")
         Dim Mails = Received()
         Assert.Equal(8, Mails.Count)
@@ -374,6 +374,14 @@ Public Class MailReportsTests
             Assert.Contains("300", Text)
             Assert.Contains("180", Text)
         End Using
+        ' Report 27: each month closes with the sheet total of its two classes, which the % Incidenza divides by.
+        For Each Name As String In {"AnalisiFatturatoIreneVolume.xlsx", "AnalisiFatturatoIreneValore.xlsx"}
+            Using Stream As New MemoryStream(Mails.Single(Function(M) M.Attachments.Contains(Name)).Files(Name)), Doc = DocumentFormat.OpenXml.Packaging.SpreadsheetDocument.Open(Stream, False)
+                Dim Sheet As String = Doc.WorkbookPart.WorksheetParts.First().Worksheet.InnerText
+                Assert.Contains("C4+C6", Sheet)
+                Assert.Contains("IFERROR((C3/C7)*100,0)", Sheet)
+            End Using
+        Next
     End Sub
 
     <Fact>
