@@ -83,7 +83,7 @@ Partial Public Class GoPlusServiceFatSdi
             MailReport.DataBaseName = m_Azienda.NomeDb
             MailReport.TableWidth = "1200px"
             MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DLog", "Data", "15%", GoMailReport.GoMailReportColumn.eVarType.VarDate))
-            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("TLog", "Ora", "15%", GoMailReport.GoMailReportColumn.eVarType.VarTimeShort))
+            MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("TLog", "Ora", "15%", GoMailReport.GoMailReportColumn.eVarType.VarTimeLong))
             MailReport.TableColumnAdd(New GoMailReport.GoMailReportColumn("DesLog", "Errore", "70%", GoMailReport.GoMailReportColumn.eVarType.VarString))
             MailReport.TableTitleBackColor = "#ff4500"
             MailReport.TableTitleForeColor = "#ffffff"

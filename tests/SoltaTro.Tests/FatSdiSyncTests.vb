@@ -256,7 +256,7 @@ Public Class FatSdiSyncTests
     Public Sub DebugMailsYesterdaysErrors()
         Dim Ieri As Integer = CInt(Date.Now.AddDays(-1).ToString("yyyyMMdd"))
         m_Sql.Execute("AZ1", "INSERT INTO FattureLog (TpLog, FatturaId, CodErrore, DLog, TLog, DesLog) VALUES " &
-                      "('T', 1, 5, " & Ieri & ", 101500, 'Errore nella trasmissione del file X.xml al SdI'), ('T', 1, 0, " & Ieri & ", 101600, 'Messaggio')")
+                      "('T', 1, 5, " & Ieri & ", 93000, 'Errore nella trasmissione del file X.xml al SdI'), ('T', 1, 0, " & Ieri & ", 101600, 'Messaggio')")
         Dim FatSdi As New GoPlusServiceFatSdi(m_Azienda, m_Dir, False, Nothing)
 
         FatSdi.FatSdiDebug()
@@ -266,6 +266,7 @@ Public Class FatSdiSyncTests
         Assert.Contains("Subject: Report errori FatSdi - Azienda Uno", Mail)
         Dim Body As String = Text.Encoding.UTF8.GetString(Convert.FromBase64String(Mail.Substring(Mail.IndexOf(vbLf & vbLf)).Trim()))
         Assert.Contains("Errore nella trasmissione del file X.xml al SdI", Body)
+        Assert.Contains(" 9:30:00<", Body)
         Assert.DoesNotContain("Messaggio", Body)
     End Sub
 
