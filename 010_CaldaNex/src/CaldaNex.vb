@@ -402,6 +402,11 @@ Public Class CaldaNex
             db.Open()
             Using cmd As SqlClient.SqlCommand = New SqlClient.SqlCommand("sp_MacchineOpeDrv04_Write", db)
                 cmd.CommandType = CommandType.StoredProcedure
+                With cmd
+                    .Parameters.Add("JTab", SqlDbType.VarChar, 4)
+                    .Parameters("JTab").Direction = ParameterDirection.Input
+                    .Parameters("JTab").Value = Item.MachineCode
+                End With
                 ' The reader stays open while each row is confirmed, so the confirmation opens
                 ' its own connection. A second command can't run on this connection while the
                 ' reader is open unless the connection string enables multiple active result

@@ -13,6 +13,7 @@ Public Class CaldaNexTests
     Private ReadOnly m_Broker As Process
     Private ReadOnly m_MachinePort As Integer = FreePort()
     Private ReadOnly m_Machine As Process
+    Private m_Lathe As Process
     Private ReadOnly m_Service As New Global.CaldaNex.CaldaNex()
     Private ReadOnly m_LogStart As Integer
 
@@ -111,11 +112,17 @@ Public Class CaldaNexTests
     <Fact>
     Public Sub J10_4_PendingValuesAreWrittenToTheMachineAndConfirmed()
         OpcUaMachine("M2", "ns=2;s=Press/Speed")
-        m_Sql.Execute(Db, "INSERT INTO DocTesLav (RigaId, DocId, JMacOpe, DInvio, DFine, TFine, DesStato) VALUES (7, 100, 'M2', 20261201, 0, 0, 'DA INVIARE')")
-        m_Sql.Execute(Db, "INSERT INTO MacchineOpeDrv04Write (RigaId, JMacOpe, NodeId, VarValue) VALUES (7, 'M2', 'ns=2;s=Press/Recipe', 'R-42')")
+        ' A second machine, on its own server: each machine is written only its own values.
+        Dim LathePort As Integer = FreePort()
+        m_Lathe = StartListening(Python, Quote(MachineScript) & " " & LathePort & " ""ns=2;s=Lathe/Recipe=A""", LathePort)
+        OpcUaMachine("M6")
+        m_Sql.Execute(Db, "UPDATE MacchineOpeDrv04 SET EndpointUrl = 'opc.tcp://127.0.0.1:" & LathePort & "' WHERE JTab = 'M6'")
+        m_Sql.Execute(Db, "INSERT INTO DocTesLav (RigaId, DocId, JMacOpe, DInvio, DFine, TFine, DesStato) VALUES (7, 100, 'M2', 20261201, 0, 0, 'DA INVIARE'), (8, 101, 'M6', 20261201, 0, 0, 'DA INVIARE')")
+        m_Sql.Execute(Db, "INSERT INTO MacchineOpeDrv04Write (RigaId, JMacOpe, NodeId, VarValue) VALUES (7, 'M2', 'ns=2;s=Press/Recipe', 'R-42'), (8, 'M6', 'ns=2;s=Lathe/Recipe', 'B')")
         Start()
-        Assert.True(WaitFor(Function() CInt(m_Sql.Query(Db, "SELECT DFine FROM DocTesLav WHERE RigaId = 7").Rows(0)(0)) <> 0))
+        Assert.True(WaitFor(Function() m_Sql.Query(Db, "SELECT * FROM DocTesLav WHERE DFine = 0").Rows.Count = 0))
         Assert.Equal("R-42", Machine("get", "ns=2;s=Press/Recipe"))
+        Assert.Equal("B", Run(Python, Quote(MachineScript) & " get " & LathePort & " ""ns=2;s=Lathe/Recipe"""))
         Dim Sent As DataRow = m_Sql.Query(Db, "SELECT * FROM MacchineOpeMesData WHERE NodeId = 'ns=2;s=Press/Recipe'").Rows(0)
         Dim Work As DataRow = m_Sql.Query(Db, "SELECT * FROM DocTesLav WHERE RigaId = 7").Rows(0)
         Assert.Equal({"M2", "R-42"}, {Sent("JTab"), Sent("MesValue")})
@@ -210,6 +217,7 @@ Public Class CaldaNexTests
         GetType(Global.CaldaNex.CaldaNex).GetMethod("OnStop", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(m_Service, Nothing)
         Threading.Thread.Sleep(500)
         StopProcess(m_Machine)
+        StopProcess(m_Lathe)
         StopProcess(m_Broker)
         m_Sql.Dispose()
     End Sub
