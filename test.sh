@@ -17,12 +17,17 @@ else
   projects=("${@/#/tests/}")
   for p in "${projects[@]}"; do dotnet build "$p" -v q -nologo || exit 1; done
 fi
-runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
+runner=$(dirname "$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)")
 results=$(mktemp -d)
+# -noappdomain: the tests run in the runner's own domain, so none is unloaded at the end (unloading
+# aborted the timer threads, and on a busy machine the runner could then spin for ever). The runner
+# is copied beside the tests, so that the entry assembly's folder (My.Application.Info.DirectoryPath)
+# is theirs, as a program's own folder is when it runs.
 for p in "${projects[@]}"; do
   name=$(basename "$p")
-  mono "$runner" "$p/bin/Debug/net48/$name.dll" \
-    -parallel none -noshadow -xml "$results/$name.xml"
+  cp "$runner"/xunit.console.exe* "$runner"/xunit.runner.*.dll "$p/bin/Debug/net48/"
+  mono "$p/bin/Debug/net48/xunit.console.exe" "$p/bin/Debug/net48/$name.dll" \
+    -parallel none -noshadow -noappdomain -xml "$results/$name.xml"
 done
 python3 - "$results" <<'PY'
 import glob, sys, xml.etree.ElementTree as ET

@@ -12,7 +12,7 @@ context.load_cert_chain(cert, key)
 
 def authenticator(server, session, envelope, mechanism, auth_data):
     ok = auth_data.login.decode() == user and auth_data.password.decode() == password
-    return AuthResult(success=ok)
+    return AuthResult(success=ok, handled=False)  # a refused login is answered 535
 
 loop = asyncio.new_event_loop()
 factory = lambda: SMTP(Mailbox(maildir), authenticator=authenticator, auth_require_tls=False, auth_required=True)
