@@ -1333,7 +1333,7 @@ Public Class GoPlusServiceReWiDe
         With ReWiDeSync
           .Columns.Add(New DataColumn("SyncId", Type.GetType("System.Int32")))
           .Columns.Add(New DataColumn("CodICQRF", Type.GetType("System.String")))
-          .Columns.Add(New DataColumn("DocPlusId", Type.GetType("System.Int32")))
+          .Columns.Add(New DataColumn("DocId", Type.GetType("System.Int32")))
         End With
 
         Using SqlConnection As New SqlConnection(m_Azienda.ConnectionStringAzienda)

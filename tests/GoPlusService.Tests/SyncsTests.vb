@@ -191,7 +191,7 @@ Public Class SyncsTests
                       "INSERT INTO Sequenze (TpSeq, JSeq) VALUES ('DDT', 'A');" &
                       "INSERT INTO DocTes (DocId, TpDoc, JSeqDoc, Anno, YDoc, DDoc, JCauMaga, JDepPri, TpConto, JConto) VALUES (60, 'DDT', 'A', 2026, 3, 20261214, 'VEN', 'D1', 'C', 7);" &
                       "INSERT INTO DocRig (DocId, Riga, CaId, JCauMaga, JDep, Qt) VALUES (60, 1, 5, 'VEN', 'D1', 6);" &
-                      "INSERT INTO ReWiDeSync (OpItem, TpItem, IdItem) VALUES ('I', 'M', 0), ('I', 'C', 7), ('I', 'A', 5), ('I', 'D', 60), ('T', 'V', 60)")
+                      "INSERT INTO ReWiDeSync (OpItem, TpItem, IdItem) VALUES ('I', 'M', 0), ('I', 'C', 7), ('I', 'A', 5), ('I', 'D', 60), ('D', 'V', 60), ('T', 'V', 60)")
         File.WriteAllText(Path.Combine(Rwd, "pull", "PlusInsProdottiV2.json"), "[{""ProdottoId"": 31, ""CodProdotto"": ""BIANCO"", ""DesProdotto1"": ""Vino bianco"", ""DesProdotto2"": """", " &
             """UmMaga"": ""LT"", ""CodCategoria"": ""VIN"", ""CodClassificazione"": ""D"", ""CodStatoFisico"": ""L"", ""CodCapacita"": ""075"", ""CodColore"": ""B"", ""CodAnnata"": 2025, " &
             """CodZonaViticola"": ""C2"", ""CodDopIgp"": """", ""AttoCert"": """", ""NumCertDOP"": """", ""DataCertDOP"": 0, ""Lotti"": false, ""CodPraticaEno"": """", ""CodProdottoGes"": """", ""TitoloAlcolEff"": 12.5}]")
@@ -205,7 +205,7 @@ Public Class SyncsTests
         Assert.True(Task.Run(Sub() RunJob("ReWiDeSync")).Wait(60000))
 
         Assert.Empty(Logged().Where(Function(M) M.Contains("Errore")))
-        ' Pushed: the causal, the customer, the item, the stock document and the transfer, each queue row committed.
+        ' Pushed: the causal, the customer, the item, the stock document, its removal and transfer, each queue row committed.
         Assert.Contains("""SC""", File.ReadAllText(Path.Combine(Rwd, "pushed", "ReWiDeInsCausaliMaga.json")))
         Assert.Contains("Enoteca Spa", File.ReadAllText(Path.Combine(Rwd, "pushed", "ReWiDeInsSoggetti.json")))
         Assert.Contains("VINO75", File.ReadAllText(Path.Combine(Rwd, "pushed", "ReWiDeInsProdottiV1.json")))
@@ -213,6 +213,7 @@ Public Class SyncsTests
         Assert.Contains("""DocId"": ""60""", DocPushed)
         Assert.Contains("""CodICQRF"": ""IT001""", DocPushed)
         Assert.Contains("""DocId"": ""60""", File.ReadAllText(Path.Combine(Rwd, "pushed", "ReWiDeTraMvv.json")))
+        Assert.Contains("""DocId"": ""60""", File.ReadAllText(Path.Combine(Rwd, "pushed", "ReWiDeDelMvv.json")))
         Assert.Empty(m_Sql.Query(Db, "SELECT * FROM ReWiDeSync").Rows)
         ' Pulled: the registry's product and its stock document.
         Assert.Equal(12.5D, CDec(m_Sql.Query(Db, "SELECT Gradazione FROM Articoli WHERE Ca = 'BIANCO'").Rows(0)(0)))
