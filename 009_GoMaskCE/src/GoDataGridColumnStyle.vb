@@ -162,7 +162,6 @@ Public Class GoDataGridColumnStyle
         Const DFCS_BUTTONCHECKED As Integer = &H400
 
         Dim dc As System.IntPtr
-        dc = g.GetHdc()
         'First make a rectangle around the control
         rc.Left = bounds.X
         rc.Top = bounds.Y
@@ -177,6 +176,8 @@ Public Class GoDataGridColumnStyle
                              RowData)
         BackColorPaint.Color = BackColor
         g.FillRectangle(BackColorPaint, bounds.X, bounds.Y, bounds.Width, bounds.Height)
+        ' Taken after FillRectangle: the Graphics cannot draw while its DC is out.
+        dc = g.GetHdc()
 
         'Now draw the checkbox
         Try

@@ -1542,6 +1542,7 @@ Partial Public Class GoMaskCE
                         AddHandler grdGrid.DoubleClick, AddressOf cDataGrid_DoubleClick
                         AddHandler grdGrid.KeyDown, AddressOf cDataGrid_KeyDown
                         AddHandler grdGrid.KeyPress, AddressOf cDataGrid_KeyPress
+                        AddHandler grdGrid.PreviewKeyDown, AddressOf cDataGrid_PreviewKeyDown
                         AddHandler grdGrid.GotFocus, AddressOf cDataGrid_GotFocus
 
                         For intCounter = 1 To .GridColumnsCount

@@ -262,6 +262,8 @@ Partial Public Class GoMaskCE
                             Case Else
                                 Me.Value(.Name, True, -1, "") = 0
                         End Select
+                        ' As after ReadFileDefinitions, the value typed next is looked up again.
+                        .ValuePrevious = Nothing
 
                 End Select
             End With
@@ -594,6 +596,10 @@ Partial Public Class GoMaskCE
     End Sub
     Private Sub cDataGrid_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs)
         ControlKeyDown(CType(m_Controls.Item(CType(CType(sender, DataGrid), DataGrid).Name), GoControlCE), e)
+    End Sub
+    Private Sub cDataGrid_PreviewKeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.PreviewKeyDownEventArgs)
+        ' Mono's DataGrid takes Enter and Escape for itself unless they are input keys.
+        If e.KeyCode = Keys.Enter Or e.KeyCode = Keys.Escape Then e.IsInputKey = True
     End Sub
     Private Sub cDataGrid_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs)
         Dim DataGrid_Renamed As DataGrid

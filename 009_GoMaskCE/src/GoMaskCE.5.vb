@@ -224,9 +224,11 @@ Partial Public Class GoMaskCE
     End Sub
 
     Private Sub EventClose()
-        ' True only while Close handlers run.
+        ' True only while Close handlers run; the form closing then does not check the fields.
         m_ActiveClose = True
+        m_NoValidating = True
         RaiseEvent Close()
+        m_NoValidating = False
         m_ActiveClose = False
     End Sub
 

@@ -110,7 +110,8 @@ Partial Public Class GoMaskCE
                 GridRowData(TmpControlCE, RowIndex).Item(TmpControlCE.Item(ColumnName).DbField) = value
                 Exit Property
             End If
-            TmpControlCE.Value = value
+            ' Nothing becomes the field's empty value, as an empty text does.
+            TmpControlCE.Value = If(value, TextToValue(TmpControlCE, ""))
             If TmpControlCE.ControlIndex = -1 Then Exit Property
             If TmpControlCE.ControlType = eControlType.CheckBox Then
                 DirectCast(TmpControlCE.Container(TmpControlCE.ControlIndex), CheckBox).Checked = CBool(value)

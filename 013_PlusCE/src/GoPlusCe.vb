@@ -2291,7 +2291,12 @@ Partial Public Class GoPlusCe
 
         'Get the existing volume
 
-        Retval = waveOutGetVolume(IntPtr.Zero, OldVolume)
+        Try
+            Retval = waveOutGetVolume(IntPtr.Zero, OldVolume)
+        Catch ex As DllNotFoundException
+            ' CoreDll.dll is on Windows CE only: elsewhere no sound is played.
+            Exit Sub
+        End Try
         ' Set the volume to something different
         Dim Volume As Volumes
         ' A volume code outside "0".."5" leaves Volume at its default value of 0, which is Off, so

@@ -83,9 +83,12 @@ Public Class PlusCETests
         Return CType(Screen.Controls("GM"), GoMaskCE.GoMaskCE)
     End Function
 
-    ''' <summary>A key pressed on a field, as the keyboard hands it to the control.</summary>
+    ''' <summary>A key pressed on a field, as the message loop hands it to the control: not at all
+    ''' when the control takes it for itself; Enter comes as a character too.</summary>
     Private Shared Sub Press(ByVal Field As Control, ByVal Key As Keys)
+        If Field.PreProcessControlMessage(Message.Create(Field.Handle, &H100, New IntPtr(Key), IntPtr.Zero)) = PreProcessControlState.MessageProcessed Then Return
         GetType(Control).GetMethod("OnKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Field, {New KeyEventArgs(Key)})
+        If Key = Keys.Enter Then GetType(Control).GetMethod("OnKeyPress", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Field, {New KeyPressEventArgs(ChrW(13))})
         Application.DoEvents()
     End Sub
 
@@ -98,9 +101,12 @@ Public Class PlusCETests
 
     ''' <summary>Picks the first row of a search or list window with Enter, as the user does.</summary>
     Private Shared Sub PickFirstRow(ByVal Screen As Form)
-        Dim Grid As DataGrid = Mask(Screen).Controls.OfType(Of DataGrid).Concat(Mask(Screen).Controls.OfType(Of TabControl).SelectMany(Function(t) t.TabPages(0).Controls.OfType(Of DataGrid))).First()
-        GetType(Control).GetMethod("OnKeyPress", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Grid, {New KeyPressEventArgs(ChrW(13))})
+        Press(Grid(Screen), Keys.Enter)
     End Sub
+
+    Private Shared Function Grid(ByVal Screen As Form) As DataGrid
+        Return Mask(Screen).Controls.OfType(Of DataGrid).Concat(Mask(Screen).Controls.OfType(Of TabControl).SelectMany(Function(t) t.TabPages(0).Controls.OfType(Of DataGrid))).First()
+    End Function
 
     ' PlusCE?.xml takes in PlusCE.xml as well (Windows matching), so the current profile has its button too.
     <Fact>
@@ -127,7 +133,7 @@ Public Class PlusCETests
         Dim Updates As String = NewTempDir()
         File.WriteAllText(Path.Combine(Updates, "PlusCE.ver"), "999.000.000.000" & vbCrLf)
         File.WriteAllText(Path.Combine(Updates, "PlusCE.cab"), "cab")
-        m_Sql.Execute("AZ01", "UPDATE ParamWce SET PathAggiornamenti = '" & Updates & "'")
+        m_Sql.Execute("AZ01", "UPDATE ParamWce SET TpSoundErrMsg = '1', PathAggiornamenti = '" & Updates & "'")
         Dim WceLog As String = Path.Combine(Updates, "wceload.log")
         Environment.SetEnvironmentVariable("WCELOAD_LOG", WceLog)
         Environment.SetEnvironmentVariable("PATH", Path.Combine(RepoRoot(), "stubs", "wceload") & ":" & Environment.GetEnvironmentVariable("PATH"))
@@ -184,6 +190,12 @@ Public Class PlusCETests
         CType(GM.GetControl("CmdRigOk"), Button).PerformClick()
         Assert.Equal(1, GM.Value("TotRighe"))
         Assert.Equal("5|1", Scalar("SELECT CAST(Qt AS INTEGER) || '|' || RigaRifId FROM DocRig WHERE DocId = 2"))
+        ' Reference orders (F5): Enter marks the order, Escape leaves the list.
+        WithScreens(Sub() Press(CType(GM.GetControl("Ca"), Control), Keys.F5), "fpDocSel", Sub(List As Form)
+                                                                                       Press(Grid(List), Keys.Enter)
+                                                                                       Press(Grid(List), Keys.Escape)
+                                                                                   End Sub)
+        Assert.Equal("True", Scalar("SELECT Sel FROM WinCeDocSel"))
 
         ' Order residuals (F4): the order's open rows; the first one picked fills the row.
         GM.Focus("Ca")
@@ -199,11 +211,15 @@ Public Class PlusCETests
         WithScreens(Sub() Press(CType(GM.GetControl("Ca"), Control), Keys.F3), "fpDocRig", Sub(List As Form) PickFirstRow(List))
         Assert.Equal(5D, CDec(GM.Value("Qt")))
         Assert.NotEqual(0, GM.Value("RigaId"))
+        ' Rewritten, the row's new quantity replaces the old one in the order's delivered total.
+        EnterText(GM, "Qt", "4")
+        CType(GM.GetControl("CmdRigOk"), Button).PerformClick()
+        Assert.Equal("4", Scalar("SELECT CAST(QtEvaso AS INTEGER) FROM DocRig WHERE RigaId = 1"))
 
         GM.Focus("CmdTesOk")
         CType(GM.GetControl("CmdTesOk"), Button).PerformClick()
         Assert.Equal("True", Scalar("SELECT Confermato FROM DocTes WHERE DocId = 2"))
-        Assert.Equal("95", Scalar("SELECT CAST(QtEsi AS INTEGER) FROM Esistenze WHERE CaId = 1"))
+        Assert.Equal("96", Scalar("SELECT CAST(SUM(QtEsi) AS INTEGER) FROM Esistenze WHERE CaId = 1"))
         Assert.Equal("WINCEPRINTDOC;AZ1;CE1;1;D;2" & vbTab & "OK", File.ReadAllText(m_PrintLog).Trim())
         ' Posted: the screen starts the next document.
         Assert.Equal(0, GM.Value("DocId"))
@@ -217,9 +233,9 @@ Public Class PlusCETests
     <Theory>
     <InlineData("fwTabDes", "TabDes", "JTab", "JTab", "", "PAG", Nothing, Nothing, Nothing, "RB30")>
     <InlineData("fwCliFor", "CliFor", "RagSoc", "JConto", "", "C", "", Nothing, Nothing, "2")>
-    <InlineData("fwRecapi", "Recapiti", "RagSoc", "JRecapito", "", "C", "1", "0", Nothing, "1")>
-    <InlineData("fwCommes", "Commesse", "YCommessa", "YCommessa", "0", "2026", "A", Nothing, Nothing, "1")>
-    <InlineData("fwArtico", "Articoli", "Ca", "Ca", "", "MAG", Nothing, Nothing, Nothing, "DADO6")>
+    <InlineData("fwRecapi", "Recapiti", "RagSoc", "JRecapito", Nothing, "C", "1", "0", Nothing, "1")>
+    <InlineData("fwCommes", "Commesse", "YCommessa", "YCommessa", Nothing, "2026", "A", Nothing, Nothing, "1")>
+    <InlineData("fwArtico", "Articoli", "Ca", "Ca", Nothing, "MAG", Nothing, Nothing, Nothing, "DADO6")>
     <InlineData("fwInpDoc", "InpDoc", "DDoc", "YDoc", "0", "0", "ORC", "A", "C", "7")>
     <InlineData("fwDepVan", "DepVan", "JVano", "JVano", "A", "MAG", Nothing, Nothing, Nothing, "A01")>
     Public Sub J13_10_EachSearchWindowFillsItsGridAndReturnsThePickedRow(ByVal Window As String, ByVal Table As String, ByVal Key As String, ByVal ReturnField As String, ByVal Value As Object, ByVal Value1 As Object, ByVal Value2 As Object, ByVal Value3 As Object, ByVal Value4 As Object, ByVal Expected As String)
@@ -298,6 +314,15 @@ Public Class PlusCETests
         Return Screen
     End Function
 
+    ''' <summary>Escape until the screen is left (the item field empty): no message, no field check.</summary>
+    Private Shared Sub Leave(ByVal Screen As Form)
+        Dim Boxes As New MessageBoxes()
+        Boxes.Run(Sub() Press(Mask(Screen).ActiveControl, Keys.Escape))
+        If Not Screen.IsDisposed Then Boxes.Run(Sub() Press(Mask(Screen).ActiveControl, Keys.Escape))
+        Assert.Empty(Boxes.Texts)
+        Assert.True(Screen.IsDisposed)
+    End Sub
+
     Private Shared Sub Click(ByVal GM As GoMaskCE.GoMaskCE, ByVal Name As String)
         GM.Focus(Name)
         CType(GM.GetControl(Name), Button).PerformClick()
@@ -313,7 +338,10 @@ Public Class PlusCETests
         Click(GM, "CmdOk")
         Assert.Equal("90", Scalar("SELECT CAST(QtEsi AS INTEGER) FROM Esistenze WHERE JDep = 'MAG' AND CaId = 1"))
         Assert.Equal("100|90|CE1", Scalar("SELECT printf('%d|%d|%s', QtPrima, Qt, UtenteIns) FROM WinCeRettifiche"))
-        Screen.Dispose()
+        ' The same item read again is looked up again, with the stock just written.
+        EnterText(GM, "Ca", "VITE6")
+        Assert.Equal(90D, CDec(GM.Value("Qt")))
+        Leave(Screen)
     End Sub
 
     <Fact>
@@ -330,7 +358,7 @@ Public Class PlusCETests
         Assert.Equal("2|EAN", Scalar("SELECT CaId || '|' || IdBarCode FROM BarCode WHERE CaBarCode = '8009999999999'"))
         Assert.Equal("0.07", Scalar("SELECT printf('%.2f', Pz) FROM Listini WHERE JListino = 'L1' AND CaId = 2 ORDER BY DValidita DESC LIMIT 1"))
         Assert.Equal("WINCEPRINTETI;AZ1;CE1;3;2;2" & vbTab & "OK", File.ReadAllText(m_PrintLog).Trim())
-        Screen.Dispose()
+        Leave(Screen)
     End Sub
 
     <Fact>
@@ -343,7 +371,7 @@ Public Class PlusCETests
         EnterText(GM, "NEtichette", "3")
         Click(GM, "CmdOk")
         Assert.Equal("WINCEPRINTETI;AZ1;CE1;4;1;3" & vbTab & "OK", File.ReadAllText(m_PrintLog).Trim())
-        Screen.Dispose()
+        Leave(Screen)
     End Sub
 
     <Fact>
@@ -355,16 +383,16 @@ Public Class PlusCETests
         Assert.Equal(100D, CDec(GM.Value("Qt")))
         EnterText(GM, "Qt", "98")
         Click(GM, "CmdOk")
-        EnterText(GM, "Ca", "DADO6")
-        Click(GM, "CmdOk")
+        ' The same item read again is looked up again: the quantity proposed is the stock not counted yet.
         EnterText(GM, "Ca", "VITE6")
-        ' The quantity proposed is the stock not counted yet.
         Assert.Equal(2D, CDec(GM.Value("Qt")))
         Assert.Equal(98D, CDec(GM.Value("QtRil")))
         Click(GM, "CmdOk")
+        EnterText(GM, "Ca", "DADO6")
+        Click(GM, "CmdOk")
         Assert.Equal(105D, CDec(GM.Value("TotQt")))
         Assert.Equal("2|MAG|98", Scalar("SELECT printf('%d|%s|%d', COUNT(*), MIN(JDep), MAX(Qt)) FROM WinCeInventario WHERE CaId = 1"))
-        Screen.Dispose()
+        Leave(Screen)
     End Sub
 
     <Fact>
@@ -378,7 +406,7 @@ Public Class PlusCETests
         Click(GM, "CmdOk")
         Assert.Equal("B02", Scalar("SELECT JUbiArt FROM Articoli WHERE CaId = 1"))
         Assert.Equal("0.09", Scalar("SELECT printf('%.2f', Pz) FROM Listini WHERE JListino = 'L2' AND CaId = 1 ORDER BY DValidita DESC LIMIT 1"))
-        Screen.Dispose()
+        Leave(Screen)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -8,6 +8,8 @@ SELECT @HostId, @AppId, @DDoc / 10000, a.TpDoc, a.JSeqDoc,
        COALESCE(@TpConto, 'N'), COALESCE(@JConto, 0), COALESCE(@TpContoDest, 'N'), COALESCE(@JContoDest, 0), COALESCE(@JRecapito, 0),
        COALESCE(@JValuta, ''), COALESCE(@JListino, ''), COALESCE(@JIva, '')
 FROM WinCeTerminaliApp a WHERE a.AppId = @AppId AND COALESCE(@DocIdIn, 0) = 0;
+UPDATE DocRig SET QtEvaso = QtEvaso + @Qt - COALESCE((SELECT r.Qt FROM DocRig r WHERE r.RigaId = @RigaId), 0),
+       Evaso = CASE WHEN QtEvaso + @Qt - COALESCE((SELECT r.Qt FROM DocRig r WHERE r.RigaId = @RigaId), 0) >= Qt THEN 'S' ELSE 'N' END WHERE RigaId = @RigaRifId AND COALESCE(@RigaRifId, 0) > 0;
 UPDATE DocRig SET RigaRifId = @RigaRifId, CaId = @CaId, VarId = @VarId, DesArt = @DesArt, Um = @Um, YLotto = @YLotto,
        DScadenza = @DScadenza, Qt = @Qt, PzOff = @PzOff, JImballoPck = @JImballoPck,
        PzNetto = COALESCE((SELECT Pz FROM Listini l WHERE l.JValuta = @JValuta AND l.JListino = @JListino AND l.CaId = @CaId AND l.DValidita <= @DDoc ORDER BY DValidita DESC LIMIT 1), PzNetto),
@@ -22,7 +24,6 @@ FROM (SELECT COALESCE((SELECT Pz FROM Listini l WHERE l.JValuta = @JValuta AND l
                        AND l.VarId = COALESCE(@VarId, 0) AND l.DValidita <= @DDoc ORDER BY DValidita DESC LIMIT 1), 0) AS Pz) p
 LEFT JOIN Articoli a ON a.CaId = @CaId
 WHERE COALESCE(@RigaId, 0) = 0;
-UPDATE DocRig SET QtEvaso = QtEvaso + @Qt, Evaso = CASE WHEN QtEvaso + @Qt >= Qt THEN 'S' ELSE 'N' END WHERE RigaId = @RigaRifId AND COALESCE(@RigaRifId, 0) > 0;
 SELECT d.DocId AS "@DocId", d.Anno AS "@Anno", d.YDoc AS "@YDoc",
        CAST(strftime('%Y%m%d', 'now', 'localtime') AS INTEGER) AS "@DateNow", strftime('%H:%M', 'now', 'localtime') AS "@TimeNow",
        (SELECT COALESCE(SUM(Qt), 0) FROM DocRig WHERE DocId = d.DocId) AS "@TotQt",

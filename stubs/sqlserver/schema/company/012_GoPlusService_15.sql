@@ -118,7 +118,8 @@ CREATE TABLE IF NOT EXISTS Esistenze (
     CaId INT NOT NULL,
     VarId INT NOT NULL DEFAULT 0,
     YLotto VARCHAR(30) NOT NULL DEFAULT '' COLLATE NOCASE,
-    QtEsi DECIMAL(18,5) NOT NULL DEFAULT 0
+    QtEsi DECIMAL(18,5) NOT NULL DEFAULT 0,
+    PRIMARY KEY (JDep, CaId, VarId, YLotto)
 );
 
 -- DAA (excise documents) imported from xml files: header found by the recipient's VAT number.
