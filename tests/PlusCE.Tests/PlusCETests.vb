@@ -99,9 +99,11 @@ Public Class PlusCETests
         Press(CType(GM.GetControl(Name), Control), Keys.Enter)
     End Sub
 
-    ''' <summary>Picks the first row of a search or list window with Enter, as the user does.</summary>
+    ''' <summary>Picks the first row of a search or list window with Enter, as the user does; a window
+    ''' still open then is closed, for the test to go on to its checks.</summary>
     Private Shared Sub PickFirstRow(ByVal Screen As Form)
         Press(Grid(Screen), Keys.Enter)
+        If Screen.Visible Then Screen.Close()
     End Sub
 
     Private Shared Function Grid(ByVal Screen As Form) As DataGrid
@@ -191,10 +193,14 @@ Public Class PlusCETests
         Assert.Equal(1, GM.Value("TotRighe"))
         Assert.Equal("5|1", Scalar("SELECT CAST(Qt AS INTEGER) || '|' || RigaRifId FROM DocRig WHERE DocId = 2"))
         ' Reference orders (F5): Enter marks the order, Escape leaves the list.
+        Dim Left As Boolean
         WithScreens(Sub() Press(CType(GM.GetControl("Ca"), Control), Keys.F5), "fpDocSel", Sub(List As Form)
                                                                                        Press(Grid(List), Keys.Enter)
                                                                                        Press(Grid(List), Keys.Escape)
+                                                                                       Left = Not List.Visible
+                                                                                       List.Close()
                                                                                    End Sub)
+        Assert.True(Left)
         Assert.Equal("True", Scalar("SELECT Sel FROM WinCeDocSel"))
 
         ' Order residuals (F4): the order's open rows; the first one picked fills the row.
