@@ -261,13 +261,12 @@ Public Class FatSdiSyncTests
 
         FatSdi.FatSdiDebug()
 
-        Dim Mail As String = m_Smtp.Messages().Single()
+        Dim Mail As String = m_Smtp.DecodedMessages().Single()
         Assert.Contains("To: debug@mailreport.example", Mail)
         Assert.Contains("Subject: Report errori FatSdi - Azienda Uno", Mail)
-        Dim Body As String = Text.Encoding.UTF8.GetString(Convert.FromBase64String(Mail.Substring(Mail.IndexOf(vbLf & vbLf)).Trim()))
-        Assert.Contains("Errore nella trasmissione del file X.xml al SdI", Body)
-        Assert.Contains(" 9:30:00<", Body)
-        Assert.DoesNotContain("Messaggio", Body)
+        Assert.Contains("Errore nella trasmissione del file X.xml al SdI", Mail)
+        Assert.Contains(" 9:30:00<", Mail)
+        Assert.DoesNotContain("Messaggio", Mail)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
