@@ -54,7 +54,7 @@ Public Class Form1
         CmdString = "WINCEPRINTDOC;" & m_Azienda & ";" & m_Utente & ";" & AppId.ToString & ";" & TpDoc & ";" & DocId.ToString
 
         Try
-            Dim Client As New TcpClient()
+            Using Client As New TcpClient()
             ' The Long port is narrowed to Integer. Outside 0–65535 Connect throws, and the catch
             ' reports it as a communication error.
             Client.Connect(m_ServerAddress, m_ServerPort)
@@ -83,7 +83,8 @@ Public Class Form1
             Stream.Close()
             Client.Close()
 
-            MsgBox("Documento stampato")
+            If Result Then MsgBox("Documento stampato") Else MsgBox("Stampa non eseguita (" & answer & ")")
+            End Using
         Catch exc As Exception
             MsgBox("Errore di comunicazione con il server (" & exc.Message & ")")
         End Try
@@ -99,7 +100,7 @@ Public Class Form1
         CmdString = "WINCEPRINTETI;" & m_Azienda & ";" & m_Utente & ";" & AppId.ToString & ";" & CaId.ToString & ";" & NEtichette.ToString
 
         Try
-            Dim Client As New TcpClient()
+            Using Client As New TcpClient()
             Client.Connect(m_ServerAddress, m_ServerPort)
 
             Dim Stream As NetworkStream = Client.GetStream()
@@ -121,7 +122,8 @@ Public Class Form1
             Stream.Close()
             Client.Close()
 
-            MsgBox("Etichetta stampata")
+            If Result Then MsgBox("Etichetta stampata") Else MsgBox("Stampa non eseguita (" & answer & ")")
+            End Using
         Catch exc As Exception
             MsgBox("Errore di comunicazione con il server (" & exc.Message & ")")
         End Try
