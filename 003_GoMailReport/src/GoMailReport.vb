@@ -854,6 +854,7 @@ Public Class GoMailReport
                 Dim SqlDb As SqlDataReader
                 SqlDb = SqlCmd.ExecuteReader
                 Do While SqlDb.Read
+                    m_QueryExcelRowsCount += 1
                     XlsRowCurrent = XlsCreateRow()
                     For I As Integer = 1 To m_Columns.Count
                         Dim Column As GoMailReportColumn
@@ -1142,7 +1143,7 @@ Public Class GoMailReport
                         CurrentValue = GoDataToDate(Value)
                     End If
                 Case GoMailReportColumn.eVarType.VarTimeShort
-                    XlsCell.DataType = CellValues.Date
+                    XlsCell.DataType = CellValues.[String]
                     If TotalStyle = eExcelTotalStyle.TotalNormal Then
                         XlsCell.StyleIndex = eExcelCellStyle.StyleTotalTimeShort
                     ElseIf TotalStyle = eExcelTotalStyle.TotalSheet Then
@@ -1179,9 +1180,9 @@ Public Class GoMailReport
                         XlsCell.StyleIndex = eExcelCellStyle.StyleRowBoolean
                     End If
                     If TotalStyle = eExcelTotalStyle.TotalNormal Or TotalStyle = eExcelTotalStyle.TotalSheet Or Not String.IsNullOrEmpty(Column.CellFormula) Then
-                        CurrentValue = "FALSE"
+                        CurrentValue = "0"
                     Else
-                        CurrentValue = IIf(Value, "TRUE", "FALSE")
+                        CurrentValue = IIf(Value, "1", "0")
                     End If
                 Case Else
                     XlsCell.DataType = CellValues.[String]
@@ -1892,6 +1893,7 @@ Public Class GoMailReport
         ' after it.
         ObjExcelCn.Open(m_ConnectionStringExcelAdoDb & "Data Source=" & FileName & ";")
         Dim ObjExcelRs As Object
+        Try
         ObjExcelRs = CreateObject("ADODB.Recordset")
         ObjExcelRs.CursorLocation = 3
         ObjExcelRs.Open("SELECT * FROM [Sheet1$]", ObjExcelCn, 3, 3)
@@ -1935,7 +1937,9 @@ Public Class GoMailReport
                 SqlDb.Close()
             End Using
         End Using
-        ObjExcelCn.Close()
+        Finally
+            ObjExcelCn.Close()
+        End Try
     End Sub
 
     ''' <summary>
@@ -2035,13 +2039,13 @@ Public Class GoMailReport
 
     ''' <summary>
     ''' Asks sp_GetDecimali for the number of decimals to use for a type char and a code, opening a
-    ''' new connection on every call. It builds its own connection string, so m_ConnectionString
-    ''' must end with ";" here too.
+    ''' new connection on every call. It uses GetConnectionString, so m_ConnectionString
+    ''' must end with ";" here too when DataBaseName is set.
     ''' </summary>
     Function GetDecimali(TpDecimali As String, JDecimali As String) As Integer
         Dim NDecimali As Integer = 0
 
-        Using SqlConn As New SqlConnection(m_ConnectionString & "Database=" & m_DataBaseName & ";")
+        Using SqlConn As New SqlConnection(GetConnectionString)
             SqlConn.Open()
             Using SqlCmd As SqlCommand = New SqlCommand("sp_GetDecimali", SqlConn)
                 With SqlCmd
