@@ -10,9 +10,13 @@ Public Class FrmMailTo
 
         ' Index 0 is the executable path, so the first real argument carries the database and the
         ' SMTP user joined by a comma, e.g. "Ditta01,ABC".
-        Dim Args As String() = Environment.GetCommandLineArgs(1).Split(","c)
-        m_CommandLineArgs = Args
-        Me.Text = "Invio mail di test: " & Environment.GetCommandLineArgs(1)
+        If Environment.GetCommandLineArgs().Length < 2 Then
+            m_CommandLineArgs = New String() {}
+        Else
+            Dim Args As String() = Environment.GetCommandLineArgs(1).Split(","c)
+            m_CommandLineArgs = Args
+            Me.Text = "Invio mail di test: " & Environment.GetCommandLineArgs(1)
+        End If
         txtMailTo.Text = "utente.test@posta.example"
 
     End Sub
@@ -176,7 +180,7 @@ Public Class FrmMailTo
             Else
                 'STARTTLS => SSL/TLS (SMTPSSL)
 
-                Dim msg As New MailMessage()
+                Using msg As New MailMessage()
                 msg.From = New MailAddress(Recipient)
                 With msg
                     .To.Add(MailTo)
@@ -185,7 +189,7 @@ Public Class FrmMailTo
 
                     .IsBodyHtml = False
                 End With
-                Dim client As SmtpClient = New SmtpClient(SmtpSrv)
+                Using client As SmtpClient = New SmtpClient(SmtpSrv)
                 ' Port 0 leaves the SmtpClient default of 25.
                 If Port <> 0 Then client.Port = CInt(Port)
                 client.EnableSsl = Ssl
@@ -212,6 +216,8 @@ Public Class FrmMailTo
                 End If
 
                 client.Send(msg)
+                End Using
+                End Using
 
             End If
             ' This line is reached only when no step above threw.
