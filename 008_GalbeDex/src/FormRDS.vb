@@ -61,6 +61,7 @@ Public Class FormRDS
                 m_Path,
                 Microsoft.VisualBasic.FileIO.SearchOption.SearchTopLevelOnly,
                 "*.dat")
+                Try
 
                 ' A file still held open by its writer fails the exclusive open, so it is skipped
                 ' until a later tick.
@@ -100,6 +101,8 @@ Public Class FormRDS
 
                 End If
 
+                Catch
+                End Try
             Next
 
         Catch ex As Exception
@@ -135,8 +138,8 @@ Public Class FormRDS
                 ' example, "000012" means a 12-byte field.
                 startIndex += fs.Read(buffer, 0, DIMSIZE)
 
-                ' A header that is not numeric throws, which ends the whole scan for this tick.
-                Dim fieldSize As Short = Convert.ToInt16(System.Text.Encoding.ASCII.GetString(buffer))
+                ' A header that is not numeric throws, which skips this file for this tick.
+                Dim fieldSize As Integer = Convert.ToInt32(System.Text.Encoding.ASCII.GetString(buffer))
 
                 Dim data As String = ""
                 ' A zero length leaves the field empty and reads no data bytes.
