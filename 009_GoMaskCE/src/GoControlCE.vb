@@ -465,13 +465,13 @@ Public Class GoControlCE
         End Set
     End Property
     ''' <summary>
-    ''' Appends Name to the comma-separated KeyFunction list unless it is already there. Name must
-    ''' not be Nothing, because String.IndexOf throws on a null argument.
+    ''' Appends Name to the comma-separated KeyFunction list unless it is already there as a whole
+    ''' entry. Name must not be Nothing.
     ''' </summary>
     Public Sub KeyFunctionAdd(ByVal Name As String)
         ' The presence test ignores letter case under the current culture, so "save" counts as
         ' present when the list holds "Save".
-        If m_KeyFunction.IndexOf(Name, StringComparison.CurrentCultureIgnoreCase) = -1 Then
+        If ("," & m_KeyFunction & ",").IndexOf("," & Name & ",", StringComparison.CurrentCultureIgnoreCase) = -1 Then
             ' The first entry gets no leading comma. Starting from "", adding "Save" gives "Save",
             ' then adding "Print" gives "Save,Print". IIf evaluates both branches, which does no
             ' harm here because each is a plain string expression.
