@@ -69,6 +69,7 @@ Partial Public Class GoMaskCE
 
         ' The definition file is read from the Forms folder next to the executing assembly.
         xmlReader = New XmlTextReader(System.IO.Path.Combine(System.IO.Path.Combine(m_PathApp, "Forms"), m_FileDef))
+        Try
         ' With no resolver, external DTDs and entities referenced by the file are not fetched.
         xmlReader.XmlResolver = Nothing
 
@@ -505,7 +506,9 @@ Partial Public Class GoMaskCE
             End Select
         End While
 
-        xmlReader.Close()
+        Finally
+            xmlReader.Close()
+        End Try
 
         'Reimposto i valori di default
         For Each myForm In m_Controls
