@@ -982,7 +982,7 @@ Partial Public Class GoMaskCE
                                     If .LabelWidth = -999 Then
                                         ' The SPRING sentinel is replaced by the label's measured
                                         ' width plus 2 pixels.
-                                        .LabelWidth = CType(Me.CreateGraphics.MeasureString(.LabelText, .LabelFont).Width, Int32) + 2
+                                        .LabelWidth = CType(Graphics.MeasureString(.LabelText, .LabelFont).Width, Int32) + 2
                                     End If
 
                                     Select Case .LabelPosition
@@ -1219,6 +1219,8 @@ Partial Public Class GoMaskCE
 
 
         Next objControl
+
+        Graphics.Dispose()
 
         ctlControlsGroup = Me.Controls
         strPage = ""
