@@ -209,6 +209,7 @@ Partial Public Class GoMaskCE
 
 		GetNameFirstControlOnPage = ""
 		cControlPage = CType(m_ControlsPage.Item(Page), GoControlPageCE)
+		If cControlPage.ControlStartIndex = 0 Then Exit Function
 		For i = cControlPage.ControlStartIndex To cControlPage.ControlEndIndex
 			cControl = CType(m_Controls.Item(i), GoControlCE)
 			With cControl
@@ -722,6 +723,9 @@ Partial Public Class GoMaskCE
         posY = (PictureBox1.Height \ 2 - CInt(SizeF.Height)) \ 2 + PictureBox1.Height \ 2 - 1
         posX = (PictureBox1.Width - CInt(SizeF.Width)) \ 2
         e.Graphics.DrawString(cControl.Text, cControl.Font, BrushText1, posX, posY)
+        Pen1.Dispose()
+        BrushText1.Dispose()
+        BrushBack.Dispose()
     End Sub
     Private Sub cKeyFunction_Click(ByVal sender As Object, ByVal e As System.EventArgs)
         ' The key code is applied to the currently active control, not to the control behind the
@@ -759,14 +763,17 @@ Partial Public Class GoMaskCE
                         ' Width - 1 and Height - 1 keep the one-pixel border inside the label box
                         ' area.
                         e.Graphics.DrawRectangle(PenLabelBox, cControl.TextLeft, cControl.TextTop, cControl.TextWidth - 1, cControl.TextHeight - 1)
+                        PenLabelBox.Dispose()
                         ' TableIndex = -1 means the control has no surrounding table frame.
                         If cControl.TableIndex = -1 Then Continue For
                         PenLabelBox = New Pen(cControl.TableBorderColor, 1)
                         e.Graphics.DrawRectangle(PenLabelBox, cControl.TableLeft, cControl.TableTop, cControl.TableWidth, cControl.TableHeight)
+                        PenLabelBox.Dispose()
                     Case eControlType.TextBox
                         If cControl.TableIndex = -1 Then Continue For
                         PenTextBox = New Pen(cControl.TableBorderColor, 1)
                         e.Graphics.DrawRectangle(PenTextBox, cControl.TableLeft, cControl.TableTop, cControl.TableWidth, cControl.TableHeight)
+                        PenTextBox.Dispose()
                     Case eControlType.DataGrid
                         PenDataGrid = New Pen(cControl.BorderColor, 1)
                         For ii = 1 To cControl.GridColumnsCount
@@ -777,12 +784,14 @@ Partial Public Class GoMaskCE
                                 End Select
                             End If
                         Next
+                        PenDataGrid.Dispose()
                     Case eControlType.Line
                         PenLine = New Pen(cControl.BorderColor, cControl.BorderWidth)
                         ' Width and Height are offsets from the start point. For example, Left 10,
                         ' Top 50, Width 200, Height 0 draws a horizontal line from (10,50) to
                         ' (210,50).
                         e.Graphics.DrawLine(PenLine, cControl.Left, cControl.Top, cControl.Left + cControl.Width, cControl.Top + cControl.Height)
+                        PenLine.Dispose()
                 End Select
             End If
         Next
