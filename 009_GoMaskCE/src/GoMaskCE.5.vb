@@ -240,6 +240,7 @@ Partial Public Class GoMaskCE
         Graphs = Me.CreateGraphics()
         ' Row height is the measured height of "W" in the control font.
         StringFormat = Graphs.MeasureString("W", ControlFont)
+        Graphs.Dispose()
         RowHeight = StringFormat.Height
         ' Only the part before "X" is used, as a row count. "3X20" with a 13-pixel row height
         ' gives 3*13+2 = 41.
