@@ -75,6 +75,10 @@ Partial Public Class GoMaskCE
             Dim TmpControlCE As GoControlCE = DirectCast(m_Controls.Item(Name), GoControlCE)
 
             TmpControlCE.VarType = value
+
+            ' With no real control, only the stored type is kept.
+            If TmpControlCE.ControlIndex = -1 Then Exit Property
+
             Select Case TmpControlCE.ControlType
                 Case eControlType.TextBox
                     With CType(CType(TmpControlCE.Container, Control.ControlCollection)(TmpControlCE.ControlIndex), TextBox)
@@ -200,9 +204,8 @@ Partial Public Class GoMaskCE
         Get
             Dim TmpControlCE As GoControlCE = DirectCast(m_Controls.Item(Name), GoControlCE)
 
-            ' Case-insensitive substring search over the comma-separated list, not a comparison of
-            ' whole entries.
-            Return Not (TmpControlCE.KeyFunction.IndexOf(FunctionName, StringComparison.CurrentCultureIgnoreCase) = -1)
+            ' Case-insensitive comparison of whole entries in the comma-separated list.
+            Return HasKeyFunction(TmpControlCE.KeyFunction, FunctionName)
         End Get
         Set(ByVal value As Boolean)
             Dim TmpControlCE As GoControlCE = DirectCast(m_Controls.Item(Name), GoControlCE)
@@ -210,7 +213,7 @@ Partial Public Class GoMaskCE
             If value Then
                 ' Appends only when the name is not already in the list, so enabling twice adds no
                 ' duplicate.
-                If TmpControlCE.KeyFunction.IndexOf(FunctionName, StringComparison.CurrentCultureIgnoreCase) = -1 Then
+                If Not HasKeyFunction(TmpControlCE.KeyFunction, FunctionName) Then
                     ' The first entry goes in without a comma, so "" plus "F2" gives "F2", and
                     ' adding "F5" then gives "F2,F5".
                     If TmpControlCE.KeyFunction = "" Then
@@ -220,13 +223,24 @@ Partial Public Class GoMaskCE
                     End If
                 End If
             Else
-                ' Removes every occurrence of the name as plain text, then collapses the doubled
-                ' comma and drops spaces. Example: "F1,F2,F3" without "F2" becomes "F1,,F3", then
-                ' "F1,F3".
-                TmpControlCE.KeyFunction() = TmpControlCE.KeyFunction.Replace(FunctionName, "").Replace(",,", ",").Replace(" ", "")
+                ' Removes every entry equal to the name, ignoring case, and drops spaces and empty
+                ' entries. Example: "F1,F2,F3" without "F2" becomes "F1,F3".
+                Dim Kept As New System.Collections.Generic.List(Of String)
+                For Each Entry As String In TmpControlCE.KeyFunction.Replace(" ", "").Split(","c)
+                    If Entry <> "" AndAlso String.Compare(Entry, FunctionName.Trim(), True) <> 0 Then
+                        Kept.Add(Entry)
+                    End If
+                Next
+                TmpControlCE.KeyFunction() = String.Join(",", Kept.ToArray())
             End If
         End Set
     End Property
+    Private Function HasKeyFunction(ByVal List As String, ByVal FunctionName As String) As Boolean
+        For Each Entry As String In List.Split(","c)
+            If String.Compare(Entry.Trim(), FunctionName.Trim(), True) = 0 Then Return True
+        Next
+        Return False
+    End Function
     Public WriteOnly Property KeyFunctionText(ByVal Name As String) As String
         Set(ByVal value As String)
             Dim TmpControlCE As GoControlCE = DirectCast(m_Controls.Item(Name), GoControlCE)
