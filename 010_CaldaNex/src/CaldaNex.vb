@@ -19,11 +19,13 @@ Public Class CaldaNex
     Private m_CommandTimeout As Int16
     Private m_Timer As System.Threading.Timer
     ''' <summary>
-    ''' Keyed by JTab alone and kept across scans and companies, so a connection opened once is
+    ''' Keyed by company and JTab and kept across scans, so a connection opened once is
     ''' reused on every later scan.
     ''' </summary>
     Private m_MesMqtt As Dictionary(Of String, GoPlusMesMqtt) = New Dictionary(Of String, GoPlusMesMqtt)
     Private m_MesOpcUa As Dictionary(Of String, GoPlusMesOpcUa) = New Dictionary(Of String, GoPlusMesOpcUa)
+    ' MQTT machines whose last subscription load failed; they are not connected until a load succeeds.
+    Private m_MqttReload As HashSet(Of GoPlusMesMqtt) = New HashSet(Of GoPlusMesMqtt)
 
     Protected Overrides Sub OnStart(ByVal args() As String)
         m_DirProgrammi = ""
@@ -191,8 +193,10 @@ Public Class CaldaNex
                         ' created, and only Restart is refreshed from the row. A change of
                         ' host, port or other settings is picked up only after a service
                         ' restart.
-                        If m_MesMqtt.ContainsKey(JTab) Then
-                            m_MesMqtt(JTab).Restart = CType(dr("Restart"), Boolean)
+                        Dim Key As String = Azienda.Azienda & "|" & JTab
+                        If m_MesMqtt.ContainsKey(Key) Then
+                            m_MesMqtt(Key).Restart = CType(dr("Restart"), Boolean)
+                            If m_MqttReload.Contains(m_MesMqtt(Key)) Then LoadMqttSubscriptions(Azienda, m_MesMqtt(Key))
                         Else
                             ' New machines start with Restart False because their
                             ' subscriptions are loaded right below, before the first connect.
@@ -207,7 +211,7 @@ Public Class CaldaNex
                                 .Restart = False,
                                 .ConnectionString = ConnectionString
                             }
-                            m_MesMqtt.Add(JTab, MesMqtt)
+                            m_MesMqtt.Add(Key, MesMqtt)
                             LoadMqttSubscriptions(Azienda, MesMqtt)
                         End If
                     Loop
@@ -215,13 +219,14 @@ Public Class CaldaNex
                 End Using
             End Using
             ' Loops over every machine in the dictionary, including ones added for other
-            ' companies. A machine that is not connected is simply connected with the
-            ' subscriptions it already has. A connected one with Restart set is disconnected,
-            ' given a fresh subscription list and reconnected. An exception from any machine
-            ' ends the loop for this call.
+            ' companies. A machine that is not connected is connected with the subscriptions
+            ' it already has, unless their last load failed. A connected one with Restart set
+            ' is disconnected, given a fresh subscription list and reconnected. An exception
+            ' from any machine ends the loop for this call.
             For Each MesMqtt As GoPlusMesMqtt In m_MesMqtt.Values
                 If Not MesMqtt.IsConnected Then
                     'Non è connesso ad MqttServer: connessione
+                    If m_MqttReload.Contains(MesMqtt) Then Continue For
                     If m_Debug Then
                         EventLog.WriteEntry("CaldaNex-Debug (" & Azienda.Azienda & ") - Mqtt Connect")
                     End If
@@ -235,6 +240,7 @@ Public Class CaldaNex
                     End If
                     MesMqtt.Disconnect().Wait()
                     LoadMqttSubscriptions(Azienda, MesMqtt)
+                    If m_MqttReload.Contains(MesMqtt) Then Continue For
                     If m_Debug Then
                         EventLog.WriteEntry("CaldaNex-Debug (" & Azienda.Azienda & ") - Mqtt Reconnect")
                     End If
@@ -283,8 +289,9 @@ Public Class CaldaNex
                     Dim dr As SqlClient.SqlDataReader = comm.ExecuteReader
                     Do While dr.Read()
                         Dim JTab As String = CType(dr("JTab"), String)
-                        If m_MesOpcUa.ContainsKey(JTab) Then
-                            m_MesOpcUa(JTab).Restart = CType(dr("Restart"), Boolean)
+                        Dim Key As String = Azienda.Azienda & "|" & JTab
+                        If m_MesOpcUa.ContainsKey(Key) Then
+                            m_MesOpcUa(Key).Restart = CType(dr("Restart"), Boolean)
                         Else
                             Dim MesOpcUa As GoPlusMesOpcUa = New GoPlusMesOpcUa(EventLog) With {
                                 .MachineCode = JTab,
@@ -300,16 +307,18 @@ Public Class CaldaNex
                                 .Restart = False,
                                 .ConnectionString = ConnectionString
                             }
-                            m_MesOpcUa.Add(JTab, MesOpcUa)
+                            m_MesOpcUa.Add(Key, MesOpcUa)
                             LoadOpcUaSubscriptions(Azienda, MesOpcUa)
                         End If
                     Loop
                     dr.Close()
                 End Using
             End Using
-            ' Same connect and restart rules as the MQTT loop. Pending values are then sent to
-            ' every machine in the dictionary on each scan.
-            For Each MesOpcUa As GoPlusMesOpcUa In m_MesOpcUa.Values
+            ' Connects and restarts much like the MQTT loop, but only this company's machines.
+            ' Pending values are then sent to each of them on each scan.
+            For Each MacKey As String In m_MesOpcUa.Keys
+                If Not MacKey.StartsWith(Azienda.Azienda & "|", StringComparison.Ordinal) Then Continue For
+                Dim MesOpcUa As GoPlusMesOpcUa = m_MesOpcUa(MacKey)
                 If Not MesOpcUa.IsConnected Then
                     'Non è connesso ad OpcuaServer: connessione
                     If m_Debug Then
@@ -343,8 +352,8 @@ Public Class CaldaNex
         Try
             Dim ConnectionString As String = m_ConnectionString & "Database=" & Azienda.NomeDb & ";"
             ' The list is cleared before reading, so a failed query leaves the machine with an
-            ' empty or partial list. The error is only logged, and the caller still goes on to
-            ' connect.
+            ' empty or partial list. The error is logged and the machine is kept for another
+            ' load; it is not connected until a load succeeds.
             MesMqtt.Subscriptions.Clear()
             Using db As SqlClient.SqlConnection = New SqlClient.SqlConnection(ConnectionString)
                 db.Open()
@@ -364,7 +373,9 @@ Public Class CaldaNex
                     dr.Close()
                 End Using
             End Using
+            m_MqttReload.Remove(MesMqtt)
         Catch ex As Exception
+            m_MqttReload.Add(MesMqtt)
             EventLog.WriteEntry("CaldaNex-Error (" & Azienda.Azienda & ") - LoadMqttSubscriptions: " & ex.Message)
         End Try
     End Sub
@@ -372,7 +383,7 @@ Public Class CaldaNex
     Private Sub LoadOpcUaSubscriptions(ByRef Azienda As GoAzienda, ByRef MesOpcUa As GoPlusMesOpcUa)
         Try
             Dim ConnectionString As String = m_ConnectionString & "Database=" & Azienda.NomeDb & ";"
-            ' Same rule as for MQTT: a failed query leaves an empty or partial list, and
+            ' As for MQTT, a failed query leaves an empty or partial list, but here
             ' connecting still goes ahead.
             MesOpcUa.Subscriptions.Clear()
             Using db As SqlClient.SqlConnection = New SqlClient.SqlConnection(ConnectionString)
@@ -426,10 +437,11 @@ Public Class CaldaNex
 
     Private Sub ConfermaInvioDatiDriverOpcUa(ByRef Azienda As GoAzienda, ByVal ConnectionString As String, ByRef Reader As SqlDataReader)
         ' Date packed into one integer as year*10000 + month*100 + day.
-        Dim MesDate As Integer = (Convert.ToInt32(Now.Year) * 10000 + Convert.ToInt32(Now.Month) * 100) + Convert.ToInt32(Now.Day)
+        Dim Adesso As DateTime = Now
+        Dim MesDate As Integer = (Convert.ToInt32(Adesso.Year) * 10000 + Convert.ToInt32(Adesso.Month) * 100) + Convert.ToInt32(Adesso.Day)
         ' Time packed the same way, so 14:05:09 gives 140509. The same pair is written both as
         ' the delivery time and as DFine and TFine of the work-order row.
-        Dim MesTime As Integer = (Convert.ToInt32(Now.Hour) * 10000 + Convert.ToInt32(Now.Minute) * 100) + Convert.ToInt32(Now.Second)
+        Dim MesTime As Integer = (Convert.ToInt32(Adesso.Hour) * 10000 + Convert.ToInt32(Adesso.Minute) * 100) + Convert.ToInt32(Adesso.Second)
         Using db As SqlClient.SqlConnection = New SqlClient.SqlConnection(ConnectionString)
             db.Open()
             Using cmd As SqlClient.SqlCommand = New SqlClient.SqlCommand("sp_MacchineOpeMesData_Ins", db)
