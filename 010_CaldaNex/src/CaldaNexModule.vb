@@ -3,7 +3,7 @@ Module CaldaNexModule
     Public Function TextDateToGoData(Value As String) As Integer
         Dim Ret As Integer = 0
         Try
-            Dim TmpDate As Date = Date.Parse(Value)
+            Dim TmpDate As Date = Date.Parse(Value).ToLocalTime
             Ret = (TmpDate.Year * 10000) + (TmpDate.Month * 100) + (TmpDate.Day)
         Catch ex As Exception
 

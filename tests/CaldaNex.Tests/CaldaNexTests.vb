@@ -133,9 +133,9 @@ Public Class CaldaNexTests
     Public Sub DateTimeAndNodeNameRules()
         Dim Rules As Type = GetType(Global.CaldaNex.CaldaNex).Assembly.GetType("CaldaNex.CaldaNexModule")
         Dim Rule = Function(Name As String, Value As String) Rules.GetMethod(Name).Invoke(Nothing, New Object() {Value})
-        ' A time without zone is taken as UTC and given in local time.
+        ' A date and time without zone are taken as UTC and given in local time.
         Dim Local As DateTime = New DateTime(2026, 12, 15, 23, 10, 5, DateTimeKind.Utc).ToLocalTime()
-        Assert.Equal(20261215, Rule("TextDateToGoData", "2026-12-15 23:10:05"))
+        Assert.Equal(Local.Year * 10000 + Local.Month * 100 + Local.Day, Rule("TextDateToGoData", "2026-12-15 23:10:05"))
         Assert.Equal(Local.Hour * 10000 + Local.Minute * 100 + Local.Second, Rule("TextDateToGoTimeLong", "2026-12-15 23:10:05"))
         Assert.Equal(0, Rule("TextDateToGoData", "non una data"))
         Assert.Equal(0, Rule("TextDateToGoTimeLong", ""))
