@@ -229,6 +229,9 @@ Public Class GoPlusMesMqtt
             Dim mqttBuilder As New MqttClientOptionsBuilder()
             mqttBuilder.WithClientId(m_ClientId)
             mqttBuilder.WithTcpServer(m_BrokerHost, m_BrokerPort)
+            If m_IdUserName <> "" Then
+                mqttBuilder.WithCredentials(m_IdUserName, m_IdPassword)
+            End If
 
             Await m_Client.ConnectAsync(mqttBuilder.Build()).ConfigureAwait(False)
         Catch ex As Exception

@@ -1,7 +1,8 @@
 ' Stand-in for the MQTTnet 3 client library, which is not served for .NET Framework 4.8:
 ' a small working MQTT 3.1.1 client over plain TCP, with only the namespaces, types and members
-' that 010 CaldaNex calls (connect, subscribe/unsubscribe at QoS 0, publish at QoS 0, receive,
-' keep-alive, disconnect, and the connected/disconnected/message-received handlers).
+' that 010 CaldaNex calls (connect with or without credentials, subscribe/unsubscribe at QoS 0,
+' publish at QoS 0, receive, keep-alive, disconnect, and the connected/disconnected/message-received
+' handlers).
 Imports System.Net.Sockets
 Imports System.Text
 Imports System.Threading
@@ -37,6 +38,8 @@ Namespace MQTTnet.Client.Options
         Public Property ClientId As String = ""
         Public Property Server As String = ""
         Public Property Port As Integer = 1883
+        Public Property UserName As String
+        Public Property Password As String
         Public Property KeepAlivePeriod As TimeSpan = TimeSpan.FromSeconds(15)
         Public Property CommunicationTimeout As TimeSpan = TimeSpan.FromSeconds(10)
     End Class
@@ -52,6 +55,12 @@ Namespace MQTTnet.Client.Options
         Public Function WithTcpServer(Server As String, Optional Port As Integer = 1883) As MqttClientOptionsBuilder
             m_Options.Server = Server
             m_Options.Port = Port
+            Return Me
+        End Function
+
+        Public Function WithCredentials(UserName As String, Optional Password As String = Nothing) As MqttClientOptionsBuilder
+            m_Options.UserName = UserName
+            m_Options.Password = Password
             Return Me
         End Function
 
@@ -150,10 +159,12 @@ Namespace MQTTnet.Client
             Dim Body As New List(Of Byte)
             Body.AddRange(EncodeString("MQTT"))
             Body.Add(4)                                         ' protocol level 3.1.1
-            Body.Add(2)                                         ' clean session
+            Body.Add(CByte(2 Or If(Options.UserName IsNot Nothing, &H80, 0) Or If(Options.Password IsNot Nothing, &H40, 0)))   ' clean session, user name, password
             Dim KeepAlive As Integer = CInt(Options.KeepAlivePeriod.TotalSeconds)
             Body.Add(CByte(KeepAlive >> 8)) : Body.Add(CByte(KeepAlive And &HFF))
             Body.AddRange(EncodeString(Options.ClientId))
+            If Options.UserName IsNot Nothing Then Body.AddRange(EncodeString(Options.UserName))
+            If Options.Password IsNot Nothing Then Body.AddRange(EncodeString(Options.Password))
             Send(CONNECT, Body)
             m_Stream.ReadTimeout = CInt(Options.CommunicationTimeout.TotalMilliseconds)
             Dim Header As Byte, Answer As Byte() = Nothing
