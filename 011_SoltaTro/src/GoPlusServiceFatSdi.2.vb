@@ -187,15 +187,14 @@ Partial Public Class GoPlusServiceFatSdi
             If x = -1 Then Exit Sub
             Dim EsitoTxCommit As New FatSdi.CommitEsitoTxOutV10_Type
             Try
-                ' Only an exception counts as a failed commit, because the return value is not
-                ' read. MsgErrore is known to be empty here, since any earlier error already
-                ' caused an exit.
-                wsFS.CommitEsitiTxV10(IdentificativoTrasmittente, m_Azienda.PartitaIva, CommitEsitoTx)
+                ' Both an exception and an error reported in the returned MsgErrore count as a
+                ' failed commit.
+                EsitoTxCommit = wsFS.CommitEsitiTxV10(IdentificativoTrasmittente, m_Azienda.PartitaIva, CommitEsitoTx)
             Catch ex As Exception
-                EsitoTxGet.MsgErrore = ex.Message
+                EsitoTxCommit.MsgErrore = ex.Message
             End Try
-            If Not String.IsNullOrEmpty(EsitoTxGet.MsgErrore) Then
-                FS.WriteLog("T", 0, eFatSdiCodErrore.Commit, "Errore nel commit degli esiti delle fatture trasmesse" & " - Errore: " & EsitoTxGet.MsgErrore)
+            If Not String.IsNullOrEmpty(EsitoTxCommit.MsgErrore) Then
+                FS.WriteLog("T", 0, eFatSdiCodErrore.Commit, "Errore nel commit degli esiti delle fatture trasmesse" & " - Errore: " & EsitoTxCommit.MsgErrore)
                 Exit Sub
             End If
             'commit eseguito correttamente
