@@ -60,9 +60,6 @@ Partial Public Class GoPlusServiceFatSdi
                 End Try
 
                 If Not String.IsNullOrEmpty(GetFattureRx.MsgErrore) Then
-                    If RxObj.ParamFat("TpLog") = "D" Then
-                        RxObj.WriteLog("R", 0, eFatSdiCodErrore.Trasmissione, "Errore nella ricezione delle fatture ricevute - Errore: " & GetFattureRx.MsgErrore)
-                    End If
                     RxObj.WriteLog("R", 0, eFatSdiCodErrore.Trasmissione, "Errore nella ricezione delle fatture ricevute - Errore: " & GetFattureRx.MsgErrore)
                     Exit Sub
                 End If
@@ -171,7 +168,7 @@ Partial Public Class GoPlusServiceFatSdi
                         End If
 
 
-                        If GetFattureRx.FattureRx(ia).StreamFileXml IsNot Nothing Then
+                        If GetFattureRx.FattureRx(ia).StreamFileMetadati IsNot Nothing Then
 
                             FilePath = CombinaPercorsoRx(PathRx, GetFattureRx.FattureRx(ia).NomeFileMetadati)
 
