@@ -66,7 +66,14 @@ Partial Public Class GoPlusServiceFatSdi
 
                 For Each sFile As String In My.Computer.FileSystem.GetFiles(cPathImportRx, SearchSubDir, "*.zip")
 
-                    System.IO.Compression.ZipFile.ExtractToDirectory(sFile, cPathImportRx)
+                    Using oZip As ZipArchive = ZipFile.OpenRead(sFile)
+                        For Each oEntry As ZipArchiveEntry In oZip.Entries
+                            Dim cDest As String = Path.GetFullPath(Path.Combine(cPathImportRx, oEntry.FullName))
+                            If Not cDest.StartsWith(Path.GetFullPath(cPathImportRx), StringComparison.OrdinalIgnoreCase) Then Throw New IOException("Il file " & sFile & " contiene percorsi esterni alla cartella di importazione")
+                            Directory.CreateDirectory(Path.GetDirectoryName(cDest))
+                            If Not String.IsNullOrEmpty(oEntry.Name) Then oEntry.ExtractToFile(cDest, True)
+                        Next
+                    End Using
                     System.IO.File.Delete(sFile)
 
                 Next
@@ -119,6 +126,7 @@ Partial Public Class GoPlusServiceFatSdi
                     Dim bFirstLoop As Boolean = True
                     Dim XmlDoc As New XmlDocument
 
+                    Try
                     Dim FileSdI As Byte() = File.ReadAllBytes(cFileName)
 
                     If String.Compare(Path.GetExtension(cFileName), ".P7M", True) = 0 Then
@@ -417,6 +425,24 @@ Partial Public Class GoPlusServiceFatSdi
 
                     System.IO.File.Delete(cFileName)
 
+                    Catch exFile As Exception
+
+                        sMessaggio = "Il file " & Path.GetFileName(cFileName) & " e' stato scartato per errore: " & exFile.Message
+
+                        oMailReport.ReportHtmlRowValue("YFat", "")
+                        oMailReport.ReportHtmlRowValue("DFat", 0)
+                        oMailReport.ReportHtmlRowValue("RagSoc", sMessaggio)
+                        oMailReport.ReportHtmlRowValue("Citta", "")
+                        oMailReport.ReportHtmlRowValue("PartitaIva", "")
+                        oMailReport.ReportHtmlRowValue("TotFattura", 0)
+
+                        oMailReport.ReportHtmlRow("reportrowerr")
+
+                        oGoFatSdi.WriteLog("R", 0, eFatSdiCodErrore.Messaggio, sMessaggio)
+                        If File.Exists(cFileName) Then File.Delete(cFileName)
+
+                    End Try
+
                 Next
 
                 If oMailReport.QueryHtmlRowsCount <> 0 Then
@@ -451,6 +477,7 @@ Partial Public Class GoPlusServiceFatSdi
                     fileStream.Position = 0
 
                     XmlDoc.Load(fileStream)
+                    Exit Sub
 
                 End Using
 
@@ -479,6 +506,7 @@ Partial Public Class GoPlusServiceFatSdi
 
         Catch ex As Exception
             'Non è un formato firmato digitalmente con busta pkcs7.
+            Throw
         End Try
 
     End Sub
