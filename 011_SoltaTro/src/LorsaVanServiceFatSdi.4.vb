@@ -390,7 +390,7 @@ Partial Public Class GoPlusServiceFatSdi
                             ' With FatturaTx set, the invoice goes straight to the transmit folder
                             ' for its date. Otherwise it goes to PathDaFirmare.
                             If FatturaTx Then
-                                FilePathTx = System.IO.Path.Combine(FatSdi.GetPathTxRx(True, DFat), NomeFatturaTx & ".xml")
+                                FilePathTx = System.IO.Path.Combine(FatSdi.GetPathTxRx(True, DFat), NomeFatturaTx & If(Firmato, ".xml.p7m", ".xml"))
                                 ' File.Copy without overwrite throws when the target exists, so
                                 ' any previous file with the same name is removed first.
                                 If System.IO.File.Exists(FilePathTx) Then System.IO.File.Delete(FilePathTx)
