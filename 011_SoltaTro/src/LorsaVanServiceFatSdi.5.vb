@@ -51,7 +51,7 @@ Partial Public Class GoPlusServiceFatSdi
                 ' the whole file.
                 If String.Compare(Fattura.SelectSingleNode("DatiGenerali/DatiGeneraliDocumento/Numero").InnerText.Trim(), t("YFat").ToString(), True) = 0 AndAlso
                     String.Compare(Fattura.SelectSingleNode("DatiGenerali/DatiGeneraliDocumento/Data").InnerText.Trim(), GoDataToIso8601(t("DFat")), True) = 0 Then
-                    For Each AllegatoFattura As XmlNode In Fattura.SelectNodes("//Allegati")
+                    For Each AllegatoFattura As XmlNode In Fattura.SelectNodes(".//Allegati")
                         Dim NomeAttachment As String = ""
                         Dim DescrizioneAttachment As String = ""
                         Dim AlgoritmoCompressione As String = ""
@@ -174,7 +174,7 @@ Partial Public Class GoPlusServiceFatSdi
     End Function
     ''' <summary>
     ''' Adds one attachment row through sp_FattureTxAll_Ins or sp_FattureRxAll_Ins. The file is
-    ''' already on disk when this runs, and any error here is caught and not reported.
+    ''' already on disk when this runs, and any error here is caught and logged.
     ''' </summary>
     Private Sub InserimentoAllegatoFattura(FatturaTx As Boolean, FatturaId As Integer, NomeAll As String, DesAll As String, NomeFileAll As String)
         Try
@@ -210,6 +210,7 @@ Partial Public Class GoPlusServiceFatSdi
                 End Using
             End Using
         Catch ex As Exception
+            WriteError("FatSdi-InserimentoAllegatoFattura (" + m_Azienda.NomeDb + ") - Errore " + ex.Message)
         End Try
     End Sub
 
