@@ -333,10 +333,14 @@ Partial Public Class GoPlusServiceFatSdi
                                 End If
                             End If
 
-                            ' The invoice is marked before the send. The send result is not
-                            ' checked here, so nothing is logged for this mail.
-                            FatSdi.WriteRx(ReaderFat("FatturaId"), -1, -1, "", -1, -1, 1)
-                            MailSendExt(m_Azienda, FatSdi.ParamFat("SmtpUserMsg"), "", FatSdi.ParamFat("MailToMsgRx"), "", "", Oggetto, Messaggio, "", "", 0)
+                            ' The invoice is marked only after a successful send. Otherwise the
+                            ' error is logged and the invoice stays pending for the next run.
+                            Dim ExitCode As Short = MailSendExt(m_Azienda, FatSdi.ParamFat("SmtpUserMsg"), "", FatSdi.ParamFat("MailToMsgRx"), "", "", Oggetto, Messaggio, "", "", 0)
+                            If ExitCode = 0 Then        'completato
+                                FatSdi.WriteRx(ReaderFat("FatturaId"), -1, -1, "", -1, -1, 1)
+                            Else                        'completato con errori
+                                WriteError("FatSdi-MailMessaggiAllegatoRx (" & m_Azienda.NomeDb & ") - Errore nell'invio della fattura ricevuta " & ReaderFat("FatturaId").ToString & " - Codice errore: " & ExitCode.ToString)
+                            End If
                         End While
                         ReaderFat.Close()
                     End Using
