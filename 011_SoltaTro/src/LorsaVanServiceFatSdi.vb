@@ -154,7 +154,9 @@ Public Sub FirmaFattureAutomatica()
                                 Dim signed = token.Sign(dataToSign, param.DigestAlgorithm, token.GetKeys()(0))
                                 Dim documentSigned = signature.SignDocument(fileDoc, param, signed)
                                 Using signedDocStream As FileStream = File.OpenWrite(sFileFirmato)
-                                    documentSigned.OpenStream().CopyTo(signedDocStream)
+                                    Using docStream As Stream = documentSigned.OpenStream()
+                                        docStream.CopyTo(signedDocStream)
+                                    End Using
                                 End Using
                                 oFat.WriteTx(oReader("FatturaId"), -1, -1, "", "", eFatSdiStatoTx.Firmata, "", Path.GetFileName(sFileFirmato), "", -1, 1, -1, -1, "", -1, -1, "", "", -1, -1, -1, -1, -1)
                                 oFat.WriteLog("T", oReader("FatturaId"), eFatSdiCodErrore.Messaggio, "Il file" & sFileOnly & " e' stato firmato correttamente")
