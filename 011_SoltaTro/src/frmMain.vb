@@ -53,10 +53,10 @@ Public Class FrmMain
 
         Dim CodAzienda As String = txtCodAzienda.Text
         Dim NomeDb As String = txtNomeDb.Text
-        ' Requires the picker text in dd/MM/yyyy form: year*10000 + month*100 + day gives an
+        ' Uses the picker date value: year*10000 + month*100 + day gives an
         ' integer such as 20190307, which sorts in the same order as the dates.
-        Dim IntDFatIni As Integer = (Convert.ToInt32(dtpDFatIni.Text.Substring(6, 4)) * 10000) + (Convert.ToInt32(dtpDFatIni.Text.Substring(3, 2)) * 100) + Convert.ToInt32(dtpDFatIni.Text.Substring(0, 2))
-        Dim IntDFatFin As Integer = (Convert.ToInt32(dtpDFatFin.Text.Substring(6, 4)) * 10000) + (Convert.ToInt32(dtpDFatFin.Text.Substring(3, 2)) * 100) + Convert.ToInt32(dtpDFatFin.Text.Substring(0, 2))
+        Dim IntDFatIni As Integer = (dtpDFatIni.Value.Year * 10000) + (dtpDFatIni.Value.Month * 100) + dtpDFatIni.Value.Day
+        Dim IntDFatFin As Integer = (dtpDFatFin.Value.Year * 10000) + (dtpDFatFin.Value.Month * 100) + dtpDFatFin.Value.Day
         Dim SOAP As GoPlusServiceFatSdi
         Dim objAzienda As New GoAzienda(CodAzienda, "", "", "", "", NomeDb, m_DirProgrammi, m_ConnectionString, 0, False)
 
