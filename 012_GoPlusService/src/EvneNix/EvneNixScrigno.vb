@@ -195,6 +195,7 @@ Public Class EvneNixScrigno
             ' Encoding.Default is the system ANSI code page. The 1008 length check counts
             ' characters after decoding, not bytes.
             l_StreamReader = My.Computer.FileSystem.OpenTextFileReader(FileImport, System.Text.Encoding.Default)
+            Try
             Do
                 ' The counter is the 1-based physical line number quoted in critical error
                 ' messages.
@@ -472,7 +473,9 @@ Public Class EvneNixScrigno
 
                 End If
             Loop
-            l_StreamReader.Close()
+            Finally
+                l_StreamReader.Close()
+            End Try
 
             ' Two passes over the staged rows. Pass 0 calls sp_ScrignoMov_InsMov with Importa off
             ' and collects errors. Pass 1 runs only if pass 0 found nothing, and repeats the call
