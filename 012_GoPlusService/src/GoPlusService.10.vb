@@ -70,6 +70,7 @@ Partial Public Class GoPlusService
 
             'Create temp table in SQL con i dati delle statistiche
             Dim nReportDate As Integer = 0
+            Try
             Using myConnStat As SqlConnection = New SqlConnection(Azienda.ConnectionStringAzienda)
                 myConnStat.Open()
                 Using myCmdStat As SqlCommand = New SqlCommand("sp_StatGU003_Crea", myConnStat)
@@ -163,6 +164,7 @@ Partial Public Class GoPlusService
                 sReportFileName = System.IO.Path.Combine(System.IO.Path.GetTempPath, sReportName & ".xlsx")
 
                 .ReportExcelOpen(sReportFileName)
+                Try
                 ' Twelve sheets are always built, whatever month nReportDate falls in.
                 For nMese As Int16 = 1 To 12
                     Dim sNomeMese As String = MonthName(nMese)
@@ -224,6 +226,11 @@ Partial Public Class GoPlusService
                     End Using
                 Next
 
+                Catch
+                    .ReportExcelClose()
+                    File.Delete(sReportFileName)
+                    Throw
+                End Try
                 .ReportExcelClose()
             End With
 
@@ -287,6 +294,7 @@ Partial Public Class GoPlusService
                 sReportFileName = System.IO.Path.Combine(System.IO.Path.GetTempPath, sReportName & ".xlsx")
 
                 .ReportExcelOpen(sReportFileName)
+                Try
                 For nMese As Int16 = 1 To 12
                     Dim sNomeMese As String = MonthName(nMese)
 
@@ -333,6 +341,11 @@ Partial Public Class GoPlusService
                     End Using
                 Next
 
+                Catch
+                    .ReportExcelClose()
+                    File.Delete(sReportFileName)
+                    Throw
+                End Try
                 .ReportExcelClose()
             End With
 
@@ -343,6 +356,7 @@ Partial Public Class GoPlusService
             File.Delete(sReportFileName)
 
 
+            Finally
             'Remove temp table in SQL
             Using myConnStat As SqlConnection = New SqlConnection(Azienda.ConnectionStringAzienda)
                 myConnStat.Open()
@@ -358,6 +372,8 @@ Partial Public Class GoPlusService
                 End Using
             End Using
 
+
+            End Try
 
             ' Success is logged only in debug mode.
             If m_Debug = True Then EventLog.WriteEntry("MailPrisaViaReportAnalisiFatturatoIreneVolumeValore (" & Azienda.NomeDb & ") - OK")
