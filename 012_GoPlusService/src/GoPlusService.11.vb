@@ -126,6 +126,8 @@ Partial Public Class GoPlusService
             MailMsg = MailObj
             FileName = ""
 
+            Dim ExcelAperto As Boolean = False
+            Try
             With MailReport
 
                 ' The report connects through the service-level connection string and selects the
@@ -172,6 +174,7 @@ Partial Public Class GoPlusService
                 FileName = Path.Combine(Path.GetTempPath(), MailAttach & ".xlsx")
 
                 .ReportExcelOpen(FileName)
+                ExcelAperto = True
 
                 ' One sheet is produced per month, 1 to 12. The four value titles are reassigned
                 ' before that month's sheet and query, so each sheet carries its own month and
@@ -196,6 +199,7 @@ Partial Public Class GoPlusService
                 Next
 
                 .ReportExcelClose()
+                ExcelAperto = False
 
             End With
 
@@ -214,9 +218,11 @@ Partial Public Class GoPlusService
 
             MailReport = Nothing
 
-            File.Delete(FileName)
+            Finally
+            If ExcelAperto Then MailReport.ReportExcelClose()
+            If FileName <> "" Then File.Delete(FileName)
 
-            ' Removes this host's statistics rows once the mail has been sent.
+            ' Removes this host's statistics rows after the mail is sent or the report fails.
             Using cn As New SqlConnection(Azienda.ConnectionStringAzienda)
                 cn.Open()
 
@@ -235,6 +241,7 @@ Partial Public Class GoPlusService
 
                 End Using
             End Using
+            End Try
 
             If m_Debug = True Then
                 EventLog.WriteEntry("MailPrisaViaReportFatturatoMensileClienti (" & Azienda.NomeDb & ") - OK")
