@@ -234,8 +234,8 @@ Partial Public Class GoPlusService
                         End If
                         Dim NameOk As Boolean = True
                         ' Each character must be a single digit 0 to 9. An empty part before the
-                        ' underscore passes this check but fails the conversion below and ends the
-                        ' whole pass.
+                        ' underscore passes this check but fails the conversion below and is
+                        ' deleted.
                         For Step2 As Int16 = 0 To Pos1 - 1
                             If ((FileShort.Substring(Step2, 1) < "0") Or (FileShort.Substring(Step2, 1) > "9")) Then
                                 File.Delete(FileDoc)
@@ -258,9 +258,12 @@ Partial Public Class GoPlusService
                         If (Not NameOk) Then Continue For
 
                         ' Int16 holds up to 32767 and Int32 up to 2147483647; longer digit runs
-                        ' throw and end the pass.
-                        Year = Convert.ToInt16(FileShort.Substring(0, Pos1))
-                        YearComm = Convert.ToInt32(FileShort.Substring(Pos1 + 1, Pos2 - Pos1 - 1))
+                        ' or empty parts fail to convert and the file is deleted.
+                        If (Not Int16.TryParse(FileShort.Substring(0, Pos1), Year) Or Not Integer.TryParse(FileShort.Substring(Pos1 + 1, Pos2 - Pos1 - 1), YearComm)) Then
+                            File.Delete(FileDoc)
+
+                            Continue For
+                        End If
 
                         ' CARICAMENTO DOCUMENTO IN COMMESSA DI PRODUZIONE
                         ' ***********************************************
