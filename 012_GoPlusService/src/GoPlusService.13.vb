@@ -4,6 +4,17 @@ Imports GoMailReport
 Partial Public Class GoPlusService
     Inherits System.ServiceProcess.ServiceBase
 
+    ' Last sync time of each machine, keyed by company, driver and machine.
+    Private ReadOnly m_MacOpeDrvTimes As New Dictionary(Of String, Date)
+
+    ''' <summary>
+    ''' Last sync time of one machine; Date.MinValue for a machine not synced yet, so it is due.
+    ''' </summary>
+    Private Function MacOpeDrvLastTime(ByVal Key As String) As Date
+        If m_MacOpeDrvTimes.ContainsKey(Key) Then Return m_MacOpeDrvTimes(Key)
+        Return Date.MinValue
+    End Function
+
     ''' <summary>
     ''' Imports one fixed-width delivery-note file, calling sp_Doc_StefDdt_Ins once per line on its
     ''' own connection. Lines are not wrapped in a transaction, so a failure partway leaves the
@@ -34,7 +45,7 @@ Partial Public Class GoPlusService
 
         ' Each line must be at least 169 characters long; the furthest field read ends at offset
         ' 168. A shorter or blank line makes Substring throw.
-        Dim StrReader As System.IO.StreamReader = New System.IO.StreamReader(NomeFile)
+        Using StrReader As System.IO.StreamReader = New System.IO.StreamReader(NomeFile)
         Do While (StrReader.EndOfStream = False)
             StrIn = StrReader.ReadLine
             ' Reset per line so a blank customer or address field is sent as 0 rather than the
@@ -137,6 +148,7 @@ Partial Public Class GoPlusService
 
         Loop
         StrReader.Close()
+        End Using
 
     End Sub
 
@@ -413,14 +425,14 @@ Partial Public Class GoPlusService
                             GoTo NextServer
                         End If
 
-                        ' One timestamp on Azienda is shared by all machines. Once one machine has
-                        ' synced, the others are skipped until TSyncInt seconds have passed.
-                        NewTimeAlgo = Azienda.MacchinaOpeDrv01Time.Add(New System.TimeSpan(0, 0, TSyncInt))
+                        ' Each machine waits TSyncInt seconds from its own last sync.
+                        NewTimeAlgo = MacOpeDrvLastTime(Azienda.NomeDb & "|01|" & StrJTab).Add(New System.TimeSpan(0, 0, TSyncInt))
 
                         If TimeNow <= NewTimeAlgo Then
                             GoTo NextServer
                         End If
                         Azienda.MacchinaOpeDrv01Time = TimeNow
+                        m_MacOpeDrvTimes(Azienda.NomeDb & "|01|" & StrJTab) = TimeNow
                         ' Backups go to DirProgrammi\BackupMacOpe\<JTab>, created on demand.
                         If System.IO.Directory.Exists(IO.Path.Combine(Azienda.DirProgrammi, "BackupMacOpe")) = False Then
                             System.IO.Directory.CreateDirectory(IO.Path.Combine(Azienda.DirProgrammi, "BackupMacOpe"))
