@@ -34,7 +34,7 @@ Partial Public Class GoPlusService
         ' server culture. CInt then rounds half to even, e.g. 12.5 gives 12.
         Dim Provider As New Globalization.CultureInfo("en-US")
 
-        Dim objReader As New IO.StreamReader(NomeFile)
+        Using objReader As New IO.StreamReader(NomeFile)
 
 
         Do While objReader.EndOfStream = False
@@ -154,6 +154,7 @@ Partial Public Class GoPlusService
         Loop
 
         objReader.Close()
+        End Using
 
         Return myRet
     End Function
@@ -251,12 +252,10 @@ Partial Public Class GoPlusService
                             Continue While
                         End If
 
-                        ' The interval is measured from one timestamp shared by every row of
-                        ' MacchineOpeDrv02, so once a cell syncs, later cells in the same pass
-                        ' also wait TSyncInt seconds from that moment. The test is strict: with 60
-                        ' seconds after a sync at 10:00:00, the next run is the first pass after
-                        ' 10:01:00.
-                        Ora2 = Azienda.MacchinaOpeDrv02Time.Add(New TimeSpan(0, 0, rowTimerSyncInt))
+                        ' The interval is measured from the last sync of this cell. The test is
+                        ' strict: with 60 seconds after a sync at 10:00:00, the next run is the
+                        ' first pass after 10:01:00.
+                        Ora2 = MacOpeDrvLastTime(Azienda.NomeDb & "|02|" & rowJTab).Add(New TimeSpan(0, 0, rowTimerSyncInt))
 
                         If rowNow <= Ora2 Then
                             Continue While
@@ -265,6 +264,7 @@ Partial Public Class GoPlusService
                         ' The timestamp is stored before any remote work, so a cell that then
                         ' fails is not retried until the interval has passed again.
                         Azienda.MacchinaOpeDrv02Time = rowNow
+                        m_MacOpeDrvTimes(Azienda.NomeDb & "|02|" & rowJTab) = rowNow
 
                         ConnectionString = ""
                         ConnectionString += "Data Source=" & rowServerSql & ";"
@@ -447,7 +447,7 @@ Partial Public Class GoPlusService
 
         Catch ex As Exception
 
-            ' Any exception stops the remaining cells for this company in this pass. The shared
+            ' Any exception stops the remaining cells for this company in this pass. The cell's
             ' timestamp has already been moved forward.
             EventLog.WriteEntry("ImportMacOpeDrv02Sync (" & Azienda.NomeDb & ") - Errore " & ex.Message)
 
@@ -524,15 +524,15 @@ Partial Public Class GoPlusService
                             Continue While
                         End If
 
-                        ' Uses its own timestamp, separate from the Drv02 one, but shared by all
-                        ' Drv04 rows in the same way.
-                        MacchineOpeDrv04TimerLast = Azienda.MacchinaOpeDrv04Time.Add(New TimeSpan(0, 0, MacchineOpeDrv04TimerSyncInt))
+                        ' Uses its own timestamp per Drv04 row, separate from the Drv02 ones.
+                        MacchineOpeDrv04TimerLast = MacOpeDrvLastTime(Azienda.NomeDb & "|04|" & JTabCellaLavorazione).Add(New TimeSpan(0, 0, MacchineOpeDrv04TimerSyncInt))
 
                         If MacchineOpeDrv04TimerSync <= MacchineOpeDrv04TimerLast Then
                             Continue While
                         End If
 
                         Azienda.MacchinaOpeDrv04Time = MacchineOpeDrv04TimerSync
+                        m_MacOpeDrvTimes(Azienda.NomeDb & "|04|" & JTabCellaLavorazione) = MacchineOpeDrv04TimerSync
 
                         ' Every file is sent again at each run. Nothing here checks whether it was
                         ' already registered.
