@@ -76,16 +76,16 @@ Partial Public Class GoPlusService
                         If (TSyncIni = 0 Or TSyncFin = 0 Or NowTime < TSyncIni Or NowTime > TSyncFin) Then
                             Continue While
                         End If
-                        ' The last-run time is kept per Azienda, not per machine. Once one machine
-                        ' runs, the others in the table wait TSyncInt seconds from that moment,
-                        ' using their own TSyncInt.
-                        NextDate = Azienda.MacchinaOpeDrv05Time.Add(New TimeSpan(0, 0, TSyncInt))
+                        ' The last-run time is kept per machine, and each machine waits its own
+                        ' TSyncInt seconds. A machine that has not run yet is due.
+                        NextDate = MacOpeDrvLastTime(Azienda.NomeDb & "|05|" & MacchinaJTab).Add(New TimeSpan(0, 0, TSyncInt))
                         If NowDate <= NextDate Then
                             Continue While
                         End If
                         ' The time is stamped before any FTP work, so a failed listing or import
                         ' still waits a full interval before the next try.
                         Azienda.MacchinaOpeDrv05Time = NowDate
+                        m_MacOpeDrvTimes(Azienda.NomeDb & "|05|" & MacchinaJTab) = NowDate
                         If Not (Directory.Exists(IO.Path.Combine(Azienda.DirProgrammi, "BackupMacOpe"))) Then
                             Directory.CreateDirectory(IO.Path.Combine(Azienda.DirProgrammi, "BackupMacOpe"))
                         End If
@@ -311,7 +311,7 @@ Partial Public Class GoPlusService
 
     ''' <summary>
     ''' Same flow as ImportMacOpeDrv05Sync, driven by MacchineOpeDrv06 and its own
-    ''' MacchinaOpeDrv06Time. The two flows therefore throttle independently of each other.
+    ''' last-run times. The two flows therefore throttle independently of each other.
     ''' </summary>
     Private Sub ImportMacOpeDrv06Sync(ByRef Azienda As GoAzienda)
         Try
@@ -360,13 +360,14 @@ Partial Public Class GoPlusService
                         If (TSyncIni = 0 Or TSyncFin = 0 Or NowTime < TSyncIni Or NowTime > TSyncFin) Then
                             Continue While
                         End If
-                        ' The last-run time is kept per Azienda, so machines in MacchineOpeDrv06
-                        ' also wait on each other's runs.
-                        NextDate = Azienda.MacchinaOpeDrv06Time.Add(New TimeSpan(0, 0, TSyncInt))
+                        ' The last-run time is kept per machine, so machines in MacchineOpeDrv06
+                        ' do not wait on each other's runs.
+                        NextDate = MacOpeDrvLastTime(Azienda.NomeDb & "|06|" & MacchinaJTab).Add(New TimeSpan(0, 0, TSyncInt))
                         If NowDate <= NextDate Then
                             Continue While
                         End If
                         Azienda.MacchinaOpeDrv06Time = NowDate
+                        m_MacOpeDrvTimes(Azienda.NomeDb & "|06|" & MacchinaJTab) = NowDate
                         If Not (Directory.Exists(IO.Path.Combine(Azienda.DirProgrammi, "BackupMacOpe"))) Then
                             Directory.CreateDirectory(IO.Path.Combine(Azienda.DirProgrammi, "BackupMacOpe"))
                         End If
