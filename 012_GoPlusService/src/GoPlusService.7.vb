@@ -145,10 +145,9 @@ Partial Public Class GoPlusService
 
                                 ' A BGM line starts a new order only once the current order has
                                 ' lines. Lines before the first BGM therefore belong to the first
-                                ' order. VB "And" evaluates both sides, so every line, including
-                                ' the first, must be at least three characters long or Substring
-                                ' throws.
-                                If myOrdLines.Count > 0 And myFileLine.Substring(0, 3) = "BGM" Then
+                                ' order. A line shorter than three characters never starts an
+                                ' order.
+                                If myOrdLines.Count > 0 And Strings.Left(myFileLine, 3) = "BGM" Then
                                     ' Salvo la nuova testa riga
                                     Exit While
                                 End If
@@ -185,7 +184,7 @@ Partial Public Class GoPlusService
                             ' last BGM, NAD, DTM and FTX values of an order are kept.
                             For RowId = 1 To myOrdLines.Count
                                 myFileLine = myOrdLines(RowId)
-                                Select Case myFileLine.Substring(0, 3)
+                                Select Case Strings.Left(myFileLine, 3)
                                     Case "BGM"  ' Mittente
                                         ' BGM fields are fixed positions up to column 158, so a
                                         ' shorter BGM line throws. The date at 150/8 must be all
@@ -353,7 +352,7 @@ Partial Public Class GoPlusService
                                 Dim DocRigDescriptiva As String = ""
                                 For RowId = 1 To myOrdLines.Count
                                     myFileLine = myOrdLines(RowId)
-                                    Select Case myFileLine.Substring(0, 3)
+                                    Select Case Strings.Left(myFileLine, 3)
                                         Case "FTL"  ' Note
                                             DocRigDescriptiva = myFileLine.Substring(3, myFileLine.Length - 3).Trim
 
