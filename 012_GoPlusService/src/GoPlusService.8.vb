@@ -15,8 +15,8 @@ Partial Public Class GoPlusService
     ''' <summary>
     ''' Processes the background print queue of one company. Automatic rows are sent to the print
     ''' program with the row's printer. Manual rows are printed to a PDF under
-    ''' PathDocPdf\Anno\JSeqDoc and can be mailed. Any exception is logged and ends the whole run,
-    ''' leaving the remaining rows for the next call.
+    ''' PathDocPdf\Anno\JSeqDoc and can be mailed. Any exception is logged and stops the queue,
+    ''' leaving the remaining rows for the next call; mails already queued are still sent.
     ''' </summary>
     Private Sub StampaDocumentiBackGround(ByRef Azienda As GoAzienda)
 
@@ -84,6 +84,7 @@ Partial Public Class GoPlusService
             '/*--------------------------------------------------------
             '/* Tabella stampe automatiche in BkGround
             '/*--------------------------------------------------------
+            Try
             Using cn As New SqlConnection(Azienda.ConnectionStringAzienda)
                 cn.Open()
                 Using cmd As New SqlCommand("sp_DocSbp_Key", cn)
@@ -214,6 +215,9 @@ Partial Public Class GoPlusService
                     myReader.Close()
                 End Using
             End Using
+            Catch ex As Exception
+                EventLog.WriteEntry("StampaDocumentiBackGround (" + Azienda.NomeDb + ") - Errore " + ex.Message)
+            End Try
             If m_Debug Then EventLog.WriteEntry("StampaDocumentiBackGround (" + Azienda.NomeDb + ") - Phase 6")
 
             '/*--------------------------------------------------------
