@@ -89,9 +89,8 @@ Partial Public Class GoPlusService
 
 			If m_Debug Then EventLog.WriteEntry("FatSdiSync (" & Azienda.NomeDb & ") - OK")
 		Catch ex As Exception
-			' Errors here reach the event log only in debug mode, unlike the other services in
-			' this class.
-			If m_Debug Then EventLog.WriteEntry("FatSdiSync (" & Azienda.NomeDb & ") - Errore " & ex.Message)
+			' Errors here always reach the event log, as in the other services in this class.
+			EventLog.WriteEntry("FatSdiSync (" & Azienda.NomeDb & ") - Errore " & ex.Message)
 		End Try
 	End Sub
 
