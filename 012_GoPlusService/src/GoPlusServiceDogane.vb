@@ -270,9 +270,14 @@ Public Class GoPlusServiceDogane
 
             For Each myFileName As String In My.Computer.FileSystem.GetFiles(PathImpDaa, FileIO.SearchOption.SearchTopLevelOnly, "*.xml")
                 ' The same XmlDocument is reused, and Load replaces the previous file's content. A
-                ' file that fails to load throws here and ends the whole run; it is not deleted,
+                ' file that fails to load is logged and skipped; it is not deleted,
                 ' so it is met again on the next run.
-                myDoc.Load(myFileName)
+                Try
+                    myDoc.Load(myFileName)
+                Catch ex As Exception
+                    WriteLogEntry("ImportDaaSync (" & m_Azienda.NomeDb & ") - " & myFileName & " - Errore " & ex.Message)
+                    Continue For
+                End Try
 
                 Dim DocId As Integer = 0
                 Dim Anno As Int16 = 0
@@ -294,8 +299,9 @@ Public Class GoPlusServiceDogane
                 'INSERIMENTO TESTATA
                 Using myConnAZ As New SqlClient.SqlConnection(m_Azienda.ConnectionStringAzienda)
                     myConnAZ.Open()
+                    Dim myTrans As SqlClient.SqlTransaction = myConnAZ.BeginTransaction()
 
-                    Using myComm As New SqlClient.SqlCommand("sp_Daa_ImportTes", myConnAZ)
+                    Using myComm As New SqlClient.SqlCommand("sp_Daa_ImportTes", myConnAZ, myTrans)
                         With myComm
                             .CommandType = CommandType.StoredProcedure
                             .CommandTimeout = m_Azienda.CommandTimeout
@@ -355,7 +361,6 @@ Public Class GoPlusServiceDogane
 
                         End With
                     End Using
-                End Using
 
 
                 ' DocId 0 means no header was created. No rows are inserted and an error mail goes
@@ -379,10 +384,7 @@ Public Class GoPlusServiceDogane
                         Dim PesoLordo As Decimal = GetDecimalXmlDaaSync(myNodeRiga, "PesoLordo")
                         Dim PesoNetto As Decimal = GetDecimalXmlDaaSync(myNodeRiga, "PesoNetto")
 
-                        Using myConnAZ As New SqlClient.SqlConnection(m_Azienda.ConnectionStringAzienda)
-                            myConnAZ.Open()
-
-                            Using myComm As New SqlClient.SqlCommand("sp_Daa_ImportRig", myConnAZ)
+                            Using myComm As New SqlClient.SqlCommand("sp_Daa_ImportRig", myConnAZ, myTrans)
 
                                 With myComm
                                     .CommandType = CommandType.StoredProcedure
@@ -454,7 +456,6 @@ Public Class GoPlusServiceDogane
 
                                 End With
                             End Using
-                        End Using
                     Next
 
                     'Invio mail
@@ -475,6 +476,9 @@ Public Class GoPlusServiceDogane
                                      "Data fattura: " & DFat
 
                 End If
+
+                    myTrans.Commit()
+                End Using
 
                 ' One mail is sent per file, on success or error, before the file is removed.
                 MailSend(m_Azienda, MailSmtpImpDaa, "", MailToImpDaa, "", "", TitoloMessaggio, TestoMessaggio, "", "", 0)
