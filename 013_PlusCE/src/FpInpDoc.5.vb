@@ -342,7 +342,7 @@ Partial Public Class fpInpDoc
                     GM.Value("PzNetto", True) = .Parameters("@PzNetto").Value
                     ' The amount is rounded to the decimals of the document currency. For example,
                     ' 4 * 1.2345 = 4.938 becomes 4.94 with two decimals.
-                    GM.Value("ATotale", True) = Math.Round(CDbl(.Parameters("@Qt").Value) * CDbl(.Parameters("@PzNetto").Value), m_PlusCe.GetNumberDecimals("V", CType(GM.Value("JValuta", True, -1), String)))
+                    GM.Value("ATotale", True) = Math.Round(CDbl(QtResiduo) * CDbl(.Parameters("@PzNetto").Value), m_PlusCe.GetNumberDecimals("V", CType(GM.Value("JValuta", True, -1), String)))
                     GM.Value("PesoLordoRig", True) = .Parameters("@PesoLordo").Value
                     GM.Value("PesoNettoRig", True) = .Parameters("@PesoNetto").Value
                     ' The depot comes from the order only when the warehouse reason says so.
