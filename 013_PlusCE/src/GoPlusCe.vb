@@ -514,8 +514,8 @@ Partial Public Class GoPlusCe
 
     ''' <summary>
     ''' Looks up the description text for one code. Blank or zero keys return at once with Text ""
-    ''' and Cancel False, without a query. Results for TabDes and CliFor are cached under the key
-    ''' Value1 &amp; Value2.
+    ''' and Cancel False, without a query. Results for TabDes and CliFor are cached under a key
+    ''' built from the length of Value1, Value1 and Value2.
     ''' </summary>
     Public Sub SearchTable( _
           ByVal TableName As String, _
@@ -536,8 +536,8 @@ Partial Public Class GoPlusCe
             Case "TabDes"
                 ' For TabDes the code itself is Value2; Value1 is used only in the cache key.
                 If Value2.Trim = "" Then Exit Sub
-                If m_TabDesCache.Contains(Value1 & Value2) Then
-                    Text = m_TabDesCache(Value1 & Value2)
+                If m_TabDesCache.Contains(Len(Value1) & "|" & Value1 & Value2) Then
+                    Text = m_TabDesCache(Len(Value1) & "|" & Value1 & Value2)
                     Cancel = False
                     Exit Sub
                 End If
@@ -545,8 +545,8 @@ Partial Public Class GoPlusCe
                 ' Val of non-numeric text is 0, so a key such as "abc" also returns without a
                 ' query.
                 If Val(Value2) = 0 Then Exit Sub
-                If m_CliForCache.Contains(Value1 & Value2) Then
-                    Text = m_CliForCache(Value1 & Value2)
+                If m_CliForCache.Contains(Len(Value1) & "|" & Value1 & Value2) Then
+                    Text = m_CliForCache(Len(Value1) & "|" & Value1 & Value2)
                     Cancel = False
                     Exit Sub
                 End If
@@ -602,12 +602,12 @@ Partial Public Class GoPlusCe
         Select Case TableName
             Case "TabDes"
                 ' Collection.Add takes the item first and the key second, so Text is stored under
-                ' Value1 & Value2, the key read above. Results with Cancel set are not cached. The
+                ' the key read above. Results with Cancel set are not cached. The
                 ' count is checked before the add, so each cache stops at 31 entries. Entries are
                 ' never removed while this object lives. Collection keys compare ignoring case.
-                If Not Cancel And m_TabDesCache.Count <= m_MaxCacheItems Then m_TabDesCache.Add(Text, Value1 & Value2)
+                If Not Cancel And m_TabDesCache.Count <= m_MaxCacheItems Then m_TabDesCache.Add(Text, Len(Value1) & "|" & Value1 & Value2)
             Case "CliFor"
-                If Not Cancel And m_CliForCache.Count <= m_MaxCacheItems Then m_CliForCache.Add(Text, Value1 & Value2)
+                If Not Cancel And m_CliForCache.Count <= m_MaxCacheItems Then m_CliForCache.Add(Text, Len(Value1) & "|" & Value1 & Value2)
         End Select
 
     End Sub
@@ -2048,7 +2048,9 @@ Partial Public Class GoPlusCe
             End With
         End Using
 
-        Dim TmpFileName As String = System.IO.Path.GetFileNameWithoutExtension(IO.Path.GetTempFileName())
+        Dim TmpFilePath As String = IO.Path.GetTempFileName()
+        IO.File.Delete(TmpFilePath)
+        Dim TmpFileName As String = System.IO.Path.GetFileNameWithoutExtension(TmpFilePath)
 
         Return FieldName.PadRight(8).Substring(0, 8) & TmpFileName.PadRight(4).Substring(0, 4)
 
@@ -2099,9 +2101,10 @@ Partial Public Class GoPlusCe
             TpDoc & ";" & _
             DocId.ToString
 
+        Dim Client As New System.Net.Sockets.TcpClient
+
         Try
 
-            Dim Client As New System.Net.Sockets.TcpClient
             Client.Connect(m_ServerAddress, m_ServerPort)
 
             Dim NetStream As System.Net.Sockets.NetworkStream
@@ -2135,6 +2138,8 @@ Partial Public Class GoPlusCe
 
         Catch Ex As Exception
             MsgBoxErr("Communication server error (" & Ex.Message & ")", "Communication server error (" & Ex.Message & ")", 16)
+        Finally
+            Client.Close()
         End Try
 
         Return Stampa
@@ -2156,9 +2161,10 @@ Partial Public Class GoPlusCe
             CaId.ToString & ";" & _
             NEtichette.ToString
 
+        Dim Client As New System.Net.Sockets.TcpClient
+
         Try
 
-            Dim Client As New System.Net.Sockets.TcpClient
             Client.Connect(m_ServerAddress, m_ServerPort)
 
             Dim NetStream As System.Net.Sockets.NetworkStream
@@ -2185,6 +2191,8 @@ Partial Public Class GoPlusCe
 
         Catch Ex As Exception
             MsgBoxErr("Communication server error (" & Ex.Message & ")", "Communication server error (" & Ex.Message & ")", 16)
+        Finally
+            Client.Close()
         End Try
 
         Return Stampa
