@@ -265,10 +265,11 @@ Partial Public Class fpInpDoc
             End With
         End Using
 
-        ' The error is only shown. Printing and the header reset still follow, and the method
-        ' returns False.
+        ' The error is shown and the method returns True, so the user stays on the unposted
+        ' document without printing or a header reset.
         If Not String.IsNullOrEmpty(MsgErrore) Then
             MsgBox(MsgErrore, MsgBoxStyle.Critical, m_PlusCe.TitleApp)
+            Return True
         End If
 
         '... gestisco l'eventuale stampa
