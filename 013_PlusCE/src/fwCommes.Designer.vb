@@ -40,7 +40,7 @@ Partial Class fwCommes
         Me.Location = New System.Drawing.Point(0, 0)
         Me.MinimizeBox = False
         Me.Name = "fwCommes"
-        Me.Text = "fwCliFor"
+        Me.Text = "fwCommes"
         Me.WindowState = System.Windows.Forms.FormWindowState.Maximized
         Me.ResumeLayout(False)
 
