@@ -203,6 +203,7 @@ Public Class fwInpDoc
                     .DocId = GM.Value(Name, , , "DocId")
 
                     .ShowDialog()
+                    .Dispose()
                 End With
                 FP = Nothing
         End Select
