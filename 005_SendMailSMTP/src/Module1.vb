@@ -72,7 +72,7 @@ Module Module1
                     ' consistent offsets.
                     l_Pos += l_Stream.Read(l_Buffer, 0, 6)
                     ' A non-numeric header throws here and ends the run through the catch in Main.
-                    Dim l_ValueType As Short = Convert.ToInt16(Text.Encoding.ASCII.GetString(l_Buffer))
+                    Dim l_ValueType As Integer = Convert.ToInt32(Text.Encoding.ASCII.GetString(l_Buffer))
                     Dim l_ValueString As String = ""
 
                     ' A zero length leaves the field empty without reading any bytes.
