@@ -53,6 +53,8 @@ Public Class Form1Tests
 
         Assert.False(Result)
         Assert.StartsWith("WINCEPRINTETI;S;TD;US;88;100;2" & vbTab & "ERRORE", Requests()(1))
+        Assert.Equal(2, m_Boxes.Texts.Count)
+        Assert.All(m_Boxes.Texts, Sub(Text) Assert.StartsWith("Stampa non eseguita (ERRORE", Text))
     End Sub
 
     <Fact>
