@@ -117,6 +117,40 @@ Public Class GoMailReportTests
     End Sub
 
     <Fact>
+    Public Sub ExcelReportCountsItsRowsAndWritesShortTimesAndBooleansAsValidCells()
+        m_Sql.Execute("AZBOOL", "CREATE TABLE Consegne (YDoc TEXT, Ora INTEGER, Urgente INTEGER);" & vbLf & "INSERT INTO Consegne VALUES ('OC/7', 930, 1), ('OC/8', 1415, 0);")
+        Dim FileName As String = Path.Combine(NewTempDir(), "Consegne.xlsx")
+        m_Report.DataBaseName = "AZBOOL"
+        m_Report.TableColumnAdd(New GoMailReportColumn("YDoc", "Ordine", "10"))
+        m_Report.TableColumnAdd(New GoMailReportColumn("Ora", "Ora", "", GoMailReportColumn.eVarType.VarTimeShort))
+        m_Report.TableColumnAdd(New GoMailReportColumn("Urgente", "Urgente", "", GoMailReportColumn.eVarType.VarBool))
+        m_Report.Query = "SELECT YDoc, Ora, Urgente FROM Consegne ORDER BY YDoc"
+
+        m_Report.ReportExcelOpen(FileName)
+        m_Report.ReportExcelCreateSheet()
+        m_Report.ReportExcelExecuteQuery()
+        m_Report.ReportExcelClose()
+
+        Assert.Equal(2, m_Report.QueryExcelRowsCount)
+        Using Doc As SpreadsheetDocument = SpreadsheetDocument.Open(FileName, False)
+            Dim Cells = Doc.WorkbookPart.WorksheetParts.First().Worksheet.Descendants(Of Row).Skip(1).SelectMany(Function(r) r.Elements(Of Cell).Skip(1))
+            Assert.Equal({"B2:str: 9:30", "C2:b:1", "B3:str:14:15", "C3:b:0"}, Cells.Select(Function(c) c.CellReference.Value & ":" & c.DataType.InnerText & ":" & c.CellValue.Text))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WithoutDataBaseNameDecimalsComeFromTheDatabaseOfTheConnectionString()
+        m_Sql.Execute("AZCAT", "CREATE TABLE Righe (Qt REAL, Um TEXT);" & vbLf & "INSERT INTO Righe VALUES (2.5, 'KG');" & vbLf & "INSERT INTO Decimali VALUES ('Q', 'KG', 3);")
+        m_Report.ConnectionString = m_Sql.ConnectionString & "Database=AZCAT;"
+        m_Report.TableColumnAdd(New GoMailReportColumn("Qt", "Quantità", "100%", GoMailReportColumn.eVarType.VarNumeric, "Q:Um"))
+        m_Report.Query = "SELECT Qt, Um FROM Righe"
+
+        m_Report.ReportHtmlExecuteQuery()
+
+        Assert.Contains(">2,500</td>", m_Report.HtmlText)
+    End Sub
+
+    <Fact>
     Public Sub ExcelTotalOnTheFirstRowSitsAboveTheDataUnderTheHeaderGroups()
         m_Sql.Execute("AZTOP", "CREATE TABLE Fatturato (RagSoc TEXT, Importo REAL);" & vbLf & "INSERT INTO Fatturato VALUES ('ROSSI', 20), ('BIANCHI', 5);")
         Dim FileName As String = Path.Combine(NewTempDir(), "Fatturato.xlsx")
