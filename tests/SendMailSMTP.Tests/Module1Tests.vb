@@ -72,6 +72,20 @@ Public Class Module1Tests
     End Sub
 
     <Fact>
+    Public Sub RequestWithABodyOver32767BytesIsSent()
+        Using Sql As SqlStandIn = StartSql(), Sink As New SmtpSink()
+            Sql.Execute("Plus", "INSERT INTO SmtpUsers (SmtpUser, MailServer, MailUser, MailPort, MailSsl, MailImpSsl, MailFrom) " &
+                        "VALUES ('S01', '127.0.0.1', 'mailer', " & Sink.Port & ", 0, 0, 'ufficio@mittente.it')")
+            Dim FileName As String = Request("M3", "SMTP", "S01", "a@dest.it", "", "", "Listino", String.Concat(Enumerable.Repeat("Riga del listino" & vbCrLf, 2500)), "", "0", "0")
+
+            Assert.Equal("", Run(FileName))
+
+            Assert.Contains("Subject: Listino", Sink.Messages().Single())
+            Assert.False(File.Exists(FileName))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub UnknownSmtpAccountSendsNothing()
         Using Sql As SqlStandIn = StartSql(), Sink As New SmtpSink()
             Dim FileName As String = Request("M3", "SMTP", "XYZ", "a@dest.it", "", "", "Avviso", "Testo", "", "0", "0")
