@@ -10,8 +10,8 @@ Public Class FormRDSTests
     Private ReadOnly m_Outlook As String = NewTempDir()
     Private ReadOnly m_Mapi As String = NewTempDir()
 
-    Private Sub Request(Name As String, Client As String)
-        Dim Fields As String() = {Name, Client, "", "a@dest.it", "", "", "Oggetto", "Testo", "", "0", "1"}
+    Private Sub Request(Name As String, Client As String, Optional Body As String = "Testo")
+        Dim Fields As String() = {Name, Client, "", "a@dest.it", "", "", "Oggetto", Body, "", "0", "1"}
         File.WriteAllText(Path.Combine(m_Rds, Name), String.Concat(Fields.Select(Function(F) F.Length.ToString("000000") & F)))
     End Sub
 
@@ -34,12 +34,13 @@ Public Class FormRDSTests
         Request("mapi.dat", "MAPI-RDS")
         Request("altro.dat", "LOTUS")
         Request("nota.txt", "MAPI-RDS")
+        Request("lungo.dat", "OUTLOOK-RDS", String.Concat(Enumerable.Repeat("Riga del listino" & vbCrLf, 2500)))
 
         Dim Program As Process = Process.Start(New ProcessStartInfo("mono", "GalbeDex.exe") With {.UseShellExecute = False, .WorkingDirectory = m_App})
         Try
             Dim Deadline As DateTime = DateTime.Now.AddSeconds(30)
             Do Until (Directory.GetFiles(m_Rds).Length = 1 AndAlso Directory.GetFiles(m_Mapi).Length = 1 AndAlso
-                      Directory.Exists(Path.Combine(m_Outlook, "sent")) AndAlso Directory.GetFiles(Path.Combine(m_Outlook, "sent"), "*.txt").Length = 1) OrElse
+                      Directory.Exists(Path.Combine(m_Outlook, "sent")) AndAlso Directory.GetFiles(Path.Combine(m_Outlook, "sent"), "*.txt").Length = 2) OrElse
                       DateTime.Now > Deadline
                 Threading.Thread.Sleep(200)
             Loop
@@ -51,6 +52,8 @@ Public Class FormRDSTests
 
         Assert.Equal({"nota.txt"}, Directory.GetFiles(m_Rds).Select(Function(F) Path.GetFileName(F)))
         Assert.Equal({"mapi.dat"}, Directory.GetFiles(m_Mapi).Select(Function(F) Path.GetFileName(F)))
-        Assert.Contains("Subject: Oggetto", File.ReadAllText(Directory.GetFiles(Path.Combine(m_Outlook, "sent")).Single()))
+        Dim Sent As String() = Directory.GetFiles(Path.Combine(m_Outlook, "sent"))
+        Assert.Equal(2, Sent.Length)
+        Assert.All(Sent, Sub(F) Assert.Contains("Subject: Oggetto", File.ReadAllText(F)))
     End Sub
 End Class
