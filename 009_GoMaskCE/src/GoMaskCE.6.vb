@@ -775,10 +775,9 @@ Partial Public Class GoMaskCE
 
 		'Tutti i FKey della pagina
 		For iIndex1 As Integer = 1 To GoControlPageCE.KeyFunctionCount
-			' A key is enabled when its name is found anywhere in KeyFunction, ignoring case. It
-			' is a substring search, not a list match. The picture is redrawn only when its state
-			' changes, unless ForceReDraw is set.
-			bEnabled = (ControlCE.KeyFunction.IndexOf(GoControlPageCE.KeyFunctionItem(iIndex1).Name, System.StringComparison.CurrentCultureIgnoreCase) <> -1)
+			' A key is enabled when its name is a whole entry of KeyFunction, ignoring case. The
+			' picture is redrawn only when its state changes, unless ForceReDraw is set.
+			bEnabled = HasKeyFunction(ControlCE.KeyFunction, GoControlPageCE.KeyFunctionItem(iIndex1).Name)
 
 			GoControlCE = DirectCast(m_Controls.Item(GoControlPageCE.KeyFunctionItem(iIndex1).Name), GoControlCE)
 
@@ -802,7 +801,7 @@ Partial Public Class GoMaskCE
 		For iIndex1 As Integer = 1 To GoControlPageCE.KeyFunctionCount
 			' The first key item whose KeyCode matches, ignoring case, decides the result.
 			If StrComp(KeyCode, GoControlPageCE.KeyFunctionItem(iIndex1).KeyCode, CompareMethod.Text) = 0 Then
-				bReturn = (ControlCE.KeyFunction.IndexOf(GoControlPageCE.KeyFunctionItem(iIndex1).Name, System.StringComparison.CurrentCultureIgnoreCase) <> -1)
+				bReturn = HasKeyFunction(ControlCE.KeyFunction, GoControlPageCE.KeyFunctionItem(iIndex1).Name)
 				Exit For
 			End If
 		Next
