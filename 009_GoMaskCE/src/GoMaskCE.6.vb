@@ -906,6 +906,7 @@ Partial Public Class GoMaskCE
 		Dim ControlPageCE As GoControlPageCE
 
 		ControlPageCE = DirectCast(m_ControlsPage.Item(Page), GoControlPageCE)
+		If ControlPageCE.ControlStartIndex = 0 Then Exit Sub
 
 		For iIndex As Integer = ControlPageCE.ControlStartIndex To ControlPageCE.ControlEndIndex
 			ControlCE = DirectCast(m_Controls(iIndex), GoControlCE)
