@@ -51,6 +51,7 @@ Public Class GoMaskCETests
                                      Mask.ControlWidth("Grid", "Qt") = "30%Grid"
                                      Mask.State("Colli") = "R"
                                      Mask.State("Mese") = "N"
+                                     Mask.VarType("DDoc") = GoMaskCE.eVarType.VarDateShort
                                  End Sub)
         Dim Nota As TextBox = CType(Host.Field("Nota"), TextBox)
         Dim Row As Integer = CInt(Host.GM.CreateGraphics().MeasureString("W", Nota.Font).Height)
@@ -60,6 +61,8 @@ Public Class GoMaskCETests
         Assert.Equal((Host.GM.ControlCE("Grid").Width - 4) * 30 \ 100, CType(Host.Field("Grid"), DataGrid).TableStyles("Righe").GridColumnStyles("Qt").Width)
         Assert.IsType(Of Label)(Host.Field("Colli"))
         Assert.False(Host.GM.Controls.ContainsKey("Mese"))
+        Host.GM.Value("DDoc") = 20231201
+        Assert.Equal("12/2023", Host.Field("DDoc").Text)
         Host.Close()
     End Sub
 
@@ -199,6 +202,55 @@ Public Class GoMaskCETests
         m_Host.Press("JConto", Keys.Escape)
         Assert.Equal(m_Host.Asked.IndexOf("KeyEscape JConto") + 1, m_Host.Asked.IndexOf("Close"))
         Assert.True(m_Host.IsDisposed)
+    End Sub
+
+    ' Two pages; "Note" holds no field. Key names of one field are whole entries of its list, and
+    ' "Fz_Nota" is the start of "Fz_NotaRiga".
+    Private Const PagesDefinition As String =
+"<GoMaskCE>
+  <TabPage NAME=""Tes"" TEXT=""Testata"" />
+  <TabPage NAME=""Note"" TEXT=""Note"" />
+  <TextBox NAME=""Ca"" PAGE=""Tes"" TEXTMAXLENGTH=""10"" KEYFUNCTION=""Fz_NotaRiga"" />
+  <TextBox NAME=""Nota"" PAGE=""Tes"" TOP=""NEXTROW"" TEXTMAXLENGTH=""20"" KEYFUNCTION=""Fz_Nota,Fz_NotaRiga"" />
+  <KeyFunction NAME=""Fz_Nota"" PAGE=""Tes"" KEYCODE=""F6"" TEXT=""Nota"" TOP=""Me.Height-64"" />
+  <KeyFunction NAME=""Fz_NotaRiga"" PAGE=""Tes"" KEYCODE=""F7"" TEXT=""Riga"" TOP=""SAMEROW"" />
+</GoMaskCE>"
+
+    <Fact>
+    Public Sub KeyFunctionsAreEnabledAndDisabledByWholeName()
+        m_Host.Close()
+        Dim Host As New HostForm(Nothing, PagesDefinition)
+
+        Host.FocusField("Ca")
+        Assert.False(Host.GM.KeyFunctionEnabled("Ca", "Fz_Nota"))
+        Assert.False(Host.GM.ControlCE("Fz_Nota").Enabled)
+        Host.Press("Ca", Keys.F6)
+        Assert.DoesNotContain(Host.Asked, Function(a) a.StartsWith("KeyFunction"))
+
+        Host.GM.KeyFunctionEnabled("Ca", "Fz_Nota") = True
+        Host.Press("Ca", Keys.F6)
+        Assert.Contains("KeyFunction Ca Fz_Nota F6 ", Host.Asked)
+
+        Host.GM.KeyFunctionEnabled("Nota", "Fz_Nota") = False
+        Assert.True(Host.GM.KeyFunctionEnabled("Nota", "Fz_NotaRiga"))
+        Host.FocusField("Nota")
+        Host.Press("Nota", Keys.F7)
+        Assert.Contains("KeyFunction Nota Fz_NotaRiga F7 ", Host.Asked)
+        Host.Close()
+    End Sub
+
+    <Fact>
+    Public Sub APageWithNoFieldsHasNoFirstFieldAndCanBeChosen()
+        m_Host.Close()
+        Dim Host As New HostForm(Nothing, PagesDefinition)
+        Dim Pages As TabControl = Host.GM.Controls.OfType(Of TabControl)().Single()
+
+        Assert.Equal("Ca", Host.GM.GetNameFirstControlOnPage("Tes"))
+        Assert.Equal("", Host.GM.GetNameFirstControlOnPage("Note"))
+        Pages.SelectedIndex = 1
+        Application.DoEvents()
+        Assert.Equal("Note", Pages.SelectedTab.Name)
+        Host.Close()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
