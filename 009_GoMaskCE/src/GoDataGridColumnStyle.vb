@@ -176,6 +176,8 @@ Public Class GoDataGridColumnStyle
                              RowData)
         BackColorPaint.Color = BackColor
         g.FillRectangle(BackColorPaint, bounds.X, bounds.Y, bounds.Width, bounds.Height)
+        BackColorPaint.Dispose()
+        ForeColorPaint.Dispose()
         ' Taken after FillRectangle: the Graphics cannot draw while its DC is out.
         dc = g.GetHdc()
 
@@ -286,6 +288,9 @@ Public Class GoDataGridColumnStyle
 
     g.FillRectangle(BackColorPaint, bounds.X, bounds.Y, bounds.Width, bounds.Height)
     g.DrawString(CellText, CellFont, ForeColorPaint, CellPosX, CellPosY)
+    BackColorPaint.Dispose()
+    ForeColorPaint.Dispose()
+    CellFont.Dispose()
 
   End Sub
 
