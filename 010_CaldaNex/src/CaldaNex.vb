@@ -218,12 +218,13 @@ Public Class CaldaNex
                     dr.Close()
                 End Using
             End Using
-            ' Loops over every machine in the dictionary, including ones added for other
-            ' companies. A machine that is not connected is connected with the subscriptions
-            ' it already has, unless their last load failed. A connected one with Restart set
-            ' is disconnected, given a fresh subscription list and reconnected. An exception
-            ' from any machine ends the loop for this call.
-            For Each MesMqtt As GoPlusMesMqtt In m_MesMqtt.Values
+            ' Loops over this company's machines. A machine that is not connected is connected
+            ' with the subscriptions it already has, unless their last load failed. A connected
+            ' one with Restart set is disconnected, given a fresh subscription list and
+            ' reconnected. An exception from any machine ends the loop for this call.
+            For Each MacKey As String In m_MesMqtt.Keys
+                If Not MacKey.StartsWith(Azienda.Azienda & "|", StringComparison.Ordinal) Then Continue For
+                Dim MesMqtt As GoPlusMesMqtt = m_MesMqtt(MacKey)
                 If Not MesMqtt.IsConnected Then
                     'Non è connesso ad MqttServer: connessione
                     If m_MqttReload.Contains(MesMqtt) Then Continue For
@@ -314,8 +315,8 @@ Public Class CaldaNex
                     dr.Close()
                 End Using
             End Using
-            ' Connects and restarts much like the MQTT loop, but only this company's machines.
-            ' Pending values are then sent to each of them on each scan.
+            ' Same connect and restart rules as the MQTT loop. Pending values are then sent to
+            ' each of the company's machines on each scan.
             For Each MacKey As String In m_MesOpcUa.Keys
                 If Not MacKey.StartsWith(Azienda.Azienda & "|", StringComparison.Ordinal) Then Continue For
                 Dim MesOpcUa As GoPlusMesOpcUa = m_MesOpcUa(MacKey)
