@@ -24,8 +24,9 @@ Public Class CaldaNex
     ''' </summary>
     Private m_MesMqtt As Dictionary(Of String, GoPlusMesMqtt) = New Dictionary(Of String, GoPlusMesMqtt)
     Private m_MesOpcUa As Dictionary(Of String, GoPlusMesOpcUa) = New Dictionary(Of String, GoPlusMesOpcUa)
-    ' MQTT machines whose last subscription load failed; they are not connected until a load succeeds.
+    ' Machines whose last subscription load failed; they are not connected until a load succeeds.
     Private m_MqttReload As HashSet(Of GoPlusMesMqtt) = New HashSet(Of GoPlusMesMqtt)
+    Private m_OpcUaReload As HashSet(Of GoPlusMesOpcUa) = New HashSet(Of GoPlusMesOpcUa)
 
     Protected Overrides Sub OnStart(ByVal args() As String)
         m_DirProgrammi = ""
@@ -293,6 +294,7 @@ Public Class CaldaNex
                         Dim Key As String = Azienda.Azienda & "|" & JTab
                         If m_MesOpcUa.ContainsKey(Key) Then
                             m_MesOpcUa(Key).Restart = CType(dr("Restart"), Boolean)
+                            If m_OpcUaReload.Contains(m_MesOpcUa(Key)) Then LoadOpcUaSubscriptions(Azienda, m_MesOpcUa(Key))
                         Else
                             Dim MesOpcUa As GoPlusMesOpcUa = New GoPlusMesOpcUa(EventLog) With {
                                 .MachineCode = JTab,
@@ -322,6 +324,7 @@ Public Class CaldaNex
                 Dim MesOpcUa As GoPlusMesOpcUa = m_MesOpcUa(MacKey)
                 If Not MesOpcUa.IsConnected Then
                     'Non è connesso ad OpcuaServer: connessione
+                    If m_OpcUaReload.Contains(MesOpcUa) Then Continue For
                     If m_Debug Then
                         EventLog.WriteEntry("CaldaNex-Debug (" & Azienda.Azienda & ") - OpcUa Connect")
                     End If
@@ -333,6 +336,7 @@ Public Class CaldaNex
                     End If
                     MesOpcUa.Disconnect()
                     LoadOpcUaSubscriptions(Azienda, MesOpcUa)
+                    If m_OpcUaReload.Contains(MesOpcUa) Then Continue For
                     If m_Debug Then
                         EventLog.WriteEntry("CaldaNex-Debug (" & Azienda.Azienda & ") - OpcUa Reconnect")
                     End If
@@ -384,8 +388,8 @@ Public Class CaldaNex
     Private Sub LoadOpcUaSubscriptions(ByRef Azienda As GoAzienda, ByRef MesOpcUa As GoPlusMesOpcUa)
         Try
             Dim ConnectionString As String = m_ConnectionString & "Database=" & Azienda.NomeDb & ";"
-            ' As for MQTT, a failed query leaves an empty or partial list, but here
-            ' connecting still goes ahead.
+            ' Same rule as for MQTT: after a failed query the machine is not connected, nor
+            ' sent values, until a load succeeds.
             MesOpcUa.Subscriptions.Clear()
             Using db As SqlClient.SqlConnection = New SqlClient.SqlConnection(ConnectionString)
                 db.Open()
@@ -403,7 +407,9 @@ Public Class CaldaNex
                     dr.Close()
                 End Using
             End Using
+            m_OpcUaReload.Remove(MesOpcUa)
         Catch ex As Exception
+            m_OpcUaReload.Add(MesOpcUa)
             EventLog.WriteEntry("CaldaNex-Error (" & Azienda.Azienda & ") - LoadOpcUaSubscriptions: " & ex.Message)
         End Try
     End Sub
