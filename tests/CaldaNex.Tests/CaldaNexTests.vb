@@ -130,6 +130,51 @@ Public Class CaldaNexTests
     End Sub
 
     <Fact>
+    Public Sub TwoCompaniesWithTheSameMachineCodesAreKeptApart()
+        ' The second company has the same machines, each with its own topic, server and value.
+        MqttMachine("M1", "00", "127.0.0.1", "plant/P1/State")
+        OpcUaMachine("M2")
+        m_Sql.Execute(Db, "INSERT INTO DocTesLav (RigaId, DocId, JMacOpe, DInvio, DFine, TFine, DesStato) VALUES (7, 100, 'M2', 20261201, 0, 0, 'DA INVIARE')")
+        m_Sql.Execute(Db, "INSERT INTO MacchineOpeDrv04Write (RigaId, JMacOpe, NodeId, VarValue) VALUES (7, 'M2', 'ns=2;s=Press/Recipe', 'R-42')")
+        m_Sql.Execute("Plus", "INSERT INTO Aziende (Azienda, RagSoc, Iso, PartitaIva, CodFiscale, NomeDb, GoPlusService) VALUES ('02', 'Officina Due', 'IT', '', '', 'Officina2', 1)")
+        For Each Table As String In {"TabDes", "MacchineOpe", "MacchineOpeDrv03", "MacchineOpeDrv04", "MacchineOpeMes", "DocTesLav", "MacchineOpeDrv04Write"}
+            m_Sql.Execute(Db, "INSERT INTO Officina2.dbo." & Table & " SELECT * FROM " & Table)
+        Next
+        Dim LathePort As Integer = FreePort()
+        m_Lathe = StartListening(Python, Quote(MachineScript) & " " & LathePort & " ""ns=2;s=Press/Recipe=A""", LathePort)
+        m_Sql.Execute("Officina2", "UPDATE MacchineOpeMes SET NodeId = 'plant/Q1/State' WHERE JTab = 'M1'")
+        m_Sql.Execute("Officina2", "UPDATE MacchineOpeDrv03 SET ClientId = 'caldanex-02-M1'")
+        m_Sql.Execute("Officina2", "UPDATE MacchineOpeDrv04 SET EndpointUrl = 'opc.tcp://127.0.0.1:" & LathePort & "'")
+        m_Sql.Execute("Officina2", "UPDATE MacchineOpeDrv04Write SET VarValue = 'B'")
+        Start()
+        Assert.True(WaitFor(Function() Logged().Any(Function(M) M.Contains("(02) - End ElaboraDriverMqtt"))))
+        Publish("plant/P1/State", "RUN")
+        Publish("plant/Q1/State", "STOP")
+        Assert.True(WaitFor(Function() m_Sql.Query("Officina2", "SELECT * FROM MacchineOpeMesData WHERE NodeId = 'plant/Q1/State'").Rows.Count = 1))
+        Assert.True(WaitFor(Function() m_Sql.Query(Db, "SELECT * FROM DocTesLav WHERE DFine = 0").Rows.Count + m_Sql.Query("Officina2", "SELECT * FROM DocTesLav WHERE DFine = 0").Rows.Count = 0))
+        Assert.Equal("plant/P1/State", m_Sql.Query(Db, "SELECT NodeId FROM MacchineOpeMesData WHERE JTab = 'M1'").Rows.Cast(Of DataRow).Single()(0))
+        Assert.Equal("R-42", Machine("get", "ns=2;s=Press/Recipe"))
+        Assert.Equal("B", Run(Python, Quote(MachineScript) & " get " & LathePort & " ""ns=2;s=Press/Recipe"""))
+    End Sub
+
+    <Fact>
+    Public Sub SubscriptionsThatFailedToLoadAreLoadedAgainBeforeConnecting()
+        MqttMachine("M1", "00", "127.0.0.1", "plant/P1/State")
+        OpcUaMachine("M2", "ns=2;s=Press/Speed")
+        ' The nodes' table is missing at the first scan, as in a passing database failure.
+        m_Sql.Execute(Db, "ALTER TABLE MacchineOpeMes RENAME TO MacchineOpeMesAltrove")
+        Start()
+        Assert.True(WaitFor(Function() Logged().Any(Function(M) M.Contains("(01) - End ElaboraDriverOpcUa"))))
+        Assert.Contains(Logged(), Function(M) M.Contains("LoadMqttSubscriptions"))
+        Assert.Contains(Logged(), Function(M) M.Contains("LoadOpcUaSubscriptions"))
+        m_Sql.Execute(Db, "ALTER TABLE MacchineOpeMesAltrove RENAME TO MacchineOpeMes")
+        Assert.True(WaitFor(Function() m_Sql.Query(Db, "SELECT * FROM MacchineOpeMesData WHERE NodeId = 'ns=2;s=Press/Speed' AND MesValue = '10'").Rows.Count = 1))
+        Assert.True(WaitFor(Function() Logged().SkipWhile(Function(M) Not M.Contains("(01) - Mqtt Connect")).Any(Function(M) M.Contains("(01) - End ElaboraDriverMqtt"))))
+        Publish("plant/P1/State", "RUN")
+        Assert.True(WaitFor(Function() m_Sql.Query(Db, "SELECT * FROM MacchineOpeMesData WHERE NodeId = 'plant/P1/State'").Rows.Count = 1))
+    End Sub
+
+    <Fact>
     Public Sub DateTimeAndNodeNameRules()
         Dim Rules As Type = GetType(Global.CaldaNex.CaldaNex).Assembly.GetType("CaldaNex.CaldaNexModule")
         Dim Rule = Function(Name As String, Value As String) Rules.GetMethod(Name).Invoke(Nothing, New Object() {Value})
