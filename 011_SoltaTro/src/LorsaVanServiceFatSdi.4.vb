@@ -63,9 +63,15 @@ Partial Public Class GoPlusServiceFatSdi
             For Each NomeFileCorrente In My.Computer.FileSystem.GetFiles(PathImpTx, SearchOpt, "*.zip")
                 ' Zip contents are always extracted into the top-level import folder, even when
                 ' the zip sits in a subfolder, so the listings below pick them up in either search
-                ' mode. An entry whose name already exists there makes ExtractToDirectory throw,
-                ' which ends the whole run in the Catch.
-                System.IO.Compression.ZipFile.ExtractToDirectory(NomeFileCorrente, PathImpTx)
+                ' mode. An entry whose name already exists there is overwritten.
+                Using Zip As ZipArchive = ZipFile.OpenRead(NomeFileCorrente)
+                    For Each Entry As ZipArchiveEntry In Zip.Entries
+                        Dim Dest As String = Path.GetFullPath(Path.Combine(PathImpTx, Entry.FullName))
+                        If Not Dest.StartsWith(Path.GetFullPath(PathImpTx), StringComparison.OrdinalIgnoreCase) Then Throw New IOException("Il file " & NomeFileCorrente & " contiene percorsi esterni alla cartella di importazione")
+                        Directory.CreateDirectory(Path.GetDirectoryName(Dest))
+                        If Not String.IsNullOrEmpty(Entry.Name) Then Entry.ExtractToFile(Dest, True)
+                    Next
+                End Using
                 File.Delete(NomeFileCorrente)
             Next
 
