@@ -125,6 +125,7 @@ Partial Public Class GoPlusServiceFatSdi
                 Dim FilePathFirmare As String = ""
                 Dim CopiaFatturaPerFirma As Boolean = True
                 Dim NewXmlDoc As XmlDocument = New XmlDocument
+                Try
                 Dim ArrFile() As Byte = File.ReadAllBytes(NomeFileCorrente)
 
                 ' A .p7m file is decoded into NewXmlDoc by DecriptaFileFirmato. Any other file is
@@ -267,7 +268,7 @@ Partial Public Class GoPlusServiceFatSdi
                     TpFat = GetSingleNodeValue(MyNode, "DatiGenerali/DatiGeneraliDocumento/TipoDocumento")
                     YFat = GetSingleNodeValue(MyNode, "DatiGenerali/DatiGeneraliDocumento/Numero")
                     ' DFat stays 0 when the invoice has no date. A date that cannot be parsed
-                    ' throws and ends the whole run.
+                    ' throws and discards the file.
                     If Not String.IsNullOrEmpty(GetSingleNodeValue(MyNode, "DatiGenerali/DatiGeneraliDocumento/Data")) Then
                         DFat = FatSdi.DateToGoData(DateTime.Parse(GetSingleNodeValue(MyNode, "DatiGenerali/DatiGeneraliDocumento/Data")))
                     End If
@@ -457,9 +458,21 @@ Partial Public Class GoPlusServiceFatSdi
                 Next
 
                 ' The source file is deleted after all its bodies are handled, including when
-                ' every body was a duplicate. An exception before this point leaves the file in
-                ' place, stops the remaining files and skips the report mail.
+                ' every body was a duplicate. An exception before this point reports, logs and
+                ' deletes the file, and the remaining files go on.
                 File.Delete(NomeFileCorrente)
+                Catch exFile As Exception
+                    TxMsg = "Il file " & Path.GetFileName(NomeFileCorrente) & " e' stato scartato per errore: " & exFile.Message
+                    MailReport.ReportHtmlRowValue("YFat", "")
+                    MailReport.ReportHtmlRowValue("DFat", 0)
+                    MailReport.ReportHtmlRowValue("RagSoc", TxMsg)
+                    MailReport.ReportHtmlRowValue("Citta", "")
+                    MailReport.ReportHtmlRowValue("PartitaIva", "")
+                    MailReport.ReportHtmlRowValue("TotFattura", 0)
+                    MailReport.ReportHtmlRow("reportrowerr")
+                    FatSdi.WriteLog("T", 0, GoPlusServiceFatSdi.eFatSdiCodErrore.Messaggio, TxMsg)
+                    If File.Exists(NomeFileCorrente) Then File.Delete(NomeFileCorrente)
+                End Try
             Next
             ' The mail is sent only when the report has at least one row, so an empty folder
             ' produces no mail.
