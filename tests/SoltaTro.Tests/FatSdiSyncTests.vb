@@ -169,6 +169,44 @@ Public Class FatSdiSyncTests
     End Sub
 
     <Fact>
+    Public Sub ImportGoesOnPastAnUnreadableFileAndAnArchiveDeliveredAgain()
+        m_Sql.Execute("AZ1", "UPDATE ParamFat SET PathImportRx = '" & Dir("ImportRx") & "', PathImportTx = '" & Dir("ImportTx") & "'")
+        Dim Ricevuta As String = Fattura("11111111111", "01234567890", "C-5", "2026-03-14")
+        File.WriteAllText(Path.Combine(Dir("ImportRx"), "IT11111111111_00010.xml"), Ricevuta)
+        Using Zip As New Compression.ZipArchive(File.Create(Path.Combine(Dir("ImportRx"), "pacco.zip")), Compression.ZipArchiveMode.Create)
+            Using Entry As New StreamWriter(Zip.CreateEntry("IT11111111111_00010.xml").Open())
+                Entry.Write(Ricevuta)
+            End Using
+        End Using
+        File.WriteAllText(Path.Combine(Dir("ImportTx"), "esterna.xml"), Fattura("01234567890", "09876543210", "41", "2026-03-13"))
+        For Each Folder As String In {"ImportRx", "ImportTx"}
+            File.WriteAllText(Path.Combine(Dir(Folder), "interrotta.xml"), Ricevuta.Substring(0, 200))
+        Next
+
+        Call New GoPlusServiceFatSdi(m_Azienda, m_Dir, False, Nothing).FatSdiTxSync()
+
+        Assert.Equal("C-5", Row("AZ1", "SELECT YFat FROM FattureRx")(0))
+        Assert.Equal("41", Row("AZ1", "SELECT YFat FROM FattureTx")(0))
+        Assert.Empty(Directory.GetFiles(Path.Combine(m_Dir, "ImportRx")))
+        Assert.Empty(Directory.GetFiles(Path.Combine(m_Dir, "ImportTx")))
+        Assert.Equal(2, m_Smtp.DecodedMessages().Where(Function(m) m.Contains("Il file interrotta.xml e' stato scartato per errore")).Count())
+    End Sub
+
+    <Fact>
+    Public Sub EachInvoiceOfAReceivedFileKeepsOnlyItsOwnAttachments()
+        Dim Allegato As Func(Of String, String) = Function(Nome) "</DatiGenerali><Allegati><NomeAttachment>" & Nome & "</NomeAttachment><Attachment>" & Convert.ToBase64String(Text.Encoding.ASCII.GetBytes(Nome)) & "</Attachment></Allegati>"
+        Dim Uno As String = Fattura("11111111111", "01234567890", "A-1", "2026-03-09")
+        Dim Corpo As String = Uno.Substring(Uno.IndexOf("<FatturaElettronicaBody>")).Replace("</p:FatturaElettronica>", "")
+        Dim Xml As String = Uno.Replace("</DatiGenerali>", Allegato("uno.txt")).Replace("</p:FatturaElettronica>", Corpo.Replace("A-1", "A-2").Replace("</DatiGenerali>", Allegato("due.txt")) & "</p:FatturaElettronica>")
+        Directory.CreateDirectory(Path.Combine(m_SdiDir, "rx"))
+        File.WriteAllText(Path.Combine(m_SdiDir, "rx", "IT11111111111_00004.xml"), Xml)
+
+        Call New GoPlusServiceFatSdi(m_Azienda, m_Dir, False, Nothing).GetFattureRxV10("01234567890")
+
+        Assert.Equal({"A-1 uno.txt", "A-2 due.txt"}, m_Sql.Query("AZ1", "SELECT r.YFat || ' ' || a.NomeAll FROM FattureRxAll a JOIN FattureRx r ON r.FatturaId = a.FatturaId ORDER BY r.YFat").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString()).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub RxSyncTakesTheReceivedInvoiceAndItsDeadlineNoticeAndMailsThem()
         Directory.CreateDirectory(Path.Combine(m_SdiDir, "rx"))
         File.WriteAllText(Path.Combine(m_SdiDir, "rx", "IT11111111111_00001.xml"), Fattura("11111111111", "01234567890", "A-7", "2026-03-05"))

@@ -51,6 +51,23 @@ Public Class FrmMainTests
         Assert.Equal("esistente", File.ReadAllText(Pdf("03", "IT01234567890_00013")))
     End Sub
 
+    <Fact>
+    Public Sub RigeneraTakesTheRangeFromThePickersInAnotherCulture()
+        Thread.CurrentThread.CurrentCulture = New CultureInfo("en-US")
+        For Each Item In {("DFatIni", "3/1/2026"), ("DFatFin", "3/31/2026")}
+            Microsoft.Win32.Registry.SetValue("HKEY_LOCAL_MACHINE\Software\TelmeRix\SoltaTro", Item.Item1, Item.Item2)
+        Next
+        Dim Boxes As New MessageBoxes()
+        Using Form As New FrmMain()
+            Form.Show()
+            Boxes.Run(Sub() CType(Form.Controls.Find("btnRigenera", True)(0), Button).PerformClick())
+        End Using
+
+        Assert.Equal({"Rigenerazione fatture PDF (AZ1-AZ1) ?", "Rigenerazione fatture PDF terminata"}, Boxes.Texts)
+        Assert.StartsWith("%PDF", File.ReadAllText(Pdf("03", "IT01234567890_00010")))
+        Assert.False(File.Exists(Pdf("04", "IT01234567890_00011")))
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Thread.CurrentThread.CurrentCulture = m_Culture
         m_Sql.Dispose()
