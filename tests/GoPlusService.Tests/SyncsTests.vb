@@ -62,6 +62,21 @@ Public Class SyncsTests
     End Sub
 
     <Fact>
+    Public Sub EdiFileEndingWithABlankLineIsImportedAndMoved()
+        Dim Folder As String = NewTempDir()
+        m_Sql.Execute(Db, "INSERT INTO ParamEdi (PathFilesOcl, MailToOcl, MailObjOcl) VALUES ('" & Folder & "', 'ordini@ditta.example', 'Ordine EDI');" &
+                      "INSERT INTO CliFor (TpConto, JConto, RagSoc, Citta, IdEdi1, IdEdi2) VALUES ('C', 7, 'Market Srl', 'Roma', '8012345000009', '14');" &
+                      "INSERT INTO Recapiti (TpConto, JConto, JRecapito, RagSoc, Citta, CodEdi, QCodEdi) VALUES ('C', 7, 2, 'Market PV Ostia', 'Ostia', '8012345000123', '14')")
+        File.WriteAllLines(Path.Combine(Folder, "ord1.txt"), {Rec("BGM", 158, 3, "8012345000009", 38, "14", 115, "PO-4711", 150, "20261214"), Rec("NAD", 23, 3, "8012345000123", 20, "14"), Rec("DTM", 11, 3, "20261220"), ""})
+
+        RunJob("WebEdiOrdiniClienti")
+
+        Assert.Single(m_Sql.Query(Db, "SELECT * FROM DocTes WHERE TpDoc = 'OCL'").Rows)
+        Assert.True(File.Exists(Path.Combine(Folder, "Processed", "ord1.txt")))
+        Assert.Empty(Directory.GetFiles(Folder))
+    End Sub
+
+    <Fact>
     Public Sub J12_22_QueuedDocumentIsPrintedToItsPdfMailedAndDequeued()
         Dim Pdfs As String = NewTempDir()
         m_Sql.Execute(Db, "INSERT INTO ParamSbp (UtentePdf, PrinterPdf, PathDocPdf) VALUES ('ADM', 'PDF', '" & Pdfs & "');" &
@@ -128,6 +143,22 @@ Public Class SyncsTests
         Assert.Equal(45D, CDec(Line("QtLitri")))
         Assert.False(File.Exists(Path.Combine(Folder, "daa1.xml")))
         Assert.Contains("Subject: Importazione DAA: 2026/DAA/1 - Ditta Spa", WaitMails(1).Single())
+    End Sub
+
+    <Fact>
+    Public Sub DaaFileNotYetWhollyWrittenWaitsAndTheOthersAreImported()
+        Dim Folder As String = NewTempDir()
+        m_Sql.Execute(Db, "INSERT INTO ParamAcc (PathImpDaa, MailSmtpImpDaa, MailToImpDaa, TSyncIniImpDaa, TSyncFinImpDaa, TSyncIntImpDaa) VALUES ('" & Folder & "', 'SRV', 'accise@ditta.example', 1, 235959, 60);" &
+                      "INSERT INTO CliFor (TpConto, JConto, RagSoc, PartitaIva) VALUES ('C', 9, 'Enoteca Spa', '09876543210')")
+        File.WriteAllText(Path.Combine(Folder, "daa0.xml"), "<DAA><PIVADestinatario>0987")
+        File.WriteAllText(Path.Combine(Folder, "daa1.xml"), "<DAA><PIVADestinatario>09876543210</PIVADestinatario><NumeroFattura>F-89</NumeroFattura><DataFattura>14/12/2026</DataFattura></DAA>")
+
+        RunJob("ImportDaaSync")
+
+        Assert.Equal("F-89", m_Sql.Query(Db, "SELECT YFat FROM DaaTes").Rows.Cast(Of DataRow).Single()(0))
+        Assert.False(File.Exists(Path.Combine(Folder, "daa1.xml")))
+        Assert.True(File.Exists(Path.Combine(Folder, "daa0.xml")))
+        Assert.Contains(Logged(), Function(M) M.Contains("daa0.xml - Errore"))
     End Sub
 
     <Fact>
