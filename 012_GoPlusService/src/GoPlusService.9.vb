@@ -72,6 +72,7 @@ Partial Public Class GoPlusService
             Dim nDDocAttFin As Integer = 0
             Dim nDDocPerFin As Integer = 0
 
+            Try
             ' CREO LE TEMPORANEE
             Using cnStatGU001 As SqlConnection = New SqlConnection(Azienda.ConnectionStringAzienda)
                 cnStatGU001.Open()
@@ -174,10 +175,16 @@ Partial Public Class GoPlusService
                 ' Excel
                 sPathFileExcel = IO.Path.Combine(Path.GetTempPath, sKey & ".xlsx")
                 .ReportExcelOpen(sPathFileExcel)
+                Try
                 ' The volume and value reports each put their whole result in a single sheet.
                 .ReportExcelCreateSheet(1, "")
                 .Query = "sp_StatGU001_Key '" & Replace(HostId, "'", "''") & "', " & Job.ToString
                 .ReportExcelExecuteQuery()
+                Catch
+                    .ReportExcelClose()
+                    File.Delete(sPathFileExcel)
+                    Throw
+                End Try
                 .ReportExcelClose()
 
             End With
@@ -187,8 +194,8 @@ Partial Public Class GoPlusService
 
             File.Delete(sPathFileExcel)
 
-            ' The value report reuses the temporary data built once above. It is deleted only
-            ' after both mails have been sent.
+            ' The value report reuses the temporary data built once above. It is deleted after
+            ' both mails have been sent, or when the run fails.
             sKey = "FatturatoAnnualeClientiValore"
             Job = 2
 
@@ -243,9 +250,15 @@ Partial Public Class GoPlusService
                 ' Excel
                 sPathFileExcel = IO.Path.Combine(Path.GetTempPath, sKey & ".xlsx")
                 .ReportExcelOpen(sPathFileExcel)
+                Try
                 .ReportExcelCreateSheet(1, "")
                 .Query = "sp_StatGU001_Key '" & Replace(HostId, "'", "''") & "', " & Job.ToString
                 .ReportExcelExecuteQuery()
+                Catch
+                    .ReportExcelClose()
+                    File.Delete(sPathFileExcel)
+                    Throw
+                End Try
                 .ReportExcelClose()
 
             End With
@@ -255,6 +268,7 @@ Partial Public Class GoPlusService
 
             File.Delete(sPathFileExcel)
 
+            Finally
             ' CANCELLO LE TEMPORANEE
             Using cnStatGU001 As SqlConnection = New SqlConnection(Azienda.ConnectionStringAzienda)
                 cnStatGU001.Open()
@@ -269,6 +283,7 @@ Partial Public Class GoPlusService
                     cmStatGU001.ExecuteNonQuery()
                 End Using
             End Using
+            End Try
 
             ' Success is logged only in debug mode. Errors are always logged.
             If (m_Debug = True) Then EventLog.WriteEntry("MailPrisaViaFatturatoAnnualeClientiVolumeValore (" & Azienda.NomeDb & ") - OK")
@@ -335,6 +350,7 @@ Partial Public Class GoPlusService
             Dim nDDocAttFin As Integer = 0
             Dim nDDocPerFin As Integer = 0
 
+            Try
             ' CREO LE TEMPORANEE
             Using cnStatGU001 As SqlConnection = New SqlConnection(Azienda.ConnectionStringAzienda)
                 cnStatGU001.Open()
@@ -406,6 +422,7 @@ Partial Public Class GoPlusService
                 ' attachment. It is closed after the last sheet.
                 sPathFileExcel = IO.Path.Combine(Path.GetTempPath, sKey & ".xlsx")
                 .ReportExcelOpen(sPathFileExcel)
+                Try
 
                 For i As Short = 1 To 4
                     ' Job + i - 1 with Job = 3 runs jobs 3 to 6: 3 gives increases, 4 decreases, 5
@@ -428,6 +445,11 @@ Partial Public Class GoPlusService
                     .ReportExcelCreateSheet(i, sLabel)
                     .ReportExcelExecuteQuery()
                 Next
+                Catch
+                    .ReportExcelClose()
+                    File.Delete(sPathFileExcel)
+                    Throw
+                End Try
                 .ReportExcelClose()
             End With
 
@@ -437,6 +459,7 @@ Partial Public Class GoPlusService
             ' The file is deleted only after MailSend has attached it.
             File.Delete(sPathFileExcel)
 
+            Finally
             ' CANCELLO LE TEMPORANEE
             Using cnStatGU001 As SqlConnection = New SqlConnection(Azienda.ConnectionStringAzienda)
                 cnStatGU001.Open()
@@ -451,6 +474,7 @@ Partial Public Class GoPlusService
                     cmStatGU001.ExecuteNonQuery()
                 End Using
             End Using
+            End Try
 
             If (m_Debug = True) Then EventLog.WriteEntry("MailPrisaViaReportAnalisiFatturatoAnnualeClienti (" & Azienda.NomeDb & ") - OK")
         Catch ex As Exception
