@@ -7,8 +7,8 @@ Partial Public Class GoPlusService
     ''' <summary>
     ''' Sends two reports from one set of statistics rows: quantity (ReportKey 1), then value
     ''' (ReportKey 2). sp_StatGU002_Crea runs once and both reports read its rows by HostId;
-    ''' sp_StatGU002_Del removes them at the end. Any exception ends the run and is only written to
-    ''' the event log, so the steps after it, including the delete, are skipped.
+    ''' sp_StatGU002_Del removes them at the end, also when an exception ends the run. Exceptions
+    ''' are only written to the event log.
     ''' </summary>
     Private Sub MailPrisaViaReportFatturatoAnnualeAgentiVolumeValore(ByRef Azienda As GoAzienda)
         Try
@@ -75,6 +75,7 @@ Partial Public Class GoPlusService
             Dim DDocAttFin As Integer = 0
             Dim DDocPerFin As Integer = 0
             Dim DDocPreFin As Integer = 0
+            Try
             Using adb As New SqlClient.SqlConnection(Azienda.ConnectionStringAzienda)
                 adb.Open()
                 Using com As New SqlClient.SqlCommand("sp_StatGU002_Crea", adb)
@@ -172,6 +173,7 @@ Partial Public Class GoPlusService
                 ' The workbook must be open before sheets are created. It is written under a fixed
                 ' name in the temp folder and deleted after sending.
                 .ReportExcelOpen(FileExcel)
+                Try
 
                 Using adb As New SqlConnection(Azienda.ConnectionStringAzienda)
                     adb.Open()
@@ -207,6 +209,11 @@ Partial Public Class GoPlusService
                         rs.Close()
                     End Using
                 End Using
+                Catch
+                    .ReportExcelClose()
+                    File.Delete(FileExcel)
+                    Throw
+                End Try
                 ' The workbook is closed before the mail is sent, so the attachment is complete.
                 ' The mail body is the report's HtmlText.
                 .ReportExcelClose()
@@ -277,6 +284,7 @@ Partial Public Class GoPlusService
                 '
                 FileExcel = Path.Combine(Path.GetTempPath, FileName & ".xlsx")
                 .ReportExcelOpen(FileExcel)
+                Try
 
                 Using adb As New SqlConnection(Azienda.ConnectionStringAzienda)
                     adb.Open()
@@ -306,6 +314,11 @@ Partial Public Class GoPlusService
                         rs.Close()
                     End Using
                 End Using
+                Catch
+                    .ReportExcelClose()
+                    File.Delete(FileExcel)
+                    Throw
+                End Try
                 .ReportExcelClose()
             End With
 
@@ -314,6 +327,7 @@ Partial Public Class GoPlusService
             Rapp = Nothing
             File.Delete(FileExcel)
 
+            Finally
             '
             ' *** Elimina la tabella temporanea
             '
@@ -330,6 +344,7 @@ Partial Public Class GoPlusService
                     com.ExecuteNonQuery()
                 End Using
             End Using
+            End Try
 
             If m_Debug = True Then
                 EventLog.WriteEntry("MailPrisaViaReportFatturatoAnnualeAgentiVolumeValore (" & Azienda.NomeDb & ") - OK")
