@@ -311,6 +311,42 @@ Public Class PlusCETests
         Assert.Equal("0", Scalar("SELECT COUNT(*) FROM DocTes WHERE DocId > 1"))
     End Sub
 
+    <Fact>
+    Public Sub AnOrderRowPartlyDeliveredIsPricedOnItsResidualQuantity()
+        m_Sql.Execute("AZ01", "UPDATE DocRig SET QtEvaso = 15 WHERE RigaId = 1")
+        Dim Screen As New fpInpDoc()
+        Screen.AppId = 1
+        Screen.Show()
+        Dim GM As GoMaskCE.GoMaskCE = Mask(Screen)
+        EnterText(GM, "YDocRif", "7")
+        GM.Focus("Ca")
+        WithScreens(Sub() Press(CType(GM.GetControl("Ca"), Control), Keys.F4), "fpDocOrd", Sub(List As Form) PickFirstRow(List))
+        Assert.Equal(25D, CDec(GM.Value("Qt")))
+        Assert.Equal(2.5D, CDec(GM.Value("ATotale")))
+        Screen.Close()
+    End Sub
+
+    <Fact>
+    Public Sub ADocumentThePostingRefusesStaysOnScreenUnprinted()
+        Dim Screen As fpInpDoc = NewDocument()
+        Dim GM As GoMaskCE.GoMaskCE = Mask(Screen)
+        EnterText(GM, "Ca", "VITE6")
+        EnterText(GM, "Qt", "2")
+        CType(GM.GetControl("CmdRigOk"), Button).PerformClick()
+        ' Removed meanwhile, the header cannot be posted: the posting answers an error.
+        m_Sql.Execute("AZ01", "DELETE FROM DocTes WHERE DocId = 2")
+        Dim Texts As New List(Of String)
+        GM.Focus("CmdTesOk")
+        WithScreens(Sub() CType(GM.GetControl("CmdTesOk"), Button).PerformClick(), "MessageBoxForm", Sub(Box As Form)
+                                                                                                     Texts.Add(BoxText(Box))
+                                                                                                     Answer("OK")(Box)
+                                                                                                 End Sub)
+        Assert.Equal({"Documento non trovato"}, Texts)
+        Assert.Equal(2, GM.Value("DocId"))
+        Assert.False(File.Exists(m_PrintLog) AndAlso File.ReadAllText(m_PrintLog).Trim() <> "")
+        Screen.Close()
+    End Sub
+
     ''' <summary>Opens a menu screen as the menu does (AppId from demo.sql) and shows it.</summary>
     Private Shared Function Open(Of T As {Form, New})(ByVal AppId As Integer) As T
         Dim Screen As New T()
