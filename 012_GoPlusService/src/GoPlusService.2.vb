@@ -16,7 +16,7 @@ Partial Public Class GoPlusService
             ' This builds today as a yyyymmdd integer (year*10000 + month*100 + day). For the
             ' fifth of March the value ends in 0305. The same format is stored in DScadenza and
             ' the other date columns.
-            Dim GoData As Integer = (Convert.ToInt32(Now.Year) * 10000) + (Convert.ToInt32(Now.Month) * 100) + Convert.ToInt32(Now.Day)
+            Dim GoData As Integer = DateToGoData(Now)
 
             ' One report object is reused for every sequence and recipient. Title, Message and
             ' Query must be set again before each ReportHtmlExecuteQuery.
@@ -254,7 +254,7 @@ Partial Public Class GoPlusService
             ' ServiceId 4 selects the MailService configuration joined below. Without that row, or
             ' with an empty MailTo, nothing is sent.
             Dim IdServizio As Short = 4
-            Dim GoData As Integer = (Convert.ToInt32(Now.Year) * 10000) + (Convert.ToInt32(Now.Month) * 100) + Convert.ToInt32(Now.Day)
+            Dim GoData As Integer = DateToGoData(Now)
 
             Dim Report As New GoMailReport.GoMailReport()
 
@@ -347,7 +347,7 @@ Partial Public Class GoPlusService
             ' ServiceId 10 selects this report's configuration. Only the first row returned by
             ' sp_MailService_Key is read.
             Dim IdServizio As Short = 10
-            Dim GoData As Integer = (Convert.ToInt32(Now.Year) * 10000) + (Convert.ToInt32(Now.Month) * 100) + Convert.ToInt32(Now.Day)
+            Dim GoData As Integer = DateToGoData(Now)
 
             Dim MailTo As String = ""
             Dim MailObj As String = ""

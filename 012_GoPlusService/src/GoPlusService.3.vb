@@ -25,7 +25,7 @@ Partial Public Class GoPlusService
       Dim ServiceOFNId As Int16 = 8
       ' DOggi packs today as year*10000 + month*100 + day (yyyymmdd), so month 3, day 5 ends in
       ' ...0305 and integer order matches calendar order.
-      Dim DOggi As Integer = (Convert.ToInt32(Now.Year) * 10000) + (Convert.ToInt32(Now.Month) * 100) + Convert.ToInt32(Now.Day)
+      Dim DOggi As Integer = DateToGoData(Now)
 
       Dim MailTo As String = ""
       Dim MailObj As String = ""
@@ -222,7 +222,7 @@ ExitSub:
       '--Controllo commesse fuori budget e spedizione mail
       '-----------------------------------------------------------
       Dim ServiceId As Int16 = 11
-      Dim DOggi As Integer = (Convert.ToInt32(Now.Year) * 10000) + (Convert.ToInt32(Now.Month) * 100) + Convert.ToInt32(Now.Day)
+      Dim DOggi As Integer = DateToGoData(Now)
       Dim Esercizio As Int16 = 0
       Dim JValutaEuro As String = ""
 

@@ -26,7 +26,7 @@ Partial Public Class GoPlusService
 
             ' The date is a yyyymmdd integer: year*10000 + month*100 + day. Month 3, day 5
             ' therefore ends in ...0305. It is taken from local time at the moment of the call.
-            Dim wDate As Int32 = (Convert.ToInt32(Now.Year) * 10000) + (Convert.ToInt32(Now.Month) * 100) + (Convert.ToInt32(Now.Day))
+            Dim wDate As Int32 = DateToGoData(Now)
 
             Dim wMailSmtpUser As String = ""
             Dim wMailTo As String = ""
@@ -181,7 +181,7 @@ Partial Public Class GoPlusService
 
 			If m_Debug Then EventLog.WriteEntry("MailAccessiPlus (" + Azienda.NomeDb + ") - Start")
 
-			Dim wDate As Int32 = (Convert.ToInt32(Now.Year) * 10000) + (Convert.ToInt32(Now.Month) * 100) + (Convert.ToInt32(Now.Day))
+			Dim wDate As Int32 = DateToGoData(Now)
 
 			Dim wMailTo As String = ""
 			Dim wMailObj As String = ""
@@ -290,7 +290,7 @@ Partial Public Class GoPlusService
 			If m_Debug Then EventLog.WriteEntry("MailAccessiPlusWeb (" + Azienda.NomeDb + ") - Start")
 
 
-			Dim wDate As Int32 = (Convert.ToInt32(Now.Year) * 10000) + (Convert.ToInt32(Now.Month) * 100) + (Convert.ToInt32(Now.Day))
+			Dim wDate As Int32 = DateToGoData(Now)
 
 			Dim wMailTo As String = ""
 			Dim wMailObj As String = ""
@@ -402,7 +402,7 @@ Partial Public Class GoPlusService
 			Dim wMailObj As String = ""
 			Dim wMailMsg As String = ""
 
-			Dim wDate As Int32 = (Convert.ToInt32(Now.Year) * 10000) + (Convert.ToInt32(Now.Month) * 100) + (Convert.ToInt32(Now.Day))
+			Dim wDate As Int32 = DateToGoData(Now)
 
 			'LEGGO I DESTINATARI MAIL DA MAILSERVICEKEY ------------------
 			Using cn As New SqlClient.SqlConnection(Azienda.ConnectionStringAzienda)

@@ -39,7 +39,7 @@ Partial Public Class GoPlusService
             ' This packs today's date into a yyyymmdd integer: year times 10000, plus month times
             ' 100, plus day. For example, month 3 and day 7 add 300 + 7 = 307 to the year part.
             ' The same value goes to the stored procedures and to GoDataToText.
-            TimbratureIns = CInt(Now.Year) * 10000 + CInt(Now.Month) * 100 + CInt(Now.Day)
+            TimbratureIns = DateToGoData(Now)
 
             Dim MailTo As String = ""
             Dim MailTitle As String = ""
@@ -293,7 +293,7 @@ Partial Public Class GoPlusService
             End If
             ' Here DDoc only fills the [DATA] placeholder in the title and body. The report query
             ' receives no date.
-            DDoc = CInt(Now.Year) * 10000 + CInt(Now.Month) * 100 + CInt(Now.Day)
+            DDoc = DateToGoData(Now)
 
             Dim MailTo As String = ""
             Dim MailTitle As String = ""
@@ -416,7 +416,7 @@ Partial Public Class GoPlusService
             If ServiceRiga = 0 Then
                 Exit Sub
             End If
-            DDoc = CInt(Now.Year) * 10000 + CInt(Now.Month) * 100 + CInt(Now.Day)
+            DDoc = DateToGoData(Now)
 
             Dim MailRiga As Short = 0
             Dim MailTo As String = ""
@@ -547,7 +547,7 @@ Partial Public Class GoPlusService
             If CheckExecService(Azienda, ServiceId) = 0 Then
                 Exit Sub
             End If
-            DDoc = CInt(Now.Year) * 10000 + CInt(Now.Month) * 100 + CInt(Now.Day)
+            DDoc = DateToGoData(Now)
 
             Dim MailSmtp As String = ""
             Dim MailTo As String = ""

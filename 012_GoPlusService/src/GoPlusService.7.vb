@@ -33,9 +33,7 @@ Partial Public Class GoPlusService
             ' The date is packed as a yyyymmdd integer. For example, month 7 and day 3 give a
             ' value ending in 0703. It is sent as DDoc, the date of every order created in this
             ' run.
-            myDate = Convert.ToInt32(DateAndTime.Now.Year) * 10000 _
-                     + Convert.ToInt32(DateAndTime.Now.Month) * 100 _
-                     + Convert.ToInt32(DateAndTime.Now.Day)
+            myDate = DateToGoData(Now)
 
             ' -----------------------------------------------------------
             ' Init key Edi da StarAlfa x Doc OCL

@@ -250,9 +250,10 @@ Partial Public Class GoPlusService
         Dim RetVal As Short = 0
         Try
             ' DateNow has the form yyyymmdd and TimeNow has the form hhmm. For example, 14:07
-            ' gives 1407. Now is read separately for each part.
-            Dim DateNow As Integer = (Convert.ToInt32(Now.Year) * 10000) + (Convert.ToInt32(Now.Month) * 100) + Convert.ToInt32(Now.Day)
-            Dim TimeNow As Integer = (Convert.ToInt32(Now.Hour) * 100) + Convert.ToInt32(Now.Minute)
+            ' gives 1407. Both are read from the same moment.
+            Dim Adesso As DateTime = Now
+            Dim DateNow As Integer = DateToGoData(Adesso)
+            Dim TimeNow As Integer = (Adesso.Hour * 100) + Adesso.Minute
 
             Using cn As New SqlConnection(Azienda.ConnectionStringAzienda)
                 cn.Open()
@@ -314,7 +315,7 @@ Partial Public Class GoPlusService
         Dim ProcEnd As Integer = 0
         Dim ProcError As String = ""
         If m_Debug Then EventLog.WriteEntry("ModulaWmsExportImport (" + Azienda.NomeDb + ") - Start")
-        Dim DateNow As Integer = (Convert.ToInt32(Now.Year) * 10000) + (Convert.ToInt32(Now.Month) * 100) + Convert.ToInt32(Now.Day)
+        Dim DateNow As Integer = DateToGoData(Now)
         Try
             '/*-----------------------------------------------------------
             '/* Legge la mail di Report
@@ -343,7 +344,7 @@ Partial Public Class GoPlusService
             End Using
             ' ProcStart has the form hhmmss and is taken after the settings are read, so it times
             ' only the job procedure.
-            ProcStart = (Convert.ToInt32(Now.Hour) * 10000) + (Convert.ToInt32(Now.Minute) * 100) + Convert.ToInt32(Now.Second)
+            ProcStart = DateToGoTimeLong(Now)
             Using cn As New SqlConnection(Azienda.ConnectionStringAzienda)
                 cn.Open()
                 ' A TpJob not listed here runs nothing but is still reported as successful. CHKGIA
@@ -383,7 +384,7 @@ Partial Public Class GoPlusService
             End Using
 
             ' ProcEnd is set only on success, so after an error [PROCEND] is rendered from 0.
-            ProcEnd = (Convert.ToInt32(Now.Hour) * 10000) + (Convert.ToInt32(Now.Minute) * 100) + Convert.ToInt32(Now.Second)
+            ProcEnd = DateToGoTimeLong(Now)
             If m_Debug Then EventLog.WriteEntry("ModulaWmsExportImport (" + Azienda.NomeDb + ") - OK")
 
         Catch ex As Exception
@@ -426,7 +427,7 @@ Partial Public Class GoPlusService
         Dim MailMsg As String = ""
         Try
             If m_Debug Then EventLog.WriteEntry("ModulaWmsChkGia (" + Azienda.NomeDb + ") - Start")
-            Dim DateNow As Integer = (Convert.ToInt32(Now.Year) * 10000) + (Convert.ToInt32(Now.Month) * 100) + Convert.ToInt32(Now.Day)
+            Dim DateNow As Integer = DateToGoData(Now)
             '/*-----------------------------------------------------------
             '/* Legge la mail di Report
             '/*-----------------------------------------------------------
@@ -489,10 +490,11 @@ Partial Public Class GoPlusService
     Private Function ModulaWmsCheckExec(ByRef Azienda As GoAzienda, ByVal TpJob As String) As Boolean
         Dim RetVal As Boolean = False
         Try
-            Dim DateNow As Integer = (Convert.ToInt32(Now.Year) * 10000) + (Convert.ToInt32(Now.Month) * 100) + Convert.ToInt32(Now.Day)
+            Dim Adesso As DateTime = Now
+            Dim DateNow As Integer = DateToGoData(Adesso)
             ' This TimeNow has the form hhmmss, unlike the hhmm used in CheckExecService. For
             ' example, 14:07:09 gives 140709. The procedure receives values in this format.
-            Dim TimeNow As Integer = (Convert.ToInt32(Now.Hour) * 10000) + (Convert.ToInt32(Now.Minute) * 100) + Convert.ToInt32(Now.Second)
+            Dim TimeNow As Integer = DateToGoTimeLong(Adesso)
 
             Using cn As New SqlConnection(Azienda.ConnectionStringAzienda)
                 cn.Open()

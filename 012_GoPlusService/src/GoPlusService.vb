@@ -24,7 +24,7 @@ Partial Public Class GoPlusService
             ' The day is packed as year*10000 + month*100 + day, which is a yyyymmdd integer, so
             ' integer order matches calendar order. It is computed once, so every mail in this run
             ' uses the same day.
-            Dim iGgMail As Integer = Now.Year * 10000 + Now.Month * 100 + Now.Day
+            Dim iGgMail As Integer = DateToGoData(Now)
             ' -------------------------------------------------------------------------------------------
             '                          SEQUENZE CON AVVISO DI CONSEGNA
             ' -------------------------------------------------------------------------------------------

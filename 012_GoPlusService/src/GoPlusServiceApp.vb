@@ -279,7 +279,7 @@ Partial Public Class GoPlusService
 			If CheckExecService(Azienda, ServiceId) = False Then Exit Sub
 
 			' Today as YYYYMMDD, the form GoDataToText is given for the [DATA] placeholder.
-			Dim DateAnnoMeseGiorno As Integer = (Convert.ToInt32(Now.Year) * 10000) + (Convert.ToInt32(Now.Month) * 100) + Convert.ToInt32(Now.Day)
+			Dim DateAnnoMeseGiorno As Integer = DateToGoData(Now)
 
 			'Parametri mail
 			Dim MailTo As String = ""

@@ -135,7 +135,7 @@ Public Class GoPlusServiceReWiDe
       Dim CodAzienda As String = ""
       ' DEsi packs the date as Year * 10000 + Month * 100 + Day. Month 7 and day 9 add 709 to Year
       ' * 10000, so the value reads as digits yyyymmdd.
-      Dim DEsi As Integer = Convert.ToInt32(Now.Year) * 10000 + Convert.ToInt32(Now.Month) * 100 + Convert.ToInt32(Now.Day)
+      Dim DEsi As Integer = DateToGoData(Now)
 
       ' HostId marks every staging row of this check. Creation, insertion, processing, the report
       ' query and the final delete all filter on it.
