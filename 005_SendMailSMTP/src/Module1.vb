@@ -72,14 +72,14 @@ Module Module1
                     ' consistent offsets.
                     l_Pos += l_Stream.Read(l_Buffer, 0, 6)
                     ' A non-numeric header throws here and ends the run through the catch in Main.
-                    Dim l_ValueType As Integer = Convert.ToInt32(Text.Encoding.ASCII.GetString(l_Buffer))
+                    Dim l_ValueLength As Integer = Convert.ToInt32(Text.Encoding.ASCII.GetString(l_Buffer))
                     Dim l_ValueString As String = ""
 
                     ' A zero length leaves the field empty without reading any bytes.
-                    If l_ValueType <> 0 Then
-                        Dim l_BufferValue(l_ValueType - 1) As Byte
+                    If l_ValueLength <> 0 Then
+                        Dim l_BufferValue(l_ValueLength - 1) As Byte
                         l_Stream.Seek(l_Pos, IO.SeekOrigin.Begin)
-                        l_Pos += l_Stream.Read(l_BufferValue, 0, l_ValueType)
+                        l_Pos += l_Stream.Read(l_BufferValue, 0, l_ValueLength)
                         ' ASCII decoding turns any byte above 127 into '?'.
                         l_ValueString = System.Text.Encoding.ASCII.GetString(l_BufferValue).Trim
                     End If
