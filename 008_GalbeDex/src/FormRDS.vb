@@ -5,7 +5,7 @@ Public Class FormRDS
     Dim m_ScanTime As Integer
 
     Private WithEvents MainTimer As New Timers.Timer
-    Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub FormRDS_Load(sender As Object, e As EventArgs) Handles MyBase.Load
 
         m_TitoloApp = "Applicazione interfaccia Plus - RDS"
 
