@@ -45,9 +45,9 @@ Public Class GoWorksheets
                 ' Non-integral numbers are rounded on conversion, e.g. "2.5" gives 2.
                 Dim i As Integer = index
                 If (i >= 1 And i <= m_XlsWorksheets.Count()) Then
-                    Return DirectCast(m_XlsWorksheets.Item(i - 1), Worksheet)
+                    Return m_XlsWorksheets.Item(i - 1)
                 Else
-                    Return DirectCast(m_XlsWorksheets.Item(0), Worksheet)
+                    Return m_XlsWorksheets.Item(0)
                 End If
 
             Else
@@ -57,7 +57,7 @@ Public Class GoWorksheets
                         Return xlsSheet
                     End If
                 Next
-                Return DirectCast(m_XlsWorksheets.Item(0), Worksheet)
+                Return m_XlsWorksheets.Item(0)
             End If
 
         End Get

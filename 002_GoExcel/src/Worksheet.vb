@@ -79,7 +79,7 @@ Partial Public Class Worksheet
             Next
         End If
 
-        Return DirectCast(m_XlsColumns.Item(ColumnIndex - 1), GoColumn)
+        Return m_XlsColumns.Item(ColumnIndex - 1)
 
     End Function
 
@@ -104,7 +104,7 @@ Partial Public Class Worksheet
         Dim sCellName As String = ""
         While (iCellIndex > 0)
             Dim n As Integer = (iCellIndex - 1) Mod 26
-            sCellName = Convert.ToChar(CType(65 + n, Integer)).ToString() & sCellName
+            sCellName = Convert.ToChar(65 + n).ToString() & sCellName
             ' "/" is floating-point division and the Integer assignment rounds the result. For 28:
             ' n=1 gives "B", then 27/26 rounds to 1, so n=0 gives "A", producing "AB".
             iCellIndex = (iCellIndex - n) / 26
