@@ -70,7 +70,7 @@ Public Class Form1
             Dim receivedData(Client.ReceiveBufferSize) As Byte
             ' One Read returns whatever has arrived, at most ReceiveBufferSize bytes. If the
             ' server closes without replying, bytesRead is 0 and the answer is empty.
-            Dim bytesRead As Integer = Stream.Read(receivedData, 0, CInt(Client.ReceiveBufferSize))
+            Dim bytesRead As Integer = Stream.Read(receivedData, 0, Client.ReceiveBufferSize)
             Dim answer As String
 
             answer = Encoding.ASCII.GetString(receivedData, 0, bytesRead).Trim
@@ -111,7 +111,7 @@ Public Class Form1
 
             '-- leggi la risposta
             Dim receivedData(Client.ReceiveBufferSize) As Byte
-            Dim bytesRead As Integer = Stream.Read(receivedData, 0, CInt(Client.ReceiveBufferSize))
+            Dim bytesRead As Integer = Stream.Read(receivedData, 0, Client.ReceiveBufferSize)
             Dim answer As String
 
             answer = Encoding.ASCII.GetString(receivedData, 0, bytesRead).Trim
