@@ -86,7 +86,7 @@ Public Class FrmMailTo
             If Not String.IsNullOrEmpty(SmtpUser) Then
                 StmpUsr = SmtpUser
             Else
-                Using cn As New SqlConnection((CStr(ConnessioneMain & "Database=" & NomeDb) & ";"))
+                Using cn As New SqlConnection(ConnessioneMain & "Database=" & NomeDb & ";")
                     cn.Open()
                     Using cmd As New SqlCommand("sp_ParamGen_Key", cn)
                         cmd.CommandType = CommandType.StoredProcedure
@@ -106,7 +106,7 @@ Public Class FrmMailTo
 
             ' SMTP profiles are always read from the Plus database, whatever database came on the
             ' command line.
-            Using cn As New SqlConnection((CStr(ConnessioneMain & "Database=Plus;")))
+            Using cn As New SqlConnection(ConnessioneMain & "Database=Plus;")
                 cn.Open()
                 Using cmd As New SqlCommand("sp_SmtpUsers_Key", cn)
                     cmd.CommandType = CommandType.StoredProcedure
@@ -191,7 +191,7 @@ Public Class FrmMailTo
                 End With
                 Using client As SmtpClient = New SmtpClient(SmtpSrv)
                 ' Port 0 leaves the SmtpClient default of 25.
-                If Port <> 0 Then client.Port = CInt(Port)
+                If Port <> 0 Then client.Port = Port
                 client.EnableSsl = Ssl
 
                 ' The setting is process-wide. Any code other than 1 to 4 leaves the current
