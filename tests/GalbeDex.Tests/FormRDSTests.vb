@@ -1,7 +1,7 @@
 Imports System.Diagnostics
 Imports System.IO
 
-' J8.1: GalbeDex.exe started as the README starts it, from its folder, which also holds
+' GalbeDex.exe started as the README starts it, from its folder, which also holds
 ' SendMailSMTP.exe (005) and the SendMailMAPI.exe stand-in (stubs/sendmailmapi); the request
 ' folder and scan time come from the registry.
 Public Class FormRDSTests

@@ -3,7 +3,7 @@ Imports DocumentFormat.OpenXml.Packaging
 Imports X = DocumentFormat.OpenXml.Spreadsheet
 Imports GoExcel
 
-' J2.1 and J2.2: GoExcel's Workbook writes an .xlsx and reads one back; the file is checked with
+' GoExcel's Workbook writes an .xlsx and reads one back; the file is checked with
 ' the OpenXml SDK itself, as another reader sees it.
 Public Class WorkbookTests
 

@@ -5,7 +5,7 @@ Imports System.Threading
 Imports DocumentFormat.OpenXml.Packaging
 Imports DocumentFormat.OpenXml.Spreadsheet
 
-' J3.1-J3.4: the report library as 011/012 call it, on queries against the SQL Server stand-in.
+' The report library as 011/012 call it, on queries against the SQL Server stand-in.
 Public Class GoMailReportTests
     Implements IClassFixture(Of SqlStandIn)
 

@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Windows.Forms
 Imports GoPlusRemoteServiceTest
 
-' J1.1 and J1.2: Form1's buttons against the GoPlusRemoteService stand-in (stubs/printserver).
+' Form1's buttons against the GoPlusRemoteService stand-in (stubs/printserver).
 Public Class Form1Tests
     Implements IDisposable
 

@@ -4,7 +4,7 @@ Imports System.Reflection
 Imports System.Windows.Forms
 Imports MideZo
 
-' J4.1, CDO path: with MailImpSsl set, FrmMailTo sends its test mail through CDO (stand-in in
+' CDO path: with MailImpSsl set, FrmMailTo sends its test mail through CDO (stand-in in
 ' stubs/cdo) to the implicit-TLS mail server (stubs/smtps).
 Public Class FrmMailToCdoTests
     <Fact>

@@ -2,7 +2,7 @@ Imports System.Reflection
 Imports System.Windows.Forms
 Imports MideZo
 
-' J4.1: FrmMailTo sends its test mail with the SMTP profile it reads through the SQL Server
+' FrmMailTo sends its test mail with the SMTP profile it reads through the SQL Server
 ' stand-in (sp_ParamGen_Key in the company database, sp_SmtpUsers_Key in Plus) to the SMTP sink.
 Public Class FrmMailToTests
     Implements IDisposable

@@ -1,6 +1,6 @@
 Imports System.IO
 
-' J5.1 and J5.2: SendMailSMTP.exe run on a request file, against the SQL Server stand-in and the
+' SendMailSMTP.exe run on a request file, against the SQL Server stand-in and the
 ' SMTP sink (SMTP) or the Outlook stand-in (OUTLOOK-RDS, stubs/outlook).
 Public Class Module1Tests
     Implements IDisposable
