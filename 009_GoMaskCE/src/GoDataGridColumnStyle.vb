@@ -167,7 +167,7 @@ Public Class GoDataGridColumnStyle
         rc.Top = bounds.Y
         rc.Right = rc.Left + bounds.Width
         rc.Bottom = rc.Top + bounds.Height
-        RaiseEvent CellPaint(CType(m_Owner, Control).Name,
+        RaiseEvent CellPaint(m_Owner.Name,
                              m_Name,
                              BackColor,
                              ForeColor,
@@ -234,7 +234,7 @@ Public Class GoDataGridColumnStyle
         ' Handlers receive the field itself by reference, so a change to NumberDecimals lasts for
         ' later rows. NumberDecimalsValue sets the decimals for this row only.
         If m_NumberDecimals <> "" Then
-          RaiseEvent GetNumberDecimals(CType(m_Owner, Control).Name,
+          RaiseEvent GetNumberDecimals(m_Owner.Name,
                                        rowNum,
                                        m_NumberDecimals,
                                        NumberDecimalsValue)
@@ -255,7 +255,7 @@ Public Class GoDataGridColumnStyle
 
     ' Handlers may replace the text here, before it is measured, so the alignment uses the final
     ' text.
-    RaiseEvent CellFormat(CType(m_Owner, Control).Name,
+    RaiseEvent CellFormat(m_Owner.Name,
                           m_Name,
                           CellText,
                           RowData)
@@ -275,7 +275,7 @@ Public Class GoDataGridColumnStyle
 
     ' The position was measured with the grid font, so a font size or style changed here does not
     ' move the text.
-    RaiseEvent CellPaint(CType(m_Owner, Control).Name,
+    RaiseEvent CellPaint(m_Owner.Name,
                          m_Name,
                          BackColor,
                          ForeColor,

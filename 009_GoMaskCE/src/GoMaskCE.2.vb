@@ -126,13 +126,13 @@ Partial Public Class GoMaskCE
                                 While xmlReader.MoveToNextAttribute
                                     Select Case xmlReader.Name.ToUpper
                                         Case "NAME"
-                                            .Name = xmlReader.Value.ToString
+                                            .Name = xmlReader.Value
                                         Case "TEXT"
-                                            .Text = xmlReader.Value.ToString
+                                            .Text = xmlReader.Value
                                         Case "TEXTIT"
-                                            If m_Language = "IT" Then .Text = xmlReader.Value.ToString
+                                            If m_Language = "IT" Then .Text = xmlReader.Value
                                         Case "TEXTEN"
-                                            If m_Language = "EN" Then .Text = xmlReader.Value.ToString
+                                            If m_Language = "EN" Then .Text = xmlReader.Value
 
                                         Case "COLUMNLEFT"
                                             .ColumnLeftText(Integer.Parse(xmlReader.Value.Split(","c)(0))) = xmlReader.Value.Split(","c)(1)
@@ -370,11 +370,11 @@ Partial Public Class GoMaskCE
                                             End Select
 
                                         Case "TEXT"
-                                            .Text = xmlReader.Value.ToString
+                                            .Text = xmlReader.Value
                                         Case "TEXTIT"
-                                            If m_Language = "IT" Then .Text = xmlReader.Value.ToString
+                                            If m_Language = "IT" Then .Text = xmlReader.Value
                                         Case "TEXTEN"
-                                            If m_Language = "EN" Then .Text = xmlReader.Value.ToString
+                                            If m_Language = "EN" Then .Text = xmlReader.Value
 
                                         ' The value is parsed by the VarType set so far, so
                                         ' VARTYPE must come before VALUE in the attribute list.
@@ -385,7 +385,7 @@ Partial Public Class GoMaskCE
                                         Case "VALUE"
                                             Select Case .VarType
                                                 Case eVarType.VarString
-                                                    .Value = xmlReader.Value.ToString
+                                                    .Value = xmlReader.Value
                                                 Case eVarType.VarDate, eVarType.VarDateShort
                                                     .Value = Convert.ToInt32(xmlReader.Value)
                                                 Case eVarType.VarBoolean
@@ -477,11 +477,11 @@ Partial Public Class GoMaskCE
 
 
                                         Case "BACKCOLOR"
-                                            .BackColor = ColorFromName(xmlReader.Value.ToString)
+                                            .BackColor = ColorFromName(xmlReader.Value)
                                         Case "FORECOLOR"
-                                            .ForeColor = ColorFromName(xmlReader.Value.ToString)
+                                            .ForeColor = ColorFromName(xmlReader.Value)
                                         Case "BORDERCOLOR"
-                                            .BorderColor = ColorFromName(xmlReader.Value.ToString)
+                                            .BorderColor = ColorFromName(xmlReader.Value)
 
                                         Case "BORDERWIDTH"
                                             .BorderWidth = Integer.Parse(xmlReader.Value)

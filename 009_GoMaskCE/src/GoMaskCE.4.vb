@@ -414,7 +414,7 @@ Partial Public Class GoMaskCE
     End Sub
 
     Private Sub cTextBox_GotFocus(ByVal sender As Object, ByVal e As System.EventArgs)
-        ControlGotFocus(CType(m_Controls.Item(CType(CType(sender, TextBox), TextBox).Name), GoControlCE))
+        ControlGotFocus(CType(m_Controls.Item(CType(sender, TextBox).Name), GoControlCE))
     End Sub
     Private Sub cTextBox_LostFocus(ByVal sender As Object, ByVal e As System.EventArgs)
         Dim cControl As GoControlCE
@@ -422,13 +422,13 @@ Partial Public Class GoMaskCE
         ' The typed text is copied into the control definition before ControlLostFocus runs.
         ' During closing both steps are skipped.
         If Not m_Closing Then
-            cControl = CType(m_Controls.Item(CType(CType(sender, TextBox), TextBox).Name), GoControlCE)
-            cControl.Text = CType(CType(sender, TextBox), TextBox).Text
+            cControl = CType(m_Controls.Item(CType(sender, TextBox).Name), GoControlCE)
+            cControl.Text = CType(sender, TextBox).Text
             ControlLostFocus(cControl)
         End If
     End Sub
     Private Sub cTextBox_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs)
-        ControlKeyDown(CType(m_Controls.Item(CType(CType(sender, TextBox), TextBox).Name), GoControlCE), e)
+        ControlKeyDown(CType(m_Controls.Item(CType(sender, TextBox).Name), GoControlCE), e)
     End Sub
     Private Sub cTextBox_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs)
         Dim TextBox1 As TextBox
@@ -555,14 +555,14 @@ Partial Public Class GoMaskCE
         RaiseEvent Click(CType(sender, CheckBox).Name)
     End Sub
     Private Sub cCheckBox_GotFocus(ByVal sender As Object, ByVal e As System.EventArgs)
-        ControlGotFocus(CType(m_Controls.Item(CType(CType(sender, CheckBox), CheckBox).Name), GoControlCE))
+        ControlGotFocus(CType(m_Controls.Item(CType(sender, CheckBox).Name), GoControlCE))
     End Sub
     Private Sub cCheckBox_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs)
-        ControlKeyDown(CType(m_Controls.Item(CType(CType(sender, CheckBox), CheckBox).Name), GoControlCE), e)
+        ControlKeyDown(CType(m_Controls.Item(CType(sender, CheckBox).Name), GoControlCE), e)
     End Sub
     Private Sub cCheckBox_LostFocus(ByVal sender As Object, ByVal e As System.EventArgs)
         If Not m_Closing Then
-            ControlLostFocus(CType(m_Controls.Item(CType(CType(sender, CheckBox), CheckBox).Name), GoControlCE))
+            ControlLostFocus(CType(m_Controls.Item(CType(sender, CheckBox).Name), GoControlCE))
         End If
     End Sub
 
@@ -596,7 +596,7 @@ Partial Public Class GoMaskCE
         End If
     End Sub
     Private Sub cDataGrid_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs)
-        ControlKeyDown(CType(m_Controls.Item(CType(CType(sender, DataGrid), DataGrid).Name), GoControlCE), e)
+        ControlKeyDown(CType(m_Controls.Item(CType(sender, DataGrid).Name), GoControlCE), e)
     End Sub
     Private Sub cDataGrid_PreviewKeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.PreviewKeyDownEventArgs)
         ' Mono's DataGrid takes Enter and Escape for itself unless they are input keys.
@@ -623,11 +623,11 @@ Partial Public Class GoMaskCE
         End Select
     End Sub
     Private Sub cDataGrid_GotFocus(ByVal sender As Object, ByVal e As System.EventArgs)
-        ControlGotFocus(CType(m_Controls.Item(CType(CType(sender, DataGrid), DataGrid).Name), GoControlCE))
+        ControlGotFocus(CType(m_Controls.Item(CType(sender, DataGrid).Name), GoControlCE))
     End Sub
     Private Sub cDataGrid_LostFocus(ByVal sender As Object, ByVal e As System.EventArgs)
         If Not m_Closing Then
-            ControlLostFocus(CType(m_Controls.Item(CType(CType(sender, DataGrid), DataGrid).Name), GoControlCE))
+            ControlLostFocus(CType(m_Controls.Item(CType(sender, DataGrid).Name), GoControlCE))
         End If
     End Sub
     ''' <summary>
@@ -671,10 +671,10 @@ Partial Public Class GoMaskCE
         RaiseEvent Click(CType(sender, Button).Name)
     End Sub
     Private Sub cButton_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs)
-        ControlKeyDown(CType(m_Controls.Item(CType(CType(sender, Button), Button).Name), GoControlCE), e)
+        ControlKeyDown(CType(m_Controls.Item(CType(sender, Button).Name), GoControlCE), e)
     End Sub
     Private Sub cButton_GotFocus(ByVal sender As Object, ByVal e As System.EventArgs)
-        ControlGotFocus(CType(m_Controls.Item(CType(CType(sender, Button), Button).Name), GoControlCE))
+        ControlGotFocus(CType(m_Controls.Item(CType(sender, Button).Name), GoControlCE))
     End Sub
     Private Sub cButton_LostFocus(ByVal sender As Object, ByVal e As System.EventArgs)
         Dim Button_Renamed As Button
@@ -683,7 +683,7 @@ Partial Public Class GoMaskCE
         ' Restores the button to its configured colors when focus leaves it, except while closing.
         If Not m_Closing Then
             Button_Renamed = CType(sender, Button)
-            cControl = CType(m_Controls.Item(CType(CType(sender, Button), Button).Name), GoControlCE)
+            cControl = CType(m_Controls.Item(CType(sender, Button).Name), GoControlCE)
             Button_Renamed.BackColor = cControl.BackColor
             Button_Renamed.ForeColor = cControl.ForeColor
         End If
