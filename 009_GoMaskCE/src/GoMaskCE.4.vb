@@ -57,7 +57,6 @@ Partial Public Class GoMaskCE
 	Public Sub PageRemove(ByVal Name As String)
 		Dim cPage As GoControlPageCE
 		Dim cControl As GoControlCE
-		Dim Control_Renamed As GoControlCE
 
 		' All page ranges are rebuilt from scratch. Controls of the removed page move to the ""
 		' page, so m_ControlsPage must hold an entry keyed "".
@@ -69,8 +68,7 @@ Partial Public Class GoMaskCE
 	
 		'Assegna Page Attuale
 		For	Each cControl In m_Controls
-			Control_Renamed = cControl
-			With Control_Renamed
+			With cControl
 				If StrComp(Name, .Page, CompareMethod.Text) = 0 Then
 					.Page = ""
 				End If
@@ -94,11 +92,9 @@ Partial Public Class GoMaskCE
 	''' </summary>
 	Public Function PageControlsVisible(ByVal Name As String) As Boolean
 		Dim cControl As GoControlCE
-		Dim Control_Renamed As GoControlCE
 
 		For	Each cControl In m_Controls
-			Control_Renamed = cControl
-			With Control_Renamed
+			With cControl
                 If StrComp(Name, .Page, CompareMethod.Text) = 0 Then
                     If .Visible Then
                         PageControlsVisible = True
@@ -193,10 +189,10 @@ Partial Public Class GoMaskCE
 	''' Returns the Windows Forms control itself, taken from its container by ControlIndex.
 	''' </summary>
 	Public Function GetControl(ByVal Name As String) As Object
-		Dim Control_Renamed As GoControlCE
+		Dim cControl As GoControlCE
 
-		Control_Renamed = CType(m_Controls.Item(Name), GoControlCE)
-		GetControl = CType(Control_Renamed.Container, Control.ControlCollection).Item(Control_Renamed.ControlIndex)
+		cControl = CType(m_Controls.Item(Name), GoControlCE)
+		GetControl = CType(cControl.Container, Control.ControlCollection).Item(cControl.ControlIndex)
 	End Function
 
 	''' <summary>
@@ -370,14 +366,14 @@ Partial Public Class GoMaskCE
     ''' change.
     ''' </summary>
     Private Sub cTabControl_GotFocus(ByVal sender As Object, ByVal e As System.EventArgs)
-        Dim TabControl_Renamed As TabControl
+        Dim cTabControl As TabControl
         Dim cControlTab As TabPage
         Dim cControlPage As GoControlPageCE
         Dim i As Integer
 
-        TabControl_Renamed = CType(sender, TabControl)
+        cTabControl = CType(sender, TabControl)
 
-        cControlTab = CType(TabControl_Renamed.TabPages.Item(TabControl_Renamed.SelectedIndex), TabPage)
+        cControlTab = CType(cTabControl.TabPages.Item(cTabControl.SelectedIndex), TabPage)
         cControlPage = CType(m_ControlsPage.Item(cControlTab.Name), GoControlPageCE)
 
         For i = 1 To cControlPage.KeyFunctionCount
@@ -400,12 +396,12 @@ Partial Public Class GoMaskCE
     ''' change made by Focus is left alone so Focus can place the focus itself.
     ''' </summary>
     Private Sub cTabControl_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs)
-        Dim TabControl_Renamed As TabControl
+        Dim cTabControl As TabControl
         Dim cTabPage As TabPage
 
         If Not m_SelectPageFromFocus Then
-            TabControl_Renamed = CType(sender, TabControl)
-            cTabPage = CType(TabControl_Renamed.TabPages.Item(TabControl_Renamed.SelectedIndex), TabPage)
+            cTabControl = CType(sender, TabControl)
+            cTabPage = CType(cTabControl.TabPages.Item(cTabControl.SelectedIndex), TabPage)
             FocusFirstControlPage(cTabPage.Name)
         End If
     End Sub
@@ -521,20 +517,20 @@ Partial Public Class GoMaskCE
     Private Sub cTextBoxSearch_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs)
         Dim PictureBox1 As PictureBox
         Dim hdc As System.IntPtr
-        Dim Rectangle_Renamed As RECT
+        Dim rc As RECT
 
         PictureBox1 = CType(sender, PictureBox)
         ' The device context must be released on the same Graphics before the paint event ends.
         hdc = e.Graphics.GetHdc
         If Not hdc.Equals(IntPtr.Zero) Then
-            With Rectangle_Renamed
+            With rc
                 .Left = 0
                 .Top = 0
                 .Right = PictureBox1.Width
                 .Bottom = PictureBox1.Height
             End With
             Try
-                DrawFrameControl(hdc, Rectangle_Renamed, 3, 5)
+                DrawFrameControl(hdc, rc, 3, 5)
             Catch ex As DllNotFoundException
                 ' coredll.dll is on Windows CE only: elsewhere the same combo button is drawn here.
                 e.Graphics.ReleaseHdc(hdc)
@@ -567,28 +563,28 @@ Partial Public Class GoMaskCE
     End Sub
 
 	Private Sub cDataGrid_CurrentCellChanged(ByVal sender As Object, ByVal e As System.EventArgs)
-		Dim DataGrid_Renamed As DataGrid
+		Dim cDataGrid As DataGrid
 		Dim cControl As GoControlCE
 
-        DataGrid_Renamed = CType(sender, DataGrid)
+        cDataGrid = CType(sender, DataGrid)
         cControl = CType(m_Controls.Item(CType(sender, DataGrid).Name), GoControlCE)
         ' The whole current row is selected before listeners are told about the cell change.
         GridSelectCurrentRow(cControl)
-        RaiseEvent CurrentCellChanged(cControl.Name, DataGrid_Renamed.CurrentCell.RowNumber, DataGrid_Renamed.CurrentCell.ColumnNumber)
+        RaiseEvent CurrentCellChanged(cControl.Name, cDataGrid.CurrentCell.RowNumber, cDataGrid.CurrentCell.ColumnNumber)
 
     End Sub
     Private Sub cDataGrid_DoubleClick(ByVal sender As Object, ByVal e As System.EventArgs)
-        Dim DataGrid_Renamed As DataGrid
+        Dim cDataGrid As DataGrid
         Dim cControl As GoControlCE
         Dim Cancel As Boolean
 
-        DataGrid_Renamed = CType(sender, DataGrid)
+        cDataGrid = CType(sender, DataGrid)
         cControl = CType(m_Controls.Item(CType(sender, DataGrid).Name), GoControlCE)
         ' Only acts when a row is current (-1 means none). The RowSelected handler can cancel. A
         ' search grid closes the mask after a selection.
-        If Not DataGrid_Renamed.CurrentRowIndex = -1 Then
+        If Not cDataGrid.CurrentRowIndex = -1 Then
             Cancel = False
-            RaiseEvent RowSelected(cControl.Name, DataGrid_Renamed, Cancel)
+            RaiseEvent RowSelected(cControl.Name, cDataGrid, Cancel)
             If Cancel Then Exit Sub
             If cControl.GridSearch Then
                 EventClose()
@@ -603,18 +599,18 @@ Partial Public Class GoMaskCE
         If e.KeyCode = Keys.Enter Or e.KeyCode = Keys.Escape Then e.IsInputKey = True
     End Sub
     Private Sub cDataGrid_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs)
-        Dim DataGrid_Renamed As DataGrid
+        Dim cDataGrid As DataGrid
         Dim cControl As GoControlCE
         Dim Cancel As Boolean
 
-        DataGrid_Renamed = CType(sender, DataGrid)
+        cDataGrid = CType(sender, DataGrid)
         cControl = CType(m_Controls.Item(CType(sender, DataGrid).Name), GoControlCE)
         ' Asc(KeyChar) is compared with Keys.Enter because both are 13.
         Select Case Asc(e.KeyChar)
             Case System.Windows.Forms.Keys.Enter
-                If Not DataGrid_Renamed.CurrentRowIndex = -1 Then
+                If Not cDataGrid.CurrentRowIndex = -1 Then
                     Cancel = False
-                    RaiseEvent RowSelected(cControl.Name, DataGrid_Renamed, Cancel)
+                    RaiseEvent RowSelected(cControl.Name, cDataGrid, Cancel)
                     If Cancel Then Exit Sub
                     If cControl.GridSearch Then
                         EventClose()
@@ -677,15 +673,15 @@ Partial Public Class GoMaskCE
         ControlGotFocus(CType(m_Controls.Item(CType(sender, Button).Name), GoControlCE))
     End Sub
     Private Sub cButton_LostFocus(ByVal sender As Object, ByVal e As System.EventArgs)
-        Dim Button_Renamed As Button
+        Dim cButton As Button
         Dim cControl As GoControlCE
 
         ' Restores the button to its configured colors when focus leaves it, except while closing.
         If Not m_Closing Then
-            Button_Renamed = CType(sender, Button)
+            cButton = CType(sender, Button)
             cControl = CType(m_Controls.Item(CType(sender, Button).Name), GoControlCE)
-            Button_Renamed.BackColor = cControl.BackColor
-            Button_Renamed.ForeColor = cControl.ForeColor
+            cButton.BackColor = cControl.BackColor
+            cButton.ForeColor = cControl.ForeColor
         End If
     End Sub
     Private Sub cKeyFunction_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs)
