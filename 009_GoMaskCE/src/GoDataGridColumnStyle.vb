@@ -2,8 +2,8 @@ Imports System.Data
 Imports System.Windows.Forms
 
 ''' <summary>
-''' Grid column that draws its cells by VarType: 3 a checkbox, 1 eight-digit and 2 six-digit date
-''' text, 0 plain text, anything else a number.
+''' Grid column that draws its cells by VarType: VarBoolean a checkbox, VarDate eight-digit and
+''' VarDateShort six-digit date text, VarString plain text, anything else a number.
 ''' </summary>
 Public Class GoDataGridColumnStyle
   Inherits DataGridColumnStyle
@@ -154,7 +154,7 @@ Public Class GoDataGridColumnStyle
 
       ' The value must convert with CBool, and DBNull throws. Only the back colour from CellPaint
       ' is used here.
-      Case 3
+      Case GoMaskCE.eVarType.VarBoolean
         'assume boolean
         'to draw a boolean use the following definitions
         Const DFC_BUTTON As Integer = 4
@@ -202,14 +202,14 @@ Public Class GoDataGridColumnStyle
 
         Exit Sub
 
-      Case 0
+      Case GoMaskCE.eVarType.VarString
         If CellValue Is Nothing Then
           CellText = ""
         Else
           CellText = CellValue.ToString
         End If
 
-      Case 1
+      Case GoMaskCE.eVarType.VarDate
         ' DBNull is not Nothing, but its text is empty, so a null date also pads to all zeros.
         If CellValue Is Nothing Then
           CellText = "00000000"
@@ -220,7 +220,7 @@ Public Class GoDataGridColumnStyle
         ' "1234" pads to "00.00.1234". Characters past the eighth are dropped.
         CellText = CellText.Substring(6, 2) & m_DateSeparator & CellText.Substring(4, 2) & m_DateSeparator & CellText.Substring(0, 4)
 
-      Case 2
+      Case GoMaskCE.eVarType.VarDateShort
         If CellValue Is Nothing Then
           CellText = "00000000"
         Else
@@ -262,12 +262,12 @@ Public Class GoDataGridColumnStyle
 
     CellSize = g.MeasureString(CellText, m_Owner.Font)
     CellPosY = bounds.Y + (bounds.Height - CInt(CellSize.Height)) \ 2
-    ' 5 centres and 4 right-aligns; anything else left-aligns. The side alignments keep a 2-pixel
-    ' margin.
+    ' Center centres and Right right-aligns; anything else left-aligns. The side alignments keep a
+    ' 2-pixel margin.
     Select Case m_Align
-      Case 5
+      Case GoMaskCE.ePosition.Center
         CellPosX = bounds.X + (bounds.Width - CInt(CellSize.Width)) \ 2
-      Case 4
+      Case GoMaskCE.ePosition.Right
         CellPosX = bounds.X + bounds.Width - CInt(CellSize.Width) - 2
       Case Else
         CellPosX = bounds.X + 2
