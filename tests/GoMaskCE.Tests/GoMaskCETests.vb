@@ -2,7 +2,7 @@ Imports System.Globalization
 Imports System.Threading
 Imports System.Windows.Forms
 
-' J9.1-J9.4: GoMaskCE as a host form drives it, on the small definition in HostForm, under it-IT
+' GoMaskCE as a host form drives it, on the small definition in HostForm, under it-IT
 ' separators ("/" in dates, "," for decimals, "." for thousands).
 Public Class GoMaskCETests
     Implements IDisposable
