@@ -30,7 +30,7 @@ Public Class CaldaNexTests
     End Sub
 
     <Fact>
-    Public Sub J10_1_StartsAndScansTheFlaggedCompaniesPeriodically()
+    Public Sub StartsAndScansTheFlaggedCompaniesPeriodically()
         m_Sql.Execute("Plus", "INSERT INTO Aziende (Azienda, RagSoc, Iso, PartitaIva, CodFiscale, NomeDb, GoPlusService) VALUES ('02', 'Spenta', 'IT', '', '', 'Spenta', 0)")
         m_Sql.Execute("Plus", "INSERT INTO Aziende (Azienda, RagSoc, Iso, PartitaIva, CodFiscale, NomeDb, GoPlusService) VALUES ('03', 'Mancante', 'IT', '', '', 'Mancante', 1)")
         m_Sql.Execute("Spenta", "DELETE FROM MacchineOpe")
@@ -51,7 +51,7 @@ Public Class CaldaNexTests
     End Sub
 
     <Fact>
-    Public Sub J10_2_MqttMessagesAreStored()
+    Public Sub MqttMessagesAreStored()
         MqttMachine("M1", "01", "127.0.0.1", "plant/P1/Counter", "plant/P1/WorkPcsStartTime")
         MqttMachine("M3", "00", "127.0.0.1", "plant/P3/State")
         Start()
@@ -96,7 +96,7 @@ Public Class CaldaNexTests
     End Sub
 
     <Fact>
-    Public Sub J10_3_OpcUaChangesAreStored()
+    Public Sub OpcUaChangesAreStored()
         OpcUaMachine("M2", "ns=2;s=Press/Speed", "ns=2;s=Press/ToolStartTime")
         Start()
         Assert.True(WaitFor(Function() m_Sql.Query(Db, "SELECT * FROM MacchineOpeMesData WHERE NodeId = 'ns=2;s=Press/Speed' AND MesValue = '10'").Rows.Count = 1))
@@ -110,7 +110,7 @@ Public Class CaldaNexTests
     End Sub
 
     <Fact>
-    Public Sub J10_4_PendingValuesAreWrittenToTheMachineAndConfirmed()
+    Public Sub PendingValuesAreWrittenToTheMachineAndConfirmed()
         OpcUaMachine("M2", "ns=2;s=Press/Speed")
         ' A second machine, on its own server: each machine is written only its own values.
         Dim LathePort As Integer = FreePort()
