@@ -445,10 +445,10 @@ Public Class CaldaNex
     Private Sub ConfermaInvioDatiDriverOpcUa(ByRef Azienda As GoAzienda, ByVal ConnectionString As String, ByRef Reader As SqlDataReader)
         ' Date packed into one integer as year*10000 + month*100 + day.
         Dim Adesso As DateTime = Now
-        Dim MesDate As Integer = (Convert.ToInt32(Adesso.Year) * 10000 + Convert.ToInt32(Adesso.Month) * 100) + Convert.ToInt32(Adesso.Day)
+        Dim MesDate As Integer = Adesso.Year * 10000 + Adesso.Month * 100 + Adesso.Day
         ' Time packed the same way, so 14:05:09 gives 140509. The same pair is written both as
         ' the delivery time and as DFine and TFine of the work-order row.
-        Dim MesTime As Integer = (Convert.ToInt32(Adesso.Hour) * 10000 + Convert.ToInt32(Adesso.Minute) * 100) + Convert.ToInt32(Adesso.Second)
+        Dim MesTime As Integer = Adesso.Hour * 10000 + Adesso.Minute * 100 + Adesso.Second
         Using db As SqlClient.SqlConnection = New SqlClient.SqlConnection(ConnectionString)
             db.Open()
             Using cmd As SqlClient.SqlCommand = New SqlClient.SqlCommand("sp_MacchineOpeMesData_Ins", db)
