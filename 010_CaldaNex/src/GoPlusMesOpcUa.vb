@@ -181,7 +181,7 @@ Public Class GoPlusMesOpcUa
     End Sub
 
     Private Sub OnNotification(Item As MonitoredItem, e As MonitoredItemNotificationEventArgs)
-        Dim DateValue As String = ""
+        Dim ItemNodeId As String = ""
         Dim GoDateValue As Integer = 0
         Dim GoTimeValue As Integer = 0
         Dim MesValue As String = ""
@@ -192,7 +192,7 @@ Public Class GoPlusMesOpcUa
         Try
 
             Fase = 1
-            DateValue = Item.StartNodeId.ToString
+            ItemNodeId = Item.StartNodeId.ToString
 
             Fase = 2
             For Each value As DataValue In Item.DequeueValues
@@ -214,7 +214,7 @@ Public Class GoPlusMesOpcUa
             Fase = 7
             Select Case m_MachineType
                 Case "01"
-                    Select Case CaldaNexModule.GetNodeName(DateValue).ToUpper
+                    Select Case CaldaNexModule.GetNodeName(ItemNodeId).ToUpper
                         Case "TOOLSTARTTIME", "TOOLENDTIME"
                             Fase = 8
                             GoDateMesValue = CaldaNexModule.TextDateToGoData(MesValue)
@@ -237,7 +237,7 @@ Public Class GoPlusMesOpcUa
 
                         .Parameters.Add("NodeId", SqlDbType.VarChar, 300)
                         .Parameters("NodeId").Direction = ParameterDirection.Input
-                        .Parameters("NodeId").Value = DateValue
+                        .Parameters("NodeId").Value = ItemNodeId
 
                         .Parameters.Add("MesDate", SqlDbType.Int)
                         .Parameters("MesDate").Direction = ParameterDirection.Input
