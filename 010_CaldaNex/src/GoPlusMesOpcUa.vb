@@ -203,9 +203,9 @@ Public Class GoPlusMesOpcUa
                         MesValue = value.Value.ToString
                     End If
                     Fase = 4
-                    GoDateValue = CaldaNexModule.TextDateToGoData(Date.Parse(value.ServerTimestamp))
+                    GoDateValue = CaldaNexModule.TextDateToGoData(value.ServerTimestamp)
                     Fase = 5
-                    GoTimeValue = CaldaNexModule.TextDateToGoTimeLong(Date.Parse(value.ServerTimestamp))
+                    GoTimeValue = CaldaNexModule.TextDateToGoTimeLong(value.ServerTimestamp)
                     Fase = 6
                 End If
 
