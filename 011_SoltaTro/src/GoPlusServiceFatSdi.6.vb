@@ -287,7 +287,7 @@ Partial Public Class GoPlusServiceFatSdi
     ''' matches date order.
     ''' </summary>
     Public Function DateToGoData(ByVal Value As Date) As Integer
-      Return Convert.ToInt32(Value.Year) * 10000 + Convert.ToInt32(Value.Month) * 100 + Convert.ToInt32(Value.Day)
+      Return Value.Year * 10000 + Value.Month * 100 + Value.Day
     End Function
 
     ''' <summary>

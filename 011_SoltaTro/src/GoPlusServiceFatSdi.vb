@@ -73,9 +73,9 @@ Partial Public Class GoPlusServiceFatSdi
             Dim DataDalPrec As Date = Date.Now.AddDays(-1)
             ' Yesterday is encoded as yyyyMMdd: year*10000 + month*100 + day. Month 3, day 5 adds
             ' 300 + 5 = 305 to the year part.
-            Dim NumDFaltriErr As Integer = Convert.ToInt32(DataDalPrec.Year) * 10000
-            NumDFaltriErr += Convert.ToInt32(DataDalPrec.Month) * 100
-            NumDFaltriErr += Convert.ToInt32(DataDalPrec.Day)
+            Dim NumDFaltriErr As Integer = DataDalPrec.Year * 10000
+            NumDFaltriErr += DataDalPrec.Month * 100
+            NumDFaltriErr += DataDalPrec.Day
             '--- Verifica presenza errori ---
             Dim MailReport As New GoMailReport.GoMailReport
             Dim strTitle As String = "Report errori FatSdi - " + m_Azienda.RagSoc
