@@ -2,7 +2,7 @@ Imports System.IO
 Imports GoMailReport
 Imports SoltaTro
 
-' J11.2-J11.4: GoPlusServiceFatSdi as 012 runs it (FatSdiTxSync, FatSdiRxSync, FatSdiDebug) against
+' GoPlusServiceFatSdi as 012 runs it (FatSdiTxSync, FatSdiRxSync, FatSdiDebug) against
 ' the SQL Server, SdI web service (stubs/fatsdi) and SMTP stand-ins.
 Public Class FatSdiSyncTests
     Implements IDisposable

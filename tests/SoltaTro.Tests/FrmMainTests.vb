@@ -4,7 +4,7 @@ Imports System.Threading
 Imports System.Windows.Forms
 Imports SoltaTro
 
-' J11.1: frmMain's Rigenera writes the missing invoice PDFs of a date range (GoPlusPrintApp stand-in).
+' frmMain's Rigenera writes the missing invoice PDFs of a date range (GoPlusPrintApp stand-in).
 Public Class FrmMainTests
     Implements IDisposable
 
