@@ -336,9 +336,9 @@ Partial Public Class GoPlusService
             ' window, e.g. 14:05:09 gives 140509. The window bounds are inclusive. A window whose
             ' start is later than its end never passes the check below, so it cannot span
             ' midnight.
-            Dim dHms As Integer = (Convert.ToInt32(dt.Hour) * 10000) +
-                               (Convert.ToInt32(dt.Minute) * 100) +
-                               (Convert.ToInt32(dt.Second))
+            Dim dHms As Integer = (dt.Hour * 10000) +
+                               (dt.Minute * 100) +
+                               dt.Second
 
             ' A bound of 0, including the default when no parameter row exists, disables the sync.
             If TSyncIni = 0 Or TsyncFin = 0 Or dHms < TSyncIni Or dHms > TsyncFin Then Exit Sub
@@ -422,9 +422,9 @@ Partial Public Class GoPlusService
             If String.IsNullOrEmpty(MailToImpDaa) Then Exit Sub
 
             Dim dt As Date = Date.Now
-            Dim dHms As Integer = (Convert.ToInt32(dt.Hour) * 10000) +
-                               (Convert.ToInt32(dt.Minute) * 100) +
-                               (Convert.ToInt32(dt.Second))
+            Dim dHms As Integer = (dt.Hour * 10000) +
+                               (dt.Minute * 100) +
+                               dt.Second
 
             If TSyncIni = 0 Or TsyncFin = 0 Or dHms < TSyncIni Or dHms > TsyncFin Then Exit Sub
 
@@ -506,9 +506,9 @@ Partial Public Class GoPlusService
             If Not Directory.Exists(PathImport) Then Exit Sub
 
             Dim dt As Date = Date.Now
-            Dim dHms As Integer = (Convert.ToInt32(dt.Hour) * 10000) +
-                               (Convert.ToInt32(dt.Minute) * 100) +
-                               (Convert.ToInt32(dt.Second))
+            Dim dHms As Integer = (dt.Hour * 10000) +
+                               (dt.Minute * 100) +
+                               dt.Second
 
             If TSyncIni = 0 Or TsyncFin = 0 Or dHms < TSyncIni Or dHms > TsyncFin Then Exit Sub
 
@@ -579,9 +579,9 @@ Partial Public Class GoPlusService
             If Not TpAcc Or String.IsNullOrEmpty(PathDocImpianti) Then Exit Sub
 
             Dim dt As DateTime = DateTime.Now
-            Dim dHms As Integer = (Convert.ToInt32(dt.Hour) * 10000) +
-                               (Convert.ToInt32(dt.Minute) * 100) +
-                               (Convert.ToInt32(dt.Second))
+            Dim dHms As Integer = (dt.Hour * 10000) +
+                               (dt.Minute * 100) +
+                               dt.Second
 
             If TDocImpiantiIni = 0 Or TDocImpiantiFin = 0 Or dHms < TDocImpiantiIni Or dHms > TDocImpiantiFin Then Exit Sub
 

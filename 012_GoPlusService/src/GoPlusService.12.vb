@@ -62,7 +62,7 @@ Partial Public Class GoPlusService
             ' Clock time packed as HHMMSS so it compares directly with the configured bounds, e.g.
             ' 14:05:30 gives 140530. Bounds are inclusive and the window cannot wrap past
             ' midnight: a start later than the end never matches.
-            Dim SyncTime As Integer = (Convert.ToInt32(TimeNow.Hour) * 10000) + (Convert.ToInt32(TimeNow.Minute) * 100) + (Convert.ToInt32(TimeNow.Second))
+            Dim SyncTime As Integer = (TimeNow.Hour * 10000) + (TimeNow.Minute * 100) + TimeNow.Second
             ' Zero in either bound disables the sync, so a window starting exactly at 00:00:00
             ' cannot be expressed.
             If ((TSyncIni = 0) Or (TSyncFin = 0)) Then Exit Try
@@ -173,7 +173,7 @@ Partial Public Class GoPlusService
             ' ****************************************************
             Dim TimeNow As DateTime = DateTime.Now
             ' Same HHMMSS packing and inclusive, non-wrapping bounds as the planning sync.
-            Dim SyncTime As Integer = (Convert.ToInt32(TimeNow.Hour) * 10000) + (Convert.ToInt32(TimeNow.Minute) * 100) + (Convert.ToInt32(TimeNow.Second))
+            Dim SyncTime As Integer = (TimeNow.Hour * 10000) + (TimeNow.Minute * 100) + TimeNow.Second
             If ((TImportIni = 0) Or (TImportFin = 0)) Then Exit Try
             If (SyncTime < TImportIni) Then Exit Try
             If (SyncTime > TImportFin) Then Exit Try
@@ -396,7 +396,7 @@ Partial Public Class GoPlusService
             ' ****************************************************
             Dim TimeNow As DateTime = DateTime.Now
             ' Same HHMMSS packing and inclusive, non-wrapping bounds as the planning sync.
-            Dim SyncTime As Integer = (Convert.ToInt32(TimeNow.Hour) * 10000) + (Convert.ToInt32(TimeNow.Minute) * 100) + (Convert.ToInt32(TimeNow.Second))
+            Dim SyncTime As Integer = (TimeNow.Hour * 10000) + (TimeNow.Minute * 100) + TimeNow.Second
             If ((TDdtIni = 0) Or (TDdtFin = 0)) Then Exit Try
             If (SyncTime < TDdtIni) Then Exit Try
             If (SyncTime > TDdtFin) Then Exit Try

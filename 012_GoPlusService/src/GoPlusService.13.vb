@@ -199,7 +199,7 @@ Partial Public Class GoPlusService
             Dim TimeNow As System.DateTime = System.DateTime.Now
             ' Current time packed as HHMMSS, e.g. 14:05:30 gives 140530. TImportIni and TImportFin
             ' use the same form.
-            Dim IntTimeNow As Integer = CType(TimeNow.Hour, Integer) * 10000 + CType(TimeNow.Minute, Integer) * 100 + CType(TimeNow.Second, Integer)
+            Dim IntTimeNow As Integer = TimeNow.Hour * 10000 + TimeNow.Minute * 100 + TimeNow.Second
             ' A zero bound disables the import. The window cannot span midnight, because a start
             ' later than the end never matches.
             If TImportIni = 0 Or TImportFin = 0 Or IntTimeNow < TImportIni Or IntTimeNow > TImportFin Then
@@ -418,7 +418,7 @@ Partial Public Class GoPlusService
                         TSyncInt = CType(SqlClientRd("TSyncInt"), Integer)
 
                         TimeNow = System.DateTime.Now
-                        IntTimeNow = CType(TimeNow.Hour, Integer) * 10000 + CType(TimeNow.Minute, Integer) * 100 + CType(TimeNow.Second, Integer)
+                        IntTimeNow = TimeNow.Hour * 10000 + TimeNow.Minute * 100 + TimeNow.Second
 
                         ' GoTo skips to the next machine without leaving the reader loop.
                         If (TSyncIni = 0 Or TSyncFin = 0 Or IntTimeNow < TSyncIni Or IntTimeNow > TSyncFin) Then

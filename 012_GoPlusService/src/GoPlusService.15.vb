@@ -69,8 +69,8 @@ Partial Public Class GoPlusService
                         NowDate = DateTime.Now
                         ' Encodes the time of day as hhmmss, so 14:05:09 becomes 140509 and can be
                         ' compared with TSyncIni/TSyncFin.
-                        NowTime = (Convert.ToInt32(NowDate.Hour) * 10000) + (Convert.ToInt32(NowDate.Minute) * 100) _
-                                + Convert.ToInt32(NowDate.Second)
+                        NowTime = (NowDate.Hour * 10000) + (NowDate.Minute * 100) _
+                                + NowDate.Second
                         ' The window cannot span midnight: with TSyncIni greater than TSyncFin,
                         ' one of the two range checks is always true and the machine never runs.
                         If (TSyncIni = 0 Or TSyncFin = 0 Or NowTime < TSyncIni Or NowTime > TSyncFin) Then
@@ -355,8 +355,8 @@ Partial Public Class GoPlusService
                         TSyncFin = DbReader("TSyncFin")
                         TSyncInt = DbReader("TSyncInt")
                         NowDate = DateTime.Now
-                        NowTime = (Convert.ToInt32(NowDate.Hour) * 10000) + (Convert.ToInt32(NowDate.Minute) * 100) _
-                                + Convert.ToInt32(NowDate.Second)
+                        NowTime = (NowDate.Hour * 10000) + (NowDate.Minute * 100) _
+                                + NowDate.Second
                         If (TSyncIni = 0 Or TSyncFin = 0 Or NowTime < TSyncIni Or NowTime > TSyncFin) Then
                             Continue While
                         End If

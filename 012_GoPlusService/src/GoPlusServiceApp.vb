@@ -50,9 +50,9 @@ Partial Public Class GoPlusService
 			Dim DatePresent As DateTime = DateTime.Now
 			' Time of day packed as HHMMSS in one integer, e.g. 14:05:30 gives 140530, so it can
 			' be compared directly with TSyncIni and TSyncFin, which use the same form.
-			Dim TimePresent As Integer = Convert.ToInt32(DatePresent.Hour) * 10000 +
-				Convert.ToInt32(DatePresent.Minute) * 100 +
-				Convert.ToInt32(DatePresent.Second)
+			Dim TimePresent As Integer = DatePresent.Hour * 10000 +
+				DatePresent.Minute * 100 +
+				DatePresent.Second
 			' A zero start or end disables the sync. The window cannot span midnight: if TSyncIni
 			' is greater than TSyncFin, every time of day exits here.
 			If TSyncIni = 0 Or TSyncFin = 0 Or TimePresent < TSyncIni Or TimePresent > TSyncFin Then Exit Sub
@@ -173,7 +173,7 @@ Partial Public Class GoPlusService
 
 			Dim DatePresent As DateTime = DateTime.Now
 			' Same HHMMSS packing and window rule as in FatSdiSync.
-			Dim TimePresent As Integer = Convert.ToInt32(DatePresent.Hour) * 10000 + Convert.ToInt32(DatePresent.Minute) * 100 + Convert.ToInt32(DatePresent.Second)
+			Dim TimePresent As Integer = DatePresent.Hour * 10000 + DatePresent.Minute * 100 + DatePresent.Second
 			If TSyncIni = 0 Or TSyncFin = 0 Or TimePresent < TSyncIni Or TimePresent > TSyncFin Then Exit Sub
 
 			Dim DateSync As DateTime = Azienda.ReWiDeTime.Add(New TimeSpan(0, 0, TSyncInt))
