@@ -19,7 +19,7 @@ Partial Public Class GoPlusService
         'Elabora la mail 
         Try
             ' 27 is the key passed to sp_MailService_Key. Only the first returned row is read.
-            Dim nMailService As Int16 = 27
+            Dim nMailService As Int16 = GoServiceId.PrisaViaReportAnalisiFatturatoIreneVolumeValore
             Dim sMailSmtpUser As String = ""
             Dim sMailTo As String = ""
             Dim sMailObj As String = ""

@@ -21,7 +21,7 @@ Partial Public Class GoPlusService
     ''' </summary>
     Private Sub MailPrisaViaReportFatturatoMensileClienti(ByRef Azienda As GoAzienda)
         Try
-            Dim ServiceId As Short = 28
+            Dim ServiceId As Short = GoServiceId.PrisaViaReportFatturatoMensileClienti
 
             Dim MailSmtpUser As String = ""
             Dim MailTo As String = ""

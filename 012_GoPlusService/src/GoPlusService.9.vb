@@ -11,7 +11,7 @@ Partial Public Class GoPlusService
     ''' </summary>
     Private Sub MailPrisaViaReportFatturatoAnnualeClientiVolumeValore(ByRef Azienda As GoAzienda)
         Try
-            Dim ServiceId As Short = 24
+            Dim ServiceId As Short = GoServiceId.PrisaViaReportFatturatoAnnualeClientiVolumeValore
 
             Dim sMailSmtpUser As String = ""
             Dim sMailTo As String = ""
@@ -298,7 +298,7 @@ Partial Public Class GoPlusService
     ''' </summary>
     Private Sub MailPrisaViaReportAnalisiFatturatoAnnualeClienti(ByRef Azienda As GoAzienda)
         Try
-            Dim ServiceId As Short = 25
+            Dim ServiceId As Short = GoServiceId.PrisaViaReportAnalisiFatturatoAnnualeClienti
 
             Dim sMailSmtpUser As String = ""
             Dim sMailTo As String = ""

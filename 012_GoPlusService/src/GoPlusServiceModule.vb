@@ -12,7 +12,7 @@ Partial Public Class GoPlusService
     ''' </summary>
     Private Sub MailPrisaViaReportFatturatoAnnualeAgentiVolumeValore(ByRef Azienda As GoAzienda)
         Try
-            Dim ServiceId As Short = 26
+            Dim ServiceId As Short = GoServiceId.PrisaViaReportFatturatoAnnualeAgentiVolumeValore
 
             Dim Sender As String = ""
             Dim MailTo As String = ""
