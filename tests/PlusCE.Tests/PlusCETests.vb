@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Windows.Forms
 Imports PlusCE
 
-' J13.1-J13.10: PlusCE's screens as the program opens them, against the SQL Server
+' PlusCE's screens as the program opens them, against the SQL Server
 ' stand-in seeded with 013_PlusCE/demo.sql and the print server stand-in.
 Public Class PlusCETests
     Implements IDisposable
@@ -112,7 +112,7 @@ Public Class PlusCETests
 
     ' PlusCE?.xml takes in PlusCE.xml as well (Windows matching), so the current profile has its button too.
     <Fact>
-    Public Sub J13_1_ThePickerShowsOneButtonPerProfileAndTheChosenOneBecomesPlusCEXml()
+    Public Sub ThePickerShowsOneButtonPerProfileAndTheChosenOneBecomesPlusCEXml()
         File.WriteAllText(Path.Combine(m_ExeDir, "PlusCE1.xml"), Profile("T01", "Banco 1"))
         File.WriteAllText(Path.Combine(m_ExeDir, "PlusCE2.xml"), Profile("T01", "Banco 2"))
         Dim Labels As New List(Of String)
@@ -131,7 +131,7 @@ Public Class PlusCETests
     End Sub
 
     <Fact>
-    Public Sub J13_2_ANewerVersionIsHandedToWceloadAndTheMenuIsNotShown()
+    Public Sub ANewerVersionIsHandedToWceloadAndTheMenuIsNotShown()
         Dim Updates As String = NewTempDir()
         File.WriteAllText(Path.Combine(Updates, "PlusCE.ver"), "999.000.000.000" & vbCrLf)
         File.WriteAllText(Path.Combine(Updates, "PlusCE.cab"), "cab")
@@ -153,7 +153,7 @@ Public Class PlusCETests
     End Sub
 
     <Fact>
-    Public Sub J13_2_J13_3_WithoutANewerVersionTheMenuShowsTheTerminalsEntriesAndOpensTheirScreens()
+    Public Sub WithoutANewerVersionTheMenuShowsTheTerminalsEntriesAndOpensTheirScreens()
         Dim Entries As New List(Of String)
         Dim Title As String = ""
         ' PocketVNC is looked for in the VNC folder beside the program.
@@ -177,7 +177,7 @@ Public Class PlusCETests
     End Sub
 
     <Fact>
-    Public Sub J13_4_ADocumentIsEnteredFromItsOrderConfirmedAndPrinted()
+    Public Sub ADocumentIsEnteredFromItsOrderConfirmedAndPrinted()
         Dim Screen As New fpInpDoc()
         Screen.AppId = 1
         Screen.Show()
@@ -244,7 +244,7 @@ Public Class PlusCETests
     <InlineData("fwArtico", "Articoli", "Ca", "Ca", Nothing, "MAG", Nothing, Nothing, Nothing, "DADO6")>
     <InlineData("fwInpDoc", "InpDoc", "DDoc", "YDoc", "0", "0", "ORC", "A", "C", "7")>
     <InlineData("fwDepVan", "DepVan", "JVano", "JVano", "A", "MAG", Nothing, Nothing, Nothing, "A01")>
-    Public Sub J13_10_EachSearchWindowFillsItsGridAndReturnsThePickedRow(ByVal Window As String, ByVal Table As String, ByVal Key As String, ByVal ReturnField As String, ByVal Value As Object, ByVal Value1 As Object, ByVal Value2 As Object, ByVal Value3 As Object, ByVal Value4 As Object, ByVal Expected As String)
+    Public Sub EachSearchWindowFillsItsGridAndReturnsThePickedRow(ByVal Window As String, ByVal Table As String, ByVal Key As String, ByVal ReturnField As String, ByVal Value As Object, ByVal Value1 As Object, ByVal Value2 As Object, ByVal Value3 As Object, ByVal Value4 As Object, ByVal Expected As String)
         Dim PlusCe As New GoPlusCe()
         Dim Cancel As Boolean = True
         WithScreens(Sub() PlusCe.SearchGrid(Table, Key, True, ReturnField, Value, Value1, Value2, Value3, Value4, 0, "", "S", Nothing, Nothing, Cancel),
@@ -371,7 +371,7 @@ Public Class PlusCETests
     End Sub
 
     <Fact>
-    Public Sub J13_5_AStockCorrectionWritesTheCountedQuantity()
+    Public Sub AStockCorrectionWritesTheCountedQuantity()
         Dim Screen As fpRetEsi = Open(Of fpRetEsi)(2)
         Dim GM As GoMaskCE.GoMaskCE = Mask(Screen)
         EnterText(GM, "Ca", "VITE6")
@@ -387,7 +387,7 @@ Public Class PlusCETests
     End Sub
 
     <Fact>
-    Public Sub J13_6_ANewBarcodeIsLinkedToTheItemWithItsPriceAndLabels()
+    Public Sub ANewBarcodeIsLinkedToTheItemWithItsPriceAndLabels()
         Dim Screen As fpCodBar = Open(Of fpCodBar)(3)
         Dim GM As GoMaskCE.GoMaskCE = Mask(Screen)
         EnterText(GM, "BarCode", "8009999999999")
@@ -404,7 +404,7 @@ Public Class PlusCETests
     End Sub
 
     <Fact>
-    Public Sub J13_7_LabelsOfAnItemAreRequestedWithTheirCopies()
+    Public Sub LabelsOfAnItemAreRequestedWithTheirCopies()
         Dim Screen As fpStaEti = Open(Of fpStaEti)(4)
         Dim GM As GoMaskCE.GoMaskCE = Mask(Screen)
         ' The item's barcode reads as the item.
@@ -417,7 +417,7 @@ Public Class PlusCETests
     End Sub
 
     <Fact>
-    Public Sub J13_8_InventoryCountsAreWrittenAndAdded()
+    Public Sub InventoryCountsAreWrittenAndAdded()
         Dim Screen As fpInvent = Open(Of fpInvent)(5)
         Dim GM As GoMaskCE.GoMaskCE = Mask(Screen)
         EnterText(GM, "JDep", "MAG")
@@ -438,7 +438,7 @@ Public Class PlusCETests
     End Sub
 
     <Fact>
-    Public Sub J13_9_ItemDataShowsTheListPricesAndWritesTheChanges()
+    Public Sub ItemDataShowsTheListPricesAndWritesTheChanges()
         Dim Screen As fpArtAna = Open(Of fpArtAna)(6)
         Dim GM As GoMaskCE.GoMaskCE = Mask(Screen)
         EnterText(GM, "Ca", "VITE6")
