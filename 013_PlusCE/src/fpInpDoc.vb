@@ -259,9 +259,9 @@ Partial Public Class fpInpDoc
                         Exit Sub
                     End If
 
-                    ' The typed number is first tried as a document of the same year, type and
-                    ' sequence. Only if that load fails is it checked again as a reference
-                    ' document.
+                    ' With YDocEquRif the terminal's own document of the same year, type and
+                    ' sequence with that number is loaded as well. CaricaDocumento returns False
+                    ' when it loads, and the reference document is then read again over it.
                     If m_RstApp.YDocEquRif Then
                         If Not CaricaDocumento(CShort(GM.Value("Anno")), GM.Value("TpDoc"), GM.Value("JSeqDoc"), CInt(GM.Value("YDocRif"))) Then
                             If GetDocRif() Then
