@@ -112,12 +112,12 @@ namespace GoPlusCertificati
             if (Operators.ConditionalCompareObjectEqual(ReaderCer["TpFile"], "01", false))
             {
                 TempFileName =
-                    Convert.ToString(ReaderCer["FileCertificato"] + "_" + ReaderCer["RifOrd"].ToString() + "_" + ReaderCer["NumItemPA"].ToString() + ".pdf");
+                    ReaderCer["FileCertificato"] + "_" + ReaderCer["RifOrd"] + "_" + ReaderCer["NumItemPA"] + ".pdf";
             }
             else
             {
                 TempFileName =
-                    Convert.ToString(ReaderCer["FileCertificato"] + "_" + DocId.ToString() + "_" + ReaderCer["Riga"].ToString() + ".pdf");
+                    ReaderCer["FileCertificato"] + "_" + DocId + "_" + ReaderCer["Riga"] + ".pdf";
             }
 
             string AFile = Path.Combine(Convert.ToString(ReaderCer["PathCertificato"]), TempFileName);
@@ -132,7 +132,7 @@ namespace GoPlusCertificati
                 // are skipped and ".pdf" is appended.
                 string[] ANomeFile = ReaderCer["Allegati"].ToString()
                     .Split('/');
-                for (short i = 0, loopTo = (short)(checked((short)(ANomeFile.Length - 1))); i <= loopTo; i = checked((short)(i + 1)))
+                for (short i = 0, loopTo = checked((short)(ANomeFile.Length - 1)); i <= loopTo; i = checked((short)(i + 1)))
                 {
                     if (!string.IsNullOrEmpty(ANomeFile[i]
                         .Trim()))
@@ -166,7 +166,6 @@ namespace GoPlusCertificati
                             stamper.FormFlattening = true;
                             var form = stamper.AcroFields;
                             form.GenerateAppearances = true;
-                            var fields = form;
                             for (short i = 1; i <= 3; i = checked((short)(i + 1)))
                             {
                                 string fieldValue = i.ToString();
@@ -195,40 +194,40 @@ namespace GoPlusCertificati
                                     desRigaExt = desRigaExt + "\r\n" + txtLottoEstesa;
                                 }
 
-                                fields.SetField("RagSoc" + fieldValue, Convert.ToString(ReaderCer["RagSoc"]));
-                                fields.SetField("Indirizzo" + fieldValue,
+                                form.SetField("RagSoc" + fieldValue, Convert.ToString(ReaderCer["RagSoc"]));
+                                form.SetField("Indirizzo" + fieldValue,
                                     Convert.ToString(ReaderCer["Indirizzo"]));
-                                fields.SetField("Citta" + fieldValue,
+                                form.SetField("Citta" + fieldValue,
                                     Convert.ToString(ReaderCer["Cap"] + " " + ReaderCer["Citta"] + " " +
                                                      ReaderCer["Provincia"]));
-                                fields.SetField("RifDoc" + fieldValue,
+                                form.SetField("RifDoc" + fieldValue,
                                     ReaderCer["YDoc"].ToString() + "/" + ReaderCer["JSeqDoc"].ToString() +
                                     " of " + GoDataToText(Convert.ToInt32(ReaderCer["DDoc"])));
-                                fields.SetField("RifOrd" + fieldValue, Convert.ToString(ReaderCer["RifOrd"]));
-                                fields.SetField("RifOrdInt" + fieldValue,
+                                form.SetField("RifOrd" + fieldValue, Convert.ToString(ReaderCer["RifOrd"]));
+                                form.SetField("RifOrdInt" + fieldValue,
                                     Convert.ToString(ReaderCer["YDocOcl"] + " of " +
                                                      GoDataToText(Convert.ToInt32(ReaderCer["DDocOcl"]))));
-                                fields.SetField("RifOrdExt" + fieldValue,
+                                form.SetField("RifOrdExt" + fieldValue,
                                     Convert.ToString(ReaderCer["RifOrd"] + " of " +
                                                      GoDataToText(Convert.ToInt32(ReaderCer["DRifOrd"]))));
-                                fields.SetField("Line" + fieldValue, Convert.ToString(ReaderCer["NumItemPA"]));
-                                fields.SetField("Ca" + fieldValue, ca);
-                                fields.SetField("CaCli" + fieldValue, caExt);
-                                fields.SetField("DesArt" + fieldValue, desRiga);
-                                fields.SetField("DesRiga" + fieldValue, desRigaExt);
-                                fields.SetField("Um" + fieldValue, Convert.ToString(ReaderCer["Um"]));
+                                form.SetField("Line" + fieldValue, Convert.ToString(ReaderCer["NumItemPA"]));
+                                form.SetField("Ca" + fieldValue, ca);
+                                form.SetField("CaCli" + fieldValue, caExt);
+                                form.SetField("DesArt" + fieldValue, desRiga);
+                                form.SetField("DesRiga" + fieldValue, desRigaExt);
+                                form.SetField("Um" + fieldValue, Convert.ToString(ReaderCer["Um"]));
                                 // "F2" gives two decimal places, for example 12.5 becomes "12.50".
-                                fields.SetField("Qt" + fieldValue,
+                                form.SetField("Qt" + fieldValue,
                                     Microsoft.VisualBasic.Strings.Format(RuntimeHelpers.GetObjectValue(ReaderCer["Qt"]), "F2"));
-                                fields.SetField("YLotto" + fieldValue,
+                                form.SetField("YLotto" + fieldValue,
                                     GetLotto(Convert.ToInt32(ReaderCer["RigaId"]), "L"));
-                                fields.SetField("YLottoExt" + fieldValue,
+                                form.SetField("YLottoExt" + fieldValue,
                                     GetLotto(Convert.ToInt32(ReaderCer["RigaId"]), "D"));
-                                fields.SetField("Nomenclatura" + fieldValue,
+                                form.SetField("Nomenclatura" + fieldValue,
                                     Convert.ToString(ReaderCer["Nomenclatura"]));
-                                fields.SetField("Origine" + fieldValue,
+                                form.SetField("Origine" + fieldValue,
                                     Convert.ToString(ReaderCer["Origine"] + "-" + ReaderCer["DesOrigine"]));
-                                fields.SetField("Allegati" + fieldValue,
+                                form.SetField("Allegati" + fieldValue,
                                     Convert.ToString(ReaderCer["Allegati"]));
                             }
                         }
