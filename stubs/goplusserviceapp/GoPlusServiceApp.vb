@@ -1,5 +1,5 @@
 ' Plain stand-in for GoPlusServiceApp.exe, the ERP's helper program that 012 GoPlusService starts
-' (MailErroriProgramma, J12.19) as "001,dbg,Azienda,Utente" in its own folder and waits for.
+' (MailErroriProgramma) as "001,dbg,Azienda,Utente" in its own folder and waits for.
 ' Task 001 runs check 09 for the company: the SQL Server (registry value Connessione) answers
 ' with procedure sp_CheckErrors_Check09, which writes what it finds under the host id the service
 ' then reads (ZZZZZZZZZZZZ). Exit code 0 when done, 1 on wrong arguments, 2 on errors.

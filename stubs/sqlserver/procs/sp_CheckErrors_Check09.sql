@@ -1,4 +1,4 @@
--- 012 GoPlusService (J12.19): check 09, run by GoPlusServiceApp for user @Utente: documents with
+-- 012 GoPlusService: check 09, run by GoPlusServiceApp for user @Utente: documents with
 -- no lines, written for host @HostId.
 INSERT INTO CheckErrors (HostId, DesErrore)
 SELECT @HostId, 'Documento ' || TpDoc || ' ' || Anno || '/' || JSeqDoc || '/' || YDoc || ' senza righe'

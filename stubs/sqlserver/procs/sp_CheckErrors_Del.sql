@@ -1,2 +1,2 @@
--- 012 GoPlusService (J12.19): drops the errors gathered for host @HostId.
+-- 012 GoPlusService: drops the errors gathered for host @HostId.
 DELETE FROM CheckErrors WHERE HostId = @HostId;

@@ -1,4 +1,4 @@
--- 012 GoPlusService (J12.18): the electronic invoices that need attention: sales invoices not yet
+-- 012 GoPlusService: the electronic invoices that need attention: sales invoices not yet
 -- handed to the e-invoicing exchange (no FattureTx row) and those whose last outcome is an error
 -- (Stato < 0).
 SELECT 'Fattura ' || DocTes.AnnoFat || '/' || DocTes.JSeqFat || '/' || DocTes.YFat AS DesOggetto, 'Fattura non trasmessa' AS DesErrore

@@ -1,4 +1,4 @@
--- 012 GoPlusService (J12.16): today's negative stocks, by depot, item and lot.
+-- 012 GoPlusService: today's negative stocks, by depot, item and lot.
 SELECT Esistenze.JDep, IFNULL(Depositi.DesDep, '') AS DesDep, Articoli.Ca, Articoli.DesArt, Articoli.Um AS UM, Esistenze.YLotto,
        IFNULL(Lotti.DScadenza, 0) AS DScadenza, DateToGoData(date('now', 'localtime')) AS DDoc, Esistenze.QtEsi, '' AS Note
 FROM Esistenze

@@ -1,4 +1,4 @@
--- 012 GoPlusService (J12.10): the numbers missing in the sequences of the sales invoices
+-- 012 GoPlusService: the numbers missing in the sequences of the sales invoices
 -- (documents of a customer with an invoice number), up to the last number of each sequence.
 WITH RECURSIVE Seq(AnnoFat, JSeqFat, YFat, YMax) AS (
     SELECT AnnoFat, JSeqFat, 1, MAX(YFat) FROM DocTes WHERE TpConto = 'C' AND YFat <> 0 GROUP BY AnnoFat, JSeqFat

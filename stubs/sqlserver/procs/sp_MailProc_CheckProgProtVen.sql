@@ -1,4 +1,4 @@
--- 012 GoPlusService (J12.10): the numbers missing in the VAT register protocols of the sales
+-- 012 GoPlusService: the numbers missing in the VAT register protocols of the sales
 -- invoices, up to the last number of each protocol sequence.
 WITH RECURSIVE Seq(AnnoProt, JSeqProt, YProt, YMax) AS (
     SELECT AnnoProt, JSeqProt, 1, MAX(YProt) FROM DocTes WHERE TpConto = 'C' AND YProt <> 0 GROUP BY AnnoProt, JSeqProt

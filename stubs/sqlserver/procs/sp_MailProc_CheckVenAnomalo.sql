@@ -1,4 +1,4 @@
--- 012 GoPlusService (J12.11): today's sales lines (documents of a customer dated today) sold
+-- 012 GoPlusService: today's sales lines (documents of a customer dated today) sold
 -- below the item's average or last purchase price or its list price, with the margins in %.
 SELECT CAST(DocTes.Anno AS TEXT) || '/' || DocTes.JSeqDoc || '/' || DocTes.YDoc AS YDocTxt, DocTes.DDoc, DocRig.Riga, DocTes.JConto,
        CASE WHEN DocTes.YFat <> 0 THEN DocTes.AnnoFat || '/' || DocTes.JSeqFat || '/' || DocTes.YFat ELSE '' END AS YFatTxt,

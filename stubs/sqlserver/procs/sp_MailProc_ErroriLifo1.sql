@@ -1,4 +1,4 @@
--- 012 GoPlusService (J12.8): purchase lines (documents of a supplier, TpConto 'F') of an item at
+-- 012 GoPlusService: purchase lines (documents of a supplier, TpConto 'F') of an item at
 -- a zero or negative price.
 SELECT DocTes.YDocExt, DocTes.DDoc, Articoli.Ca, DocRig.DesArt, DocRig.Um, DocRig.Qt, DocRig.PzNetto, DocTes.JValuta
 FROM DocRig

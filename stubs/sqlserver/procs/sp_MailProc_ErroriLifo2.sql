@@ -1,4 +1,4 @@
--- 012 GoPlusService (J12.8): items whose stock (ArticoliContGen) differs from their LIFO/FIFO
+-- 012 GoPlusService: items whose stock (ArticoliContGen) differs from their LIFO/FIFO
 -- stock on the last valuation day (LifoEsistenze).
 SELECT Articoli.Ca, Articoli.DesArt, Articoli.Um, LifoEsistenze.DEsi,
        IFNULL((SELECT SUM(QtEsi) FROM ArticoliContGen WHERE ArticoliContGen.CaId = LifoEsistenze.CaId), 0) AS "QtMaga [DECIMAL]",

@@ -1,4 +1,4 @@
--- 012 GoPlusService (J12.9): lots in stock that expire within the item's GgPreScadenza days
+-- 012 GoPlusService: lots in stock that expire within the item's GgPreScadenza days
 -- (GgResiduo days left, negative once expired).
 SELECT Esistenze.JDep, Articoli.Ca, Articoli.DesArt, IFNULL(TabDes.DesTab, '') AS DesMarca, Esistenze.YLotto,
        Lotti.DScadenza, Articoli.GgPreScadenza,

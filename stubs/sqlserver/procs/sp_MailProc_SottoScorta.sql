@@ -1,4 +1,4 @@
--- 012 GoPlusService (J12.17): items whose stock in a depot is below their minimum stock, with
+-- 012 GoPlusService: items whose stock in a depot is below their minimum stock, with
 -- what is available (stock + ordered - committed). @Riga is the plan row that sends the mail.
 -- PARAMS: @Riga
 SELECT ArticoliContGen.JDep, IFNULL(Depositi.DesDep, '') AS DesDep, Articoli.Ca, Articoli.DesArt, Articoli.Um AS UM,

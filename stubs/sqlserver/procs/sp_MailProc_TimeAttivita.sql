@@ -1,4 +1,4 @@
--- 012 GoPlusService (J12.14): today's activities declared on the jobs, by manager and employee.
+-- 012 GoPlusService: today's activities declared on the jobs, by manager and employee.
 SELECT IFNULL(Resp.DesTab, '') AS DesResponsabile, Dipendenti.DesTab AS DesDipendente, IFNULL(CliFor.RagSoc, '') AS DesFornitore,
        IFNULL(Commesse.AnnoCommessa || '/' || Commesse.JSeqCommessa || '/' || Commesse.YCommessa, '') AS NumCommessa,
        IFNULL(Commesse.DesCommessa, '') AS DesCommessa, TimeAttivita.TAttivita

@@ -1,4 +1,4 @@
--- 012 GoPlusService (J12.15): the rows worked out for host @HostId, per employee.
+-- 012 GoPlusService: the rows worked out for host @HostId, per employee.
 -- PARAMS: @HostId
 SELECT Dipendenti.DesTab AS DesDipendente, TimeElabora.TpReg, TimeElabora.TReg, TimeElabora.DesReg,
        '' AS NumCommessa, '' AS DesCommessa, '' AS TAttivita, '' AS TRilevato, '' AS TDichiarato, TimeElabora.TLavoro,

@@ -1,4 +1,4 @@
--- 012 GoPlusService (J12.20): the statistics per customer of host @HostId: @Job 1 quantities and
+-- 012 GoPlusService: the statistics per customer of host @HostId: @Job 1 quantities and
 -- 2 values per department, this year (Att) and the year before up to the same day (Per); 3 the
 -- customers that bought more, 4 less, 5 nothing this year, 6 only this year.
 -- PARAMS: @HostId, @Job

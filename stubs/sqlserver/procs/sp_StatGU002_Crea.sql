@@ -1,4 +1,4 @@
--- 012 GoPlusService (J12.20): the sales statistics per agent, customer and department for host @HostId: takes the
+-- 012 GoPlusService: the sales statistics per agent, customer and department for host @HostId: takes the
 -- invoiced lines (documents of a customer with an invoice number) of this year up to the report day
 -- (today, or the end of last month when @ReportFM) and of the year before; @DDocAttFin is the report
 -- day, @DDocPerFin the same day a year before, @DDocPreFin the last day of the year before.

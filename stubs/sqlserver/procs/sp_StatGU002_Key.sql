@@ -1,4 +1,4 @@
--- 012 GoPlusService (J12.20): the statistics per agent of host @HostId: @JAgente -1 lists the
+-- 012 GoPlusService: the statistics per agent of host @HostId: @JAgente -1 lists the
 -- agents (JAgente, DesAgente); else that agent's customers with quantities (@ReportKey 1) and
 -- values (2) per department, this year (Att) and the year before up to the same day (Per).
 -- PARAMS: @HostId, @JAgente, @ReportKey

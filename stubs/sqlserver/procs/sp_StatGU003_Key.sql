@@ -1,4 +1,4 @@
--- 012 GoPlusService (J12.20): the statistics per item class and group of host @HostId: @JClasse ''
+-- 012 GoPlusService: the statistics per item class and group of host @HostId: @JClasse ''
 -- lists the classes (JClasse, DesClasse: TabDes 'CLA'); else the groups of that class in month @Mese, this year (Att) and the year
 -- before (Pre), in the month and from January to it (...Per).
 -- PARAMS: @HostId, @JClasse, @Mese

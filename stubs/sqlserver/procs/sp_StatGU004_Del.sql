@@ -1,2 +1,2 @@
--- 012 GoPlusService (J12.20): drops the statistics per customer, month by month of host @HostId.
+-- 012 GoPlusService: drops the statistics per customer, month by month of host @HostId.
 DELETE FROM StatGU WHERE HostId = @HostId AND Stat = 4;

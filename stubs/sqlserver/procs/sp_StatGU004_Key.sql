@@ -1,4 +1,4 @@
--- 012 GoPlusService (J12.20): the values per customer of host @HostId in month @Mese, this year
+-- 012 GoPlusService: the values per customer of host @HostId in month @Mese, this year
 -- (Att) and the year before (Pre), in the month and from January to it (...Per).
 -- PARAMS: @HostId, @Mese
 SELECT C.JConto, IFNULL(CliFor.RagSoc, '') AS RagSoc, IFNULL(CliFor.Citta, '') AS Citta, IFNULL(CliFor.Provincia, '') AS Provincia,

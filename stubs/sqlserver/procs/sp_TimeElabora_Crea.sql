@@ -1,4 +1,4 @@
--- 012 GoPlusService (J12.15): works out the clockings of day @DReg for host @HostId: one row per
+-- 012 GoPlusService: works out the clockings of day @DReg for host @HostId: one row per
 -- clocking (in/out) and, per employee, a total row (TpReg 'Z') with the time worked from the
 -- first in to the last out; an odd number of clockings is an error.
 DELETE FROM TimeElabora WHERE HostId = @HostId;

@@ -1,2 +1,2 @@
--- 012 GoPlusService (J12.14, J12.15): @Exists = some clocking was registered on day @DReg.
+-- 012 GoPlusService: @Exists = some clocking was registered on day @DReg.
 SELECT EXISTS (SELECT 1 FROM TimeTimbrature WHERE DReg = @DReg) AS "@Exists";

@@ -1,4 +1,4 @@
--- 012 GoPlusService, syncs J12.29-J12.38: hotel accounting files (Scrigno), plant documents,
+-- 012 GoPlusService, syncs: hotel accounting files (Scrigno), plant documents,
 -- Production Manager, cutting-job files, STEF delivery notes, machining records and the machine
 -- drivers. Dates are yyyymmdd numbers, times hhmmss.
 

@@ -1,4 +1,4 @@
--- 012 GoPlusService, mail reports (J12.1-J12.20): the tables and columns their queries read.
+-- 012 GoPlusService, mail reports: the tables and columns their queries read.
 -- Dates are the ERP's integers yyyymmdd (delivery dates DConsegna too).
 CREATE TABLE IF NOT EXISTS ParamGen (
     MailSmtpUser VARCHAR(3)
@@ -97,8 +97,8 @@ CREATE TABLE IF NOT EXISTS CommesseMov (
     QtOre DECIMAL(18,5) NOT NULL DEFAULT 0,
     Importo DECIMAL(18,5) NOT NULL DEFAULT 0
 );
--- Supplier reminders (J12.7): open (Evaso 'N') suspended (Sospeso) supplier orders, address
--- EMailOfnRit; purchase prices and document numbers of the supplier (J12.8).
+-- Supplier reminders: open (Evaso 'N') suspended (Sospeso) supplier orders, address
+-- EMailOfnRit; purchase prices and document numbers of the supplier.
 CREATE TABLE IF NOT EXISTS DocTes (
     DocId INT PRIMARY KEY,
     Evaso VARCHAR(1) NOT NULL DEFAULT 'N',
@@ -162,7 +162,7 @@ CREATE TABLE IF NOT EXISTS Depositi (
     JDep VARCHAR(4) COLLATE NOCASE PRIMARY KEY,
     DesDep VARCHAR(50) NOT NULL DEFAULT ''
 );
--- Web portal statistics of a customer's day (J12.13).
+-- Web portal statistics of a customer's day.
 CREATE TABLE IF NOT EXISTS CliForWebStat (
     TpConto VARCHAR(1) COLLATE NOCASE,
     JConto INT,
@@ -178,7 +178,7 @@ CREATE TABLE IF NOT EXISTS CliForWebStat (
     NInsOcl INT NOT NULL DEFAULT 0,
     NScaAll INT NOT NULL DEFAULT 0
 );
--- Time and attendance (J12.14, J12.15): employees (JResponsabile their manager), clockings of a
+-- Time and attendance: employees (JResponsabile their manager), clockings of a
 -- day (TReg hhmm, TpTimbratura 'E' in / 'U' out) and the activities declared on jobs (TAttivita
 -- hhmm, JFornitore for outside work).
 CREATE TABLE IF NOT EXISTS Dipendenti (
@@ -210,7 +210,7 @@ CREATE TABLE IF NOT EXISTS TimeElabora (
     TLavoro VARCHAR(5) NOT NULL DEFAULT '',
     MsgErrore VARCHAR(100) NOT NULL DEFAULT ''
 );
--- Program errors (J12.19): the checks write what they find for a host; the mail lists them.
+-- Program errors: the checks write what they find for a host; the mail lists them.
 CREATE TABLE IF NOT EXISTS CheckErrors (
     HostId VARCHAR(12) NOT NULL,
     DesErrore VARCHAR(500) NOT NULL DEFAULT ''
@@ -221,7 +221,7 @@ CREATE TABLE IF NOT EXISTS ErroriProgramma (
     DesErrore VARCHAR(500) NOT NULL DEFAULT '',
     Inviato BIT NOT NULL DEFAULT 0
 );
--- Sales statistics (J12.20): item department (Reparto 1-5: AFFILATURA, PRODUZIONE, PRODUZIONE
+-- Sales statistics: item department (Reparto 1-5: AFFILATURA, PRODUZIONE, PRODUZIONE
 -- DIAMANTE, VENDITA, RIVESTIMENTI), class and group; the invoiced lines sp_StatGU00N_Crea takes
 -- for one host (Periodo 'A' this year up to the report day, 'P' the year before).
 CREATE TABLE IF NOT EXISTS Articoli (

@@ -1,4 +1,4 @@
--- 012 GoPlusService, J12.12 MailAccessiPlus: the ERP's users and their daily accesses
+-- 012 GoPlusService, MailAccessiPlus: the ERP's users and their daily accesses
 -- (DAccesso yyyymmdd, OraAccesso hhmmss, DesMenu the application opened).
 CREATE TABLE IF NOT EXISTS Utenti (
     Utente VARCHAR(20) COLLATE NOCASE PRIMARY KEY,

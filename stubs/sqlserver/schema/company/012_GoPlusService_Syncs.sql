@@ -1,4 +1,4 @@
--- 012 GoPlusService, syncs J12.21-J12.28: EDI customer orders, the background print queue,
+-- 012 GoPlusService, syncs: EDI customer orders, the background print queue,
 -- Modula WMS exchange, ReWiDe queue and stock check, customs (Dogane) files and DAA imports.
 -- Dates are yyyymmdd numbers, times hhmmss.
 
