@@ -4,8 +4,8 @@ Option Explicit On
 Imports System.Xml.Serialization
 
 ' The rest of the service client FatSdi/Reference.vb: the authentication header, the data classes
-' of the 12 operations and the Completed event arguments missing from Reference.2.vb, shaped as
-' wsdl.exe shapes them (namespace http://www.fatturapa.it).
+' of the 12 operations and the Completed event arguments missing from Reference.CompletedEvents.vb,
+' shaped as wsdl.exe shapes them (namespace http://www.fatturapa.it).
 Namespace FatSdi
 
     <System.Xml.Serialization.XmlRootAttribute([Namespace]:="http://www.fatturapa.it", IsNullable:=False)>
