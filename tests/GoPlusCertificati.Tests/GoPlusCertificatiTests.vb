@@ -1,6 +1,6 @@
 Imports System.IO
 
-' J7.1 and J7.2: GoPlusCertificati.exe started with "database,DocId" as a user starts it, against the
+' GoPlusCertificati.exe started with "database,DocId" as a user starts it, against the
 ' SQL Server stand-in, a PDF form template and attachment PDFs made for the run.
 Public Class GoPlusCertificatiTests
 

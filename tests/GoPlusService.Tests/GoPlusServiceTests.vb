@@ -22,7 +22,7 @@ Public Class GoPlusServiceTests
     End Sub
 
     <Fact>
-    Public Sub J12_0_StartsRunsEveryJobForTheFlaggedCompanyAndStops()
+    Public Sub StartsRunsEveryJobForTheFlaggedCompanyAndStops()
         m_Sql.Execute("Plus", "INSERT INTO Aziende (Azienda, RagSoc, Iso, PartitaIva, CodFiscale, NomeDb, GoPlusService) VALUES ('02', 'Spenta', 'IT', '', '', 'Spenta', 0)")
         m_Sql.Execute("Plus", "INSERT INTO Aziende (Azienda, RagSoc, Iso, PartitaIva, CodFiscale, NomeDb, GoPlusService) VALUES ('03', 'Mancante', 'IT', '', '', 'Mancante', 1)")
         m_Sql.Execute("Spenta", "DELETE FROM TipiAllegati")

@@ -1,4 +1,4 @@
-' 012 GoPlusService: the mail reports (J12.1-J12.20), each job run for one company as the dispatch
+' 012 GoPlusService: the mail reports, each job run for one company as the dispatch
 ' runs it (the private job Sub with the GoAzienda the dispatch builds) against the SQL Server
 ' stand-in, its mail read back from the SMTP sink.
 Imports System.IO
@@ -28,7 +28,7 @@ Public Class MailReportsTests
     End Sub
 
     <Fact>
-    Public Sub J12_1_DeliveryDueGoesToFixedAgentAndCompilerAddresses()
+    Public Sub DeliveryDueGoesToFixedAgentAndCompilerAddresses()
         m_Sql.Execute(Db, "INSERT INTO SequenzeMail (TpSeq, JSeq, NotDConsegna, ObjDConsegna, MsgDConsegna, GgDConsegna, MailFrom, TpMailTo1, TpMailTo2, TpMailTo3, MailTo1) VALUES ('OCL', 'A', 1, 'Ordini in consegna', 'Consegne al [DATA]', 3, 'ordini@ditta.it', 'M', 'A', 'C', 'ufficio@ditta.it')")
         m_Sql.Execute(Db, "INSERT INTO Dipendenti (JTab, EMail) VALUES ('MR', 'mario@ditta.it')")
         m_Sql.Execute(Db, "INSERT INTO DocTes (DocId, TpDoc, Anno, JSeqDoc, YDoc, TpConto, JConto, JAgente, JCompilatore) VALUES (1, 'OCL', 2026, 'A', '125', 'C', 1, 7, 'MR'), (2, 'OCL', 2026, 'A', '126', 'C', 1, 0, '')")
@@ -43,7 +43,7 @@ Public Class MailReportsTests
     End Sub
 
     <Fact>
-    Public Sub J12_2_ExpiryWindowRunsFromTheDueDate()
+    Public Sub ExpiryWindowRunsFromTheDueDate()
         m_Sql.Execute(Db, "INSERT INTO SequenzeMail (TpSeq, JSeq, NotDScadenza, ObjDScadenza, MsgDScadenza, GgDScadenza, TpMailTo1, MailTo1) VALUES ('FVE', 'F', 1, 'Fatture scadute', 'Al [DATA]', 10, 'M', 'amm@ditta.it')")
         m_Sql.Execute(Db, "INSERT INTO DocTes (DocId, TpDoc, Anno, JSeqDoc, YDoc, JConto, DScadenza) VALUES (1, 'FVE', 2026, 'F', '7', 1, " & Day(-3) & "), (2, 'FVE', 2026, 'F', '8', 1, " & Day(-11) & "), (3, 'FVE', 2026, 'F', '9', 1, " & Day(2) & ")")
         Run("MailSequenzeDocumentiInScadenza")
@@ -56,7 +56,7 @@ Public Class MailReportsTests
     End Sub
 
     <Fact>
-    Public Sub J12_3_IntentLetterMailFillsThePlaceholders()
+    Public Sub IntentLetterMailFillsThePlaceholders()
         m_Sql.Execute(Db, "INSERT INTO MailService (ServiceId, MailTo, MailObj, MailMsg, MailGg) VALUES (4, 'iva@ditta.it', 'Lettera d''intento', 'Lettera [NLETTERA] di [RAGSOC] da comunicare entro [DCOMUNICA]', 5)")
         m_Sql.Execute(Db, "UPDATE CliFor SET RagSup = '', Indirizzo = 'Via Roma 1', Cap = '20100', Citta = 'Milano', Provincia = 'MI'")
         m_Sql.Execute(Db, "INSERT INTO LettereIntenti (JConto, NLettera, DComunica) VALUES (1, 'L-12', " & Day(3) & "), (1, 'L-13', " & Day(9) & ")")
@@ -67,7 +67,7 @@ Public Class MailReportsTests
     End Sub
 
     <Fact>
-    Public Sub J12_4_OfferPriceListsExpiringWithinTheDays()
+    Public Sub OfferPriceListsExpiringWithinTheDays()
         m_Sql.Execute(Db, "INSERT INTO MailService (ServiceId, MailTo, MailObj, MailMsg, MailGg) VALUES (10, 'listini@ditta.it', 'Listini in scadenza', 'Al [DATA]', 7)")
         m_Sql.Execute(Db, "INSERT INTO Articoli (Ca, CaId, DesArt) VALUES ('VITE-8', 1, 'Vite M8'), ('DADO-8', 2, 'Dado M8')")
         m_Sql.Execute(Db, "INSERT INTO ListiniOfferte (CaId, DScadenza) VALUES (1, " & Day(6) & "), (2, " & Day(8) & ")")
@@ -79,7 +79,7 @@ Public Class MailReportsTests
     End Sub
 
     <Fact>
-    Public Sub J12_5_LateOrdersWithTheWorkbookFromTheTemplate()
+    Public Sub LateOrdersWithTheWorkbookFromTheTemplate()
         m_Sql.Execute(Db, "INSERT INTO MailService (ServiceId, MailTo, MailObj, MailMsg, MailType, MailExcel) VALUES (7, 'vendite@ditta.it', 'Ordini clienti in ritardo', 'Al [DATA]', '', 1), (8, 'acquisti@ditta.it', 'Ordini fornitori in ritardo', 'Al [DATA]', '', 0)")
         m_Sql.Execute(Db, "UPDATE CliFor SET MailOrdRit = 1, MailOrdRitGgPos = 10")
         m_Sql.Execute(Db, "INSERT INTO CliFor (TpConto, JConto, RagSoc, MailOrdRit, MailOrdRitGgPos) VALUES ('F', 9, 'Fornitore Verdi', 1, 10)")
@@ -136,7 +136,7 @@ Public Class MailReportsTests
     End Sub
 
     <Fact>
-    Public Sub J12_6_JobsOverBudget()
+    Public Sub JobsOverBudget()
         m_Sql.Execute(Db, "INSERT INTO MailService (ServiceId, MailTo, MailObj, MailMsg) VALUES (11, 'commesse@ditta.it', 'Commesse fuori budget', 'Al [DATA]')")
         m_Sql.Execute(Db, "INSERT INTO Commesse (CommessaId, AnnoCommessa, JSeqCommessa, YCommessa, DCommessa, DesCommessa, Stato, ABudgetMan, ABudgetCosti) VALUES (1, 2026, 'C', 4, 20260110, 'Impianto Alfa', 'A', 10, 0), (2, 2026, 'C', 5, 20260111, 'Impianto Beta', 'A', 0, 1000), (3, 2026, 'C', 6, 20260112, 'Impianto Gamma', 'C', 1, 1)")
         m_Sql.Execute(Db, "INSERT INTO CommesseMov (CommessaId, DReg, TpTot, QtOre, Importo) VALUES (1, 20260201, 30, 12, 300), (2, 20260201, 10, 0, 600), (2, 20260202, 90, 0, 900), (3, 20260201, 30, 50, 50)")
@@ -149,7 +149,7 @@ Public Class MailReportsTests
     End Sub
 
     <Fact>
-    Public Sub J12_7_RemindersToEachLateSupplier()
+    Public Sub RemindersToEachLateSupplier()
         m_Sql.Execute(Db, "INSERT INTO MailService (ServiceId, MailTo, MailObj, MailMsg, MailGg) VALUES (12, 'acquisti@ditta.it', 'Sollecito consegna', 'Vi ricordiamo al [DATA]', 5)")
         m_Sql.Execute(Db, "INSERT INTO CliFor (TpConto, JConto, RagSoc, EMailOfnRit) VALUES ('F', 9, 'Verdi Spa', 'ordini@verdi.it'), ('F', 10, 'Neri Spa', 'ordini@neri.it')")
         m_Sql.Execute(Db, "INSERT INTO Articoli (Ca, CaId, DesArt) VALUES ('VITE-8', 1, 'Vite M8')")
@@ -163,7 +163,7 @@ Public Class MailReportsTests
     End Sub
 
     <Fact>
-    Public Sub J12_8_PurchasePricesAtZeroAndLifoDifferences()
+    Public Sub PurchasePricesAtZeroAndLifoDifferences()
         m_Sql.Execute(Db, "INSERT INTO MailService (ServiceId, MailTo, MailObj, MailMsg) VALUES (13, 'magazzino@ditta.it', 'Errori LIFO', '')")
         m_Sql.Execute(Db, "INSERT INTO Articoli (Ca, CaId, DesArt, Um) VALUES ('VITE-8', 1, 'Vite M8', 'PZ'), ('DADO-8', 2, 'Dado M8', 'PZ')")
         m_Sql.Execute(Db, "INSERT INTO DocTes (DocId, TpDoc, Anno, JSeqDoc, YDoc, TpConto, JConto, YDocExt, DDoc) VALUES (1, 'BFN', 2026, 'B', '3', 'F', 7, 'DDT-881', 20260301)")
@@ -178,7 +178,7 @@ Public Class MailReportsTests
     End Sub
 
     <Fact>
-    Public Sub J12_9_LotsNearTheirExpiryOnceThePlanIsDue()
+    Public Sub LotsNearTheirExpiryOnceThePlanIsDue()
         m_Sql.Execute(Db, "INSERT INTO MailService (ServiceId, MailSmtpUser, MailTo, MailObj, MailMsg) VALUES (14, 'SRV', 'qualita@ditta.it', 'Lotti in scadenza al [DATA]', '')")
         m_Sql.Execute(Db, "INSERT INTO Articoli (Ca, CaId, DesArt, GgPreScadenza) VALUES ('LATTE', 1, 'Latte UHT', 10)")
         m_Sql.Execute(Db, "INSERT INTO Lotti (CaId, YLotto, DScadenza) VALUES (1, 'L1', " & Day(4) & "), (1, 'L2', " & Day(40) & ")")
@@ -195,7 +195,7 @@ Public Class MailReportsTests
     End Sub
 
     <Fact>
-    Public Sub J12_10_GapsInInvoiceAndProtocolNumbers()
+    Public Sub GapsInInvoiceAndProtocolNumbers()
         m_Sql.Execute(Db, "INSERT INTO MailService (ServiceId, MailTo, MailObj, MailMsg) VALUES (16, 'amm@ditta.it', 'Progressivi fatture', '')")
         m_Sql.Execute(Db, "INSERT INTO DocTes (DocId, TpDoc, TpConto, JConto, AnnoFat, JSeqFat, YFat, AnnoProt, JSeqProt, YProt) VALUES (1, 'FVE', 'C', 1, 2026, 'F', 1, 2026, 'V', 1), (2, 'FVE', 'C', 1, 2026, 'F', 3, 2026, 'V', 2)")
         Run("MailControlloProgressivoFatturaProtocolloVendita")
@@ -205,7 +205,7 @@ Public Class MailReportsTests
     End Sub
 
     <Fact>
-    Public Sub J12_11_SalesBelowPurchasePriceAndTheMarkVariant()
+    Public Sub SalesBelowPurchasePriceAndTheMarkVariant()
         m_Sql.Execute(Db, "INSERT INTO MailService (ServiceId, MailTo, MailObj, MailMsg) VALUES (17, 'vendite@ditta.it', 'Venduto anomalo', '')")
         Plan(17)
         Plan(17, 2)
@@ -225,7 +225,7 @@ Public Class MailReportsTests
     End Sub
 
     <Fact>
-    Public Sub J12_12_TodaysAccessesToTheErp()
+    Public Sub TodaysAccessesToTheErp()
         m_Sql.Execute(Db, "INSERT INTO MailService (ServiceId, MailTo, MailObj, MailMsg) VALUES (2, 'it@ditta.it', 'Accessi Plus', 'Accessi del [DATA]')")
         Plan(2)
         m_Sql.Execute("Plus", "INSERT INTO Aziende (Azienda, RagSoc, NomeDb, GoPlusService) VALUES ('01', 'Ditta Spa', 'Ditta', 1)")
@@ -239,7 +239,7 @@ Public Class MailReportsTests
     End Sub
 
     <Fact>
-    Public Sub J12_13_TodaysWebPortalVisits()
+    Public Sub TodaysWebPortalVisits()
         m_Sql.Execute(Db, "INSERT INTO ParamWeb (ReportMailTo, ReportMailObj) VALUES ('web@ditta.it', 'Accessi web del [DATA]')")
         Plan(3)
         m_Sql.Execute(Db, "INSERT INTO CliForWebStat (TpConto, JConto, DAccesso, OraAccesso, UserIp, NRicArt) VALUES ('C', 1, " & m_Today & ", '10:15', '192.0.2.7', 4)")
@@ -251,7 +251,7 @@ Public Class MailReportsTests
     End Sub
 
     <Fact>
-    Public Sub J12_14_TodaysActivitiesWhenThereAreClockings()
+    Public Sub TodaysActivitiesWhenThereAreClockings()
         m_Sql.Execute(Db, "INSERT INTO MailService (ServiceId, MailTo, MailObj, MailMsg) VALUES (18, 'hr@ditta.it', 'Attivita del [DATA]', '')")
         Plan(18)
         Plan(18, 2)
@@ -270,7 +270,7 @@ Public Class MailReportsTests
     End Sub
 
     <Fact>
-    Public Sub J12_15_AttendanceOfTheDayWithTotals()
+    Public Sub AttendanceOfTheDayWithTotals()
         m_Sql.Execute(Db, "INSERT INTO MailService (ServiceId, MailTo, MailObj, MailMsg) VALUES (19, 'hr@ditta.it', 'Presenze del [DATA]', '')")
         Plan(19)
         m_Sql.Execute(Db, "INSERT INTO Dipendenti (JTab, DesTab) VALUES ('MR', 'Mario Rossi'), ('LV', 'Luca Verdi')")
@@ -285,7 +285,7 @@ Public Class MailReportsTests
     End Sub
 
     <Fact>
-    Public Sub J12_16_NegativeStocksOfTheDay()
+    Public Sub NegativeStocksOfTheDay()
         m_Sql.Execute(Db, "INSERT INTO MailService (ServiceId, MailTo, MailObj, MailMsg) VALUES (21, 'magazzino@ditta.it', 'Esistenze negative al [DATA]', '')")
         Plan(21)
         m_Sql.Execute(Db, "INSERT INTO Articoli (Ca, CaId, DesArt, Um) VALUES ('VITE-8', 1, 'Vite M8', 'PZ'), ('DADO-8', 2, 'Dado M8', 'PZ')")
@@ -299,7 +299,7 @@ Public Class MailReportsTests
     End Sub
 
     <Fact>
-    Public Sub J12_17_UnderMinimumStockToThePlanRowRecipients()
+    Public Sub UnderMinimumStockToThePlanRowRecipients()
         m_Sql.Execute(Db, "INSERT INTO MailService (ServiceId, MailTo) VALUES (29, 'non-usato@ditta.it')")
         m_Sql.Execute(Db, "INSERT INTO MailServicePlan (ServiceId, Riga, TExec, DLastExec, MailTo, MailObj, MailMsg) VALUES (29, 1, 0, 0, 'acquisti@ditta.it', 'Sotto scorta al [DATA]', '')")
         m_Sql.Execute(Db, "INSERT INTO Articoli (Ca, CaId, DesArt, Um, ScortaMin) VALUES ('VITE-8', 1, 'Vite M8', 'PZ', 50), ('DADO-8', 2, 'Dado M8', 'PZ', 5)")
@@ -312,7 +312,7 @@ Public Class MailReportsTests
     End Sub
 
     <Fact>
-    Public Sub J12_18_ElectronicInvoicesNotSentOrRejected()
+    Public Sub ElectronicInvoicesNotSentOrRejected()
         m_Sql.Execute(Db, "INSERT INTO MailService (ServiceId, MailSmtpUser, MailTo, MailObj, MailMsg) VALUES (30, 'SRV', 'amm@ditta.it', 'Fatturazione elettronica', '')")
         Plan(30)
         m_Sql.Execute(Db, "INSERT INTO DocTes (DocId, TpDoc, TpConto, JConto, AnnoFat, JSeqFat, YFat) VALUES (1, 'FVE', 'C', 1, 2026, 'F', 1), (2, 'FVE', 'C', 1, 2026, 'F', 2)")
@@ -325,7 +325,7 @@ Public Class MailReportsTests
     End Sub
 
     <Fact>
-    Public Sub J12_19_ProgramErrorsAfterCheck09OfGoPlusServiceApp()
+    Public Sub ProgramErrorsAfterCheck09OfGoPlusServiceApp()
         m_Sql.Execute(Db, "INSERT INTO MailService (ServiceId, MailTo, MailObj, MailMsg, Utente, Check09) VALUES (20, 'it@ditta.it', 'Errori programma al [DATA]', '', 'mrossi', 1)")
         Plan(20)
         m_Sql.Execute("Plus", "INSERT INTO Aziende (Azienda, RagSoc, NomeDb, GoPlusService) VALUES ('01', 'Ditta Spa', 'Ditta', 1)")
@@ -350,7 +350,7 @@ Public Class MailReportsTests
     End Sub
 
     <Fact>
-    Public Sub J12_20_SalesStatisticsWithTheirWorkbooks()
+    Public Sub SalesStatisticsWithTheirWorkbooks()
         m_Sql.Execute(Db, "INSERT INTO MailService (ServiceId, MailSmtpUser, MailTo, MailObj, MailMsg) VALUES (24, 'SRV', 'direzione@ditta.it', '', ''), (25, 'SRV', 'direzione@ditta.it', '', ''), (26, 'SRV', 'direzione@ditta.it', '', ''), (27, 'SRV', 'direzione@ditta.it', '', ''), (28, 'SRV', 'direzione@ditta.it', '', '')")
         For Id As Short = 24 To 28
             Plan(Id)

@@ -1,4 +1,4 @@
-' 012 GoPlusService, syncs J12.21-J12.28: each job Sub run for one company as the dispatch runs it
+' 012 GoPlusService, syncs: each job Sub run for one company as the dispatch runs it
 ' (EseguiServizi), against the SQL Server, SMTP, SdI, ReWiDe and customs stand-ins.
 Imports System.IO
 Imports System.Reflection
@@ -31,7 +31,7 @@ Public Class SyncsTests
     End Sub
 
     <Fact>
-    Public Sub J12_21_EdiFileBecomesAConfirmedOrderMailedAndMovedToProcessed()
+    Public Sub EdiFileBecomesAConfirmedOrderMailedAndMovedToProcessed()
         Dim Folder As String = NewTempDir()
         m_Sql.Execute(Db, "INSERT INTO ParamEdi (PathFilesOcl, MailToOcl, MailObjOcl) VALUES ('" & Folder & "', 'ordini@ditta.example', 'Ordine EDI');" &
                       "INSERT INTO CliFor (TpConto, JConto, RagSoc, Citta, IdEdi1, IdEdi2) VALUES ('C', 7, 'Market Srl', 'Roma', '8012345000009', '14');" &
@@ -77,7 +77,7 @@ Public Class SyncsTests
     End Sub
 
     <Fact>
-    Public Sub J12_22_QueuedDocumentIsPrintedToItsPdfMailedAndDequeued()
+    Public Sub QueuedDocumentIsPrintedToItsPdfMailedAndDequeued()
         Dim Pdfs As String = NewTempDir()
         m_Sql.Execute(Db, "INSERT INTO ParamSbp (UtentePdf, PrinterPdf, PathDocPdf) VALUES ('ADM', 'PDF', '" & Pdfs & "');" &
                       "INSERT INTO DocTes (DocId, TpDoc, Anno, JSeqDoc, YDoc) VALUES (40, 'FVE', 2026, 'F', 123);" &
@@ -97,7 +97,7 @@ Public Class SyncsTests
     End Sub
 
     <Fact>
-    Public Sub J12_23_DueWmsJobsRunTheirProceduresAndMailTheOutcome()
+    Public Sub DueWmsJobsRunTheirProceduresAndMailTheOutcome()
         m_Sql.Execute(Db, "INSERT INTO ModulaWmsJobs (TpJob, TExecIni, TExecFin, DLastExec, MailFrom, MailTo, MailObj, MailMsg) VALUES " &
                       "('EXPART', 0, 235959, 0, 'wms@ditta.example', 'magazzino@ditta.example', 'Export articoli', 'Esito: [PROCERR]')," &
                       "('IMPMOV', 0, 235959, 0, 'wms@ditta.example', 'magazzino@ditta.example', 'Import movimenti', 'Esito: [PROCERR]')," &
@@ -124,7 +124,7 @@ Public Class SyncsTests
     End Sub
 
     <Fact>
-    Public Sub J12_28_DaaXmlBecomesHeaderAndRowsMailedAndDeleted()
+    Public Sub DaaXmlBecomesHeaderAndRowsMailedAndDeleted()
         Dim Folder As String = NewTempDir()
         m_Sql.Execute(Db, "INSERT INTO ParamAcc (PathImpDaa, MailSmtpImpDaa, MailToImpDaa, TSyncIniImpDaa, TSyncFinImpDaa, TSyncIntImpDaa) VALUES ('" & Folder & "', 'SRV', 'accise@ditta.example', 1, 235959, 60);" &
                       "INSERT INTO CliFor (TpConto, JConto, RagSoc, PartitaIva) VALUES ('C', 9, 'Enoteca Spa', '09876543210')")
@@ -162,7 +162,7 @@ Public Class SyncsTests
     End Sub
 
     <Fact>
-    Public Sub J12_24_InsideItsWindowFatSdiSendsTheWaitingInvoiceToTheSdI()
+    Public Sub InsideItsWindowFatSdiSendsTheWaitingInvoiceToTheSdI()
         Dim Sdi As String = StartSdi()
         SeedFatSdi("1, 235959")
 
@@ -212,7 +212,7 @@ Public Class SyncsTests
     End Sub
 
     <Fact>
-    Public Sub J12_25_ReWiDeQueueIsPushedAndCommittedAndPulledDataLands()
+    Public Sub ReWiDeQueueIsPushedAndCommittedAndPulledDataLands()
         Dim Rwd As String = StartReWiDe()
         m_Sql.Execute(Db, "INSERT INTO TabDes (TpTab, JTab, DesTab) VALUES ('CMA', 'VEN', 'Vendita');" &
                       "INSERT INTO CauMagazzino (JTab, JOpeRwd1) VALUES ('VEN', 'SC');" &
@@ -255,7 +255,7 @@ Public Class SyncsTests
     End Sub
 
     <Fact>
-    Public Sub J12_26_ReWiDeStockDifferencesAreMailed()
+    Public Sub ReWiDeStockDifferencesAreMailed()
         Dim Rwd As String = StartReWiDe()
         m_Sql.Execute(Db, "INSERT INTO MailService (ServiceId, MailTo, MailObj, MailMsg) VALUES (22, 'cantina@ditta.example', 'Giacenze ReWiDe [DATA]', 'Differenze');" &
                       "INSERT INTO MailServicePlan (ServiceId, Riga, TExec, DLastExec) VALUES (22, 1, 0, 0);" &
@@ -288,7 +288,7 @@ Public Class SyncsTests
     End Function
 
     <Fact>
-    Public Sub J12_27_CustomsFilesAreSentTheirOutcomesLoadedAndReportedForBothEnvironments()
+    Public Sub CustomsFilesAreSentTheirOutcomesLoadedAndReportedForBothEnvironments()
         Dim Dogane As String = StartDogane("giusta")
         Directory.CreateDirectory(Path.Combine(Dogane, "R", "emcs"))
         File.WriteAllText(Path.Combine(Dogane, "R", "emcs", "e-AD1.xml"), "<eAD>1</eAD>")

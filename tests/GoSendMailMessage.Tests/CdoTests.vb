@@ -1,7 +1,7 @@
 Imports System.Diagnostics
 Imports System.IO
 
-' J6.3: GoSendMailMessage.exe with its default implicit SSL sends through CDO (stand-in in
+' GoSendMailMessage.exe with its default implicit SSL sends through CDO (stand-in in
 ' stubs/cdo) to the implicit-TLS mail server (stubs/smtps).
 Public Class CdoTests
     Private ReadOnly m_Exe As String = Path.Combine(Path.GetDirectoryName(GetType(CdoTests).Assembly.Location), "GoSendMailMessage.exe")

@@ -1,6 +1,6 @@
 Imports System.IO
 
-' J6.1, J6.2 and J6.4: GoSendMailMessage.exe run with its arguments, as a user starts it.
+' GoSendMailMessage.exe run with its arguments, as a user starts it.
 Public Class Module1Tests
     Private ReadOnly m_Exe As String = Path.Combine(Path.GetDirectoryName(GetType(Module1Tests).Assembly.Location), "GoSendMailMessage.exe")
 
