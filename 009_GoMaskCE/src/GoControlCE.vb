@@ -471,13 +471,24 @@ Public Class GoControlCE
     Public Sub KeyFunctionAdd(ByVal Name As String)
         ' The presence test ignores letter case under the current culture, so "save" counts as
         ' present when the list holds "Save".
-        If ("," & m_KeyFunction & ",").IndexOf("," & Name & ",", StringComparison.CurrentCultureIgnoreCase) = -1 Then
+        If Not HasKeyFunction(Name) Then
             ' The first entry gets no leading comma. Starting from "", adding "Save" gives "Save",
             ' then adding "Print" gives "Save,Print". IIf evaluates both branches, which does no
             ' harm here because each is a plain string expression.
             m_KeyFunction = CStr(IIf(m_KeyFunction = "", Name, m_KeyFunction & "," & Name))
         End If
     End Sub
+
+    ''' <summary>
+    ''' True when Name is a whole entry of the comma-separated KeyFunction list, ignoring case and
+    ''' the spaces around entries.
+    ''' </summary>
+    Friend Function HasKeyFunction(ByVal Name As String) As Boolean
+        For Each Entry As String In m_KeyFunction.Split(","c)
+            If String.Compare(Entry.Trim(), Name.Trim(), True) = 0 Then Return True
+        Next
+        Return False
+    End Function
 
     Public Property Enabled() As Boolean
         Get

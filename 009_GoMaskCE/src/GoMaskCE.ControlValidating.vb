@@ -777,7 +777,7 @@ Partial Public Class GoMaskCE
 		For iIndex1 As Integer = 1 To GoControlPageCE.KeyFunctionCount
 			' A key is enabled when its name is a whole entry of KeyFunction, ignoring case. The
 			' picture is redrawn only when its state changes, unless ForceReDraw is set.
-			bEnabled = HasKeyFunction(ControlCE.KeyFunction, GoControlPageCE.KeyFunctionItem(iIndex1).Name)
+			bEnabled = ControlCE.HasKeyFunction(GoControlPageCE.KeyFunctionItem(iIndex1).Name)
 
 			GoControlCE = DirectCast(m_Controls.Item(GoControlPageCE.KeyFunctionItem(iIndex1).Name), GoControlCE)
 
@@ -801,7 +801,7 @@ Partial Public Class GoMaskCE
 		For iIndex1 As Integer = 1 To GoControlPageCE.KeyFunctionCount
 			' The first key item whose KeyCode matches, ignoring case, decides the result.
 			If StrComp(KeyCode, GoControlPageCE.KeyFunctionItem(iIndex1).KeyCode, CompareMethod.Text) = 0 Then
-				bReturn = HasKeyFunction(ControlCE.KeyFunction, GoControlPageCE.KeyFunctionItem(iIndex1).Name)
+				bReturn = ControlCE.HasKeyFunction(GoControlPageCE.KeyFunctionItem(iIndex1).Name)
 				Exit For
 			End If
 		Next

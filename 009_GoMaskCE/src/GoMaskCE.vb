@@ -205,7 +205,7 @@ Partial Public Class GoMaskCE
             Dim TmpControlCE As GoControlCE = DirectCast(m_Controls.Item(Name), GoControlCE)
 
             ' Case-insensitive comparison of whole entries in the comma-separated list.
-            Return HasKeyFunction(TmpControlCE.KeyFunction, FunctionName)
+            Return TmpControlCE.HasKeyFunction(FunctionName)
         End Get
         Set(ByVal value As Boolean)
             Dim TmpControlCE As GoControlCE = DirectCast(m_Controls.Item(Name), GoControlCE)
@@ -213,7 +213,7 @@ Partial Public Class GoMaskCE
             If value Then
                 ' Appends only when the name is not already in the list, so enabling twice adds no
                 ' duplicate.
-                If Not HasKeyFunction(TmpControlCE.KeyFunction, FunctionName) Then
+                If Not TmpControlCE.HasKeyFunction(FunctionName) Then
                     ' The first entry goes in without a comma, so "" plus "F2" gives "F2", and
                     ' adding "F5" then gives "F2,F5".
                     If TmpControlCE.KeyFunction = "" Then
@@ -235,12 +235,6 @@ Partial Public Class GoMaskCE
             End If
         End Set
     End Property
-    Private Function HasKeyFunction(ByVal List As String, ByVal FunctionName As String) As Boolean
-        For Each Entry As String In List.Split(","c)
-            If String.Compare(Entry.Trim(), FunctionName.Trim(), True) = 0 Then Return True
-        Next
-        Return False
-    End Function
     Public WriteOnly Property KeyFunctionText(ByVal Name As String) As String
         Set(ByVal value As String)
             Dim TmpControlCE As GoControlCE = DirectCast(m_Controls.Item(Name), GoControlCE)
