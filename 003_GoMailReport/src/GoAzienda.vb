@@ -26,11 +26,12 @@ Public Class GoAzienda
     Public Property TranciatiTime As DateTime
     Public Property StefTime As DateTime
     Public Property ProdGuTime As DateTime
-    Public Property MacchinaOpeDrv01Time As DateTime
-    Public Property MacchinaOpeDrv02Time As DateTime
-    Public Property MacchinaOpeDrv04Time As DateTime
-    Public Property MacchinaOpeDrv05Time As DateTime
-    Public Property MacchinaOpeDrv06Time As DateTime
+    ' per macchina (JTab)
+    Public Property MacchinaOpeDrv01Time As New Dictionary(Of String, DateTime)
+    Public Property MacchinaOpeDrv02Time As New Dictionary(Of String, DateTime)
+    Public Property MacchinaOpeDrv04Time As New Dictionary(Of String, DateTime)
+    Public Property MacchinaOpeDrv05Time As New Dictionary(Of String, DateTime)
+    Public Property MacchinaOpeDrv06Time As New Dictionary(Of String, DateTime)
     Public Property ImpAllegatiTime As New Dictionary(Of String, DateTime)
 
     Public Sub New(Azienda As String, RagSoc As String, Iso As String, PartitaIva As String, CodFiscale As String, NomeDb As String,

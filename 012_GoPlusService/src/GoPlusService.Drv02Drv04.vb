@@ -255,7 +255,7 @@ Partial Public Class GoPlusService
                         ' The interval is measured from the last sync of this cell. The test is
                         ' strict: with 60 seconds after a sync at 10:00:00, the next run is the
                         ' first pass after 10:01:00.
-                        Ora2 = MacOpeDrvLastTime(Azienda.NomeDb & "|02|" & rowJTab).Add(New TimeSpan(0, 0, rowTimerSyncInt))
+                        Ora2 = MacOpeDrvLastTime(Azienda.MacchinaOpeDrv02Time, rowJTab).Add(New TimeSpan(0, 0, rowTimerSyncInt))
 
                         If rowNow <= Ora2 Then
                             Continue While
@@ -263,8 +263,7 @@ Partial Public Class GoPlusService
 
                         ' The timestamp is stored before any remote work, so a cell that then
                         ' fails is not retried until the interval has passed again.
-                        Azienda.MacchinaOpeDrv02Time = rowNow
-                        m_MacOpeDrvTimes(Azienda.NomeDb & "|02|" & rowJTab) = rowNow
+                        Azienda.MacchinaOpeDrv02Time(rowJTab) = rowNow
 
                         ConnectionString = ""
                         ConnectionString += "Data Source=" & rowServerSql & ";"
@@ -525,14 +524,13 @@ Partial Public Class GoPlusService
                         End If
 
                         ' Uses its own timestamp per Drv04 row, separate from the Drv02 ones.
-                        MacchineOpeDrv04TimerLast = MacOpeDrvLastTime(Azienda.NomeDb & "|04|" & JTabCellaLavorazione).Add(New TimeSpan(0, 0, MacchineOpeDrv04TimerSyncInt))
+                        MacchineOpeDrv04TimerLast = MacOpeDrvLastTime(Azienda.MacchinaOpeDrv04Time, JTabCellaLavorazione).Add(New TimeSpan(0, 0, MacchineOpeDrv04TimerSyncInt))
 
                         If MacchineOpeDrv04TimerSync <= MacchineOpeDrv04TimerLast Then
                             Continue While
                         End If
 
-                        Azienda.MacchinaOpeDrv04Time = MacchineOpeDrv04TimerSync
-                        m_MacOpeDrvTimes(Azienda.NomeDb & "|04|" & JTabCellaLavorazione) = MacchineOpeDrv04TimerSync
+                        Azienda.MacchinaOpeDrv04Time(JTabCellaLavorazione) = MacchineOpeDrv04TimerSync
 
                         ' Every file is sent again at each run. Nothing here checks whether it was
                         ' already registered.

@@ -78,14 +78,13 @@ Partial Public Class GoPlusService
                         End If
                         ' The last-run time is kept per machine, and each machine waits its own
                         ' TSyncInt seconds. A machine that has not run yet is due.
-                        NextDate = MacOpeDrvLastTime(Azienda.NomeDb & "|05|" & MacchinaJTab).Add(New TimeSpan(0, 0, TSyncInt))
+                        NextDate = MacOpeDrvLastTime(Azienda.MacchinaOpeDrv05Time, MacchinaJTab).Add(New TimeSpan(0, 0, TSyncInt))
                         If NowDate <= NextDate Then
                             Continue While
                         End If
                         ' The time is stamped before any FTP work, so a failed listing or import
                         ' still waits a full interval before the next try.
-                        Azienda.MacchinaOpeDrv05Time = NowDate
-                        m_MacOpeDrvTimes(Azienda.NomeDb & "|05|" & MacchinaJTab) = NowDate
+                        Azienda.MacchinaOpeDrv05Time(MacchinaJTab) = NowDate
                         If Not (Directory.Exists(IO.Path.Combine(Azienda.DirProgrammi, "BackupMacOpe"))) Then
                             Directory.CreateDirectory(IO.Path.Combine(Azienda.DirProgrammi, "BackupMacOpe"))
                         End If
@@ -362,12 +361,11 @@ Partial Public Class GoPlusService
                         End If
                         ' The last-run time is kept per machine, so machines in MacchineOpeDrv06
                         ' do not wait on each other's runs.
-                        NextDate = MacOpeDrvLastTime(Azienda.NomeDb & "|06|" & MacchinaJTab).Add(New TimeSpan(0, 0, TSyncInt))
+                        NextDate = MacOpeDrvLastTime(Azienda.MacchinaOpeDrv06Time, MacchinaJTab).Add(New TimeSpan(0, 0, TSyncInt))
                         If NowDate <= NextDate Then
                             Continue While
                         End If
-                        Azienda.MacchinaOpeDrv06Time = NowDate
-                        m_MacOpeDrvTimes(Azienda.NomeDb & "|06|" & MacchinaJTab) = NowDate
+                        Azienda.MacchinaOpeDrv06Time(MacchinaJTab) = NowDate
                         If Not (Directory.Exists(IO.Path.Combine(Azienda.DirProgrammi, "BackupMacOpe"))) Then
                             Directory.CreateDirectory(IO.Path.Combine(Azienda.DirProgrammi, "BackupMacOpe"))
                         End If

@@ -4,14 +4,12 @@ Imports GoMailReport
 Partial Public Class GoPlusService
     Inherits System.ServiceProcess.ServiceBase
 
-    ' Last sync time of each machine, keyed by company, driver and machine.
-    Private ReadOnly m_MacOpeDrvTimes As New Dictionary(Of String, Date)
-
     ''' <summary>
-    ''' Last sync time of one machine; Date.MinValue for a machine not synced yet, so it is due.
+    ''' Last sync time of machine JTab in one of the company's per-machine times; Date.MinValue
+    ''' for a machine not synced yet, so it is due.
     ''' </summary>
-    Private Function MacOpeDrvLastTime(ByVal Key As String) As Date
-        If m_MacOpeDrvTimes.ContainsKey(Key) Then Return m_MacOpeDrvTimes(Key)
+    Private Function MacOpeDrvLastTime(ByVal Times As Dictionary(Of String, Date), ByVal JTab As String) As Date
+        If Times.ContainsKey(JTab) Then Return Times(JTab)
         Return Date.MinValue
     End Function
 
@@ -426,13 +424,12 @@ Partial Public Class GoPlusService
                         End If
 
                         ' Each machine waits TSyncInt seconds from its own last sync.
-                        NewTimeAlgo = MacOpeDrvLastTime(Azienda.NomeDb & "|01|" & StrJTab).Add(New System.TimeSpan(0, 0, TSyncInt))
+                        NewTimeAlgo = MacOpeDrvLastTime(Azienda.MacchinaOpeDrv01Time, StrJTab).Add(New System.TimeSpan(0, 0, TSyncInt))
 
                         If TimeNow <= NewTimeAlgo Then
                             GoTo NextServer
                         End If
-                        Azienda.MacchinaOpeDrv01Time = TimeNow
-                        m_MacOpeDrvTimes(Azienda.NomeDb & "|01|" & StrJTab) = TimeNow
+                        Azienda.MacchinaOpeDrv01Time(StrJTab) = TimeNow
                         ' Backups go to DirProgrammi\BackupMacOpe\<JTab>, created on demand.
                         If System.IO.Directory.Exists(IO.Path.Combine(Azienda.DirProgrammi, "BackupMacOpe")) = False Then
                             System.IO.Directory.CreateDirectory(IO.Path.Combine(Azienda.DirProgrammi, "BackupMacOpe"))
