@@ -348,6 +348,21 @@ Partial Public Class GoPlusServiceFatSdi
         Return sFull.StartsWith(sBase, StringComparison.OrdinalIgnoreCase)
     End Function
 
+    ''' <summary>
+    ''' Extracts the archive into sFolder, overwriting a name already there. An entry that would
+    ''' land outside sFolder throws, as ZipFile.ExtractToDirectory does.
+    ''' </summary>
+    Private Shared Sub EstraiArchivio(sZipFile As String, sFolder As String)
+        Using oZip As ZipArchive = ZipFile.OpenRead(sZipFile)
+            For Each oEntry As ZipArchiveEntry In oZip.Entries
+                Dim cDest As String = Path.GetFullPath(Path.Combine(sFolder, oEntry.FullName))
+                If Not IsPathInFolder(sFolder, cDest) Then Throw New IOException("Il file " & sZipFile & " contiene percorsi esterni alla cartella di importazione")
+                Directory.CreateDirectory(Path.GetDirectoryName(cDest))
+                If Not String.IsNullOrEmpty(oEntry.Name) Then oEntry.ExtractToFile(cDest, True)
+            Next
+        End Using
+    End Sub
+
 #End Region
 
 

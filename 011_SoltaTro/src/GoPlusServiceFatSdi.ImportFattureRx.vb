@@ -66,14 +66,7 @@ Partial Public Class GoPlusServiceFatSdi
 
                 For Each sFile As String In My.Computer.FileSystem.GetFiles(cPathImportRx, SearchSubDir, "*.zip")
 
-                    Using oZip As ZipArchive = ZipFile.OpenRead(sFile)
-                        For Each oEntry As ZipArchiveEntry In oZip.Entries
-                            Dim cDest As String = Path.GetFullPath(Path.Combine(cPathImportRx, oEntry.FullName))
-                            If Not cDest.StartsWith(Path.GetFullPath(cPathImportRx), StringComparison.OrdinalIgnoreCase) Then Throw New IOException("Il file " & sFile & " contiene percorsi esterni alla cartella di importazione")
-                            Directory.CreateDirectory(Path.GetDirectoryName(cDest))
-                            If Not String.IsNullOrEmpty(oEntry.Name) Then oEntry.ExtractToFile(cDest, True)
-                        Next
-                    End Using
+                    EstraiArchivio(sFile, cPathImportRx)
                     System.IO.File.Delete(sFile)
 
                 Next

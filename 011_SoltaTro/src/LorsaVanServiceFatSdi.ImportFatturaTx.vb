@@ -64,14 +64,7 @@ Partial Public Class GoPlusServiceFatSdi
                 ' Zip contents are always extracted into the top-level import folder, even when
                 ' the zip sits in a subfolder, so the listings below pick them up in either search
                 ' mode. An entry whose name already exists there is overwritten.
-                Using Zip As ZipArchive = ZipFile.OpenRead(NomeFileCorrente)
-                    For Each Entry As ZipArchiveEntry In Zip.Entries
-                        Dim Dest As String = Path.GetFullPath(Path.Combine(PathImpTx, Entry.FullName))
-                        If Not Dest.StartsWith(Path.GetFullPath(PathImpTx), StringComparison.OrdinalIgnoreCase) Then Throw New IOException("Il file " & NomeFileCorrente & " contiene percorsi esterni alla cartella di importazione")
-                        Directory.CreateDirectory(Path.GetDirectoryName(Dest))
-                        If Not String.IsNullOrEmpty(Entry.Name) Then Entry.ExtractToFile(Dest, True)
-                    Next
-                End Using
+                EstraiArchivio(NomeFileCorrente, PathImpTx)
                 File.Delete(NomeFileCorrente)
             Next
 
