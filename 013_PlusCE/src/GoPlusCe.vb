@@ -531,13 +531,15 @@ Partial Public Class GoPlusCe
 
         Text = ""
         Cancel = False
+        ' Key of the TabDes and CliFor caches, read here and written below.
+        Dim CacheKey As String = Len(Value1) & "|" & Value1 & Value2
 
         Select Case TableName
             Case "TabDes"
                 ' For TabDes the code itself is Value2; Value1 is used only in the cache key.
                 If Value2.Trim = "" Then Exit Sub
-                If m_TabDesCache.Contains(Len(Value1) & "|" & Value1 & Value2) Then
-                    Text = m_TabDesCache(Len(Value1) & "|" & Value1 & Value2)
+                If m_TabDesCache.Contains(CacheKey) Then
+                    Text = m_TabDesCache(CacheKey)
                     Cancel = False
                     Exit Sub
                 End If
@@ -545,8 +547,8 @@ Partial Public Class GoPlusCe
                 ' Val of non-numeric text is 0, so a key such as "abc" also returns without a
                 ' query.
                 If Val(Value2) = 0 Then Exit Sub
-                If m_CliForCache.Contains(Len(Value1) & "|" & Value1 & Value2) Then
-                    Text = m_CliForCache(Len(Value1) & "|" & Value1 & Value2)
+                If m_CliForCache.Contains(CacheKey) Then
+                    Text = m_CliForCache(CacheKey)
                     Cancel = False
                     Exit Sub
                 End If
@@ -605,9 +607,9 @@ Partial Public Class GoPlusCe
                 ' the key read above. Results with Cancel set are not cached. The
                 ' count is checked before the add, so each cache stops at 31 entries. Entries are
                 ' never removed while this object lives. Collection keys compare ignoring case.
-                If Not Cancel And m_TabDesCache.Count <= m_MaxCacheItems Then m_TabDesCache.Add(Text, Len(Value1) & "|" & Value1 & Value2)
+                If Not Cancel And m_TabDesCache.Count <= m_MaxCacheItems Then m_TabDesCache.Add(Text, CacheKey)
             Case "CliFor"
-                If Not Cancel And m_CliForCache.Count <= m_MaxCacheItems Then m_CliForCache.Add(Text, Len(Value1) & "|" & Value1 & Value2)
+                If Not Cancel And m_CliForCache.Count <= m_MaxCacheItems Then m_CliForCache.Add(Text, CacheKey)
         End Select
 
     End Sub
