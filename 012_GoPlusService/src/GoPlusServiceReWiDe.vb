@@ -313,8 +313,7 @@ Public Class GoPlusServiceReWiDe
       End Using
 
     Catch ex As Exception
-      ' m_MeEventLog is used directly here, without the Nothing check made in WriteLogEntry.
-      m_MeEventLog.WriteEntry("MailControlloEsistenzePlusReWiDe (" & m_Azienda.NomeDb & ") - Errore " & ex.Message)
+      WriteLogEntry("MailControlloEsistenzePlusReWiDe (" & m_Azienda.NomeDb & ") - Errore " & ex.Message)
     End Try
 
   End Sub
@@ -323,7 +322,7 @@ Public Class GoPlusServiceReWiDe
 
   ''' <summary>
   ''' Sends new warehouse causals to the registry and commits their queue entries. It repeats until
-  ''' the query returns no rows.
+  ''' the query returns no rows or the registry refuses the credentials.
   ''' </summary>
   Private Sub SyncReWiDeInsCausaliMaga(Url As String, CodUtente As String, PswUtente As String, CodDominio As String, CodAzienda As String)
     If m_Debug Then WriteLogEntry("ReWiDeSyncReWiDeInsCausaliMaga (" & m_Azienda.NomeDb & ") - Start")
@@ -393,10 +392,10 @@ Public Class GoPlusServiceReWiDe
         ' **** Invoca web service ReWiDe
         ' *****************************
         If ReWiDeWs.ReWiDeInsCausaliMaga(CodUtente, PswUtente, CodDominio, CodAzienda, ReWiDeSync) Then
-          ' The call returns True when authentication fails. The rows are then not committed, so
-          ' the next pass reads the same batch again. The Do loop ends only when the query returns
-          ' no rows or something throws.
+          ' The call returns True when authentication fails. The rows are then not committed and
+          ' the step ends, so the next run sends the same batch again.
           WriteLogEntry("ReWiDeSyncReWiDeInsCausaliMaga (" & m_Azienda.NomeDb & ") - Errore autenticazione - Url: " & Url & " - Azienda: " & CodAzienda & " - Utente: " & CodUtente)
+          Exit Do
         Else
           ' Only a False result marks the batch's queue entries as done. The registry call comes
           ' first, so a failure there leaves every entry of the batch pending.
@@ -559,6 +558,7 @@ Public Class GoPlusServiceReWiDe
         ' *****************************
         If ReWiDeWs.ReWiDeInsSoggetti(CodUtente, PswUtente, CodDominio, CodAzienda, ReWiDeSync) Then
           WriteLogEntry("ReWiDeSyncReWiDeInsSoggetti (" & m_Azienda.NomeDb & ") - Errore autenticazione - Url: " & Url & " - Azienda: " & CodAzienda & " - Utente: " & CodUtente)
+          Exit Do
         Else
 
           SyncCommit(ReWiDeSync)
@@ -663,6 +663,7 @@ Public Class GoPlusServiceReWiDe
         ' *****************************
         If ReWiDeWs.ReWiDeInsTrasportatori(CodUtente, PswUtente, CodDominio, CodAzienda, ReWiDeSync) Then
           WriteLogEntry("ReWiDeSyncReWiDeInsTrasportatori (" & m_Azienda.NomeDb & ") - Errore autenticazione - Url: " & Url & " - Azienda: " & CodAzienda & " - Utente: " & CodUtente)
+          Exit Do
         Else
 
           SyncCommit(ReWiDeSync)
@@ -771,6 +772,7 @@ Public Class GoPlusServiceReWiDe
         ' *****************************
         If ReWiDeWs.ReWiDeInsProdottiV1(CodUtente, PswUtente, CodDominio, CodAzienda, ReWiDeSync) Then
           WriteLogEntry("ReWiDeSyncReWiDeInsProdotti (" & m_Azienda.NomeDb & ") - Errore autenticazione - Url: " & Url & " - Azienda: " & CodAzienda & " - Utente: " & CodUtente)
+          Exit Do
         Else
           SyncCommit(ReWiDeSync)
         End If
@@ -783,8 +785,7 @@ Public Class GoPlusServiceReWiDe
 
   ''' <summary>
   ''' Sends one document per pass, with one row per line, or per lot where lots apply, and only rows
-  ''' whose line depot has a registry code. It repeats until no document is left or none of the
-  ''' selected document's rows survive the depot filter.
+  ''' whose line depot has a registry code. It repeats until no document with such a line is left.
   ''' </summary>
   Private Sub SyncReWiDeInsDoc(Url As String, CodUtente As String, PswUtente As String, CodDominio As String, CodAzienda As String)
     If m_Debug Then WriteLogEntry("ReWiDeSyncReWiDeInsDoc (" & m_Azienda.NomeDb & ") - Start")
@@ -918,7 +919,7 @@ Public Class GoPlusServiceReWiDe
           Sql += "INNER     JOIN Articoli" & vbCrLf
           Sql += "ON        Articoli.CaId     = DocRig.CaId" & vbCrLf
           ' Lines of articles with ReWiDeNo <> 0 never appear in the rows sent. A document whose
-          ' lines are all such articles yields no rows.
+          ' lines are all such articles is not picked below.
           Sql += "AND       Articoli.ReWiDeNo = 0" & vbCrLf
           Sql += "INNER     JOIN ParamGen" & vbCrLf
           Sql += "ON        ParamGen.KeyTab = 0" & vbCrLf
@@ -927,12 +928,15 @@ Public Class GoPlusServiceReWiDe
           ' Each pass sends exactly one document: the queue entry whose document has the lowest
           ' DDoc, with DocId breaking ties. Documents therefore reach the registry in
           ' document-date order, not in queue order. Every returned row carries that one SyncId.
+          ' Only a document with a line for the registry (an article not excluded, in a depot with
+          ' a registry code) is picked. Any other stays queued and holds back no later document.
           Sql += "WHERE     ReWiDeSync.SyncId IN (  SELECT  TOP 1 ReWiDeSync.SyncId" & vbCrLf
           Sql += "                                  FROM    ReWiDeSync" & vbCrLf
           Sql += "                                  INNER   JOIN DocTes" & vbCrLf
           Sql += "                                  ON      DocTes.DocId = ReWiDeSync.IdItem" & vbCrLf
           Sql += "                                  WHERE   ReWiDeSync.OpItem = 'I'" & vbCrLf
           Sql += "                                  AND     ReWiDeSync.TpItem = 'D'" & vbCrLf
+          Sql += "                                  AND     EXISTS (SELECT DocRigChk.RigaId FROM DocRig AS DocRigChk INNER JOIN Depositi AS DepositiChk ON DepositiChk.JTab = DocRigChk.JDep INNER JOIN Articoli AS ArticoliChk ON ArticoliChk.CaId = DocRigChk.CaId WHERE DocRigChk.DocId = DocTes.DocId AND DepositiChk.CodICQRF <> '' AND ArticoliChk.ReWiDeNo = 0)" & vbCrLf
           Sql += "                                  ORDER BY DocTes.DDoc, DocTes.DocId)" & vbCrLf
           ' The ordering keeps rows of the same depot, and within it the same registry operation,
           ' next to each other. The DocStart/DocEnd and DepStart/DepEnd markers set further down
@@ -1028,6 +1032,7 @@ Public Class GoPlusServiceReWiDe
         ' *****************************
         If ReWiDeWs.ReWiDeInsDoc(CodUtente, PswUtente, CodDominio, CodAzienda, ReWiDeSync) Then
           WriteLogEntry("ReWiDeSyncReWiDeInsDoc (" & m_Azienda.NomeDb & ") - Errore autenticazione - Url: " & Url & " - Azienda: " & CodAzienda & " - Utente: " & CodUtente)
+          Exit Do
         Else
           SyncCommit(ReWiDeSync)
         End If
@@ -1098,6 +1103,7 @@ Public Class GoPlusServiceReWiDe
         ' *****************************
         If ReWiDeWs.ReWiDeDelDoc(CodUtente, PswUtente, CodDominio, CodAzienda, ReWiDeSync) Then
           WriteLogEntry("ReWiDeSyncReWiDeDelDoc (" & m_Azienda.NomeDb & ") - Errore autenticazione - Url: " & Url & " - Azienda: " & CodAzienda & " - Utente: " & CodUtente)
+          Exit Do
         Else
           SyncCommit(ReWiDeSync)
         End If
@@ -1248,9 +1254,11 @@ Public Class GoPlusServiceReWiDe
           Sql += "                                  INNER   JOIN DocTesExt" & vbCrLf
           Sql += "                                  ON      DocTesExt.DocId = DocTes.DocId" & vbCrLf
           ' The subquery also joins DocTesExt, so a transport document without an extension row is
-          ' never picked.
+          ' never picked. Nor is one with no line for the registry (primary depot without a
+          ' registry code, or only excluded articles): it stays queued and holds back no later one.
           Sql += "                                  WHERE   ReWiDeSync.OpItem = 'I'" & vbCrLf
           Sql += "                                  AND     ReWiDeSync.TpItem = 'V'" & vbCrLf
+          Sql += "                                  AND     EXISTS (SELECT DocRigChk.RigaId FROM DocRig AS DocRigChk INNER JOIN Depositi AS DepositiChk ON DepositiChk.JTab = DocTes.JDepPri INNER JOIN Articoli AS ArticoliChk ON ArticoliChk.CaId = DocRigChk.CaId WHERE DocRigChk.DocId = DocTes.DocId AND DepositiChk.CodICQRF <> '' AND ArticoliChk.ReWiDeNo = 0)" & vbCrLf
           Sql += "                                  ORDER BY DocTes.DDoc, DocTes.DocId)" & vbCrLf
           ' Rows without a depot code are excluded in SQL here, because the depot is the header's
           ' primary depot and applies to every line.
@@ -1306,6 +1314,7 @@ Public Class GoPlusServiceReWiDe
         ' *****************************
         If ReWiDeWs.ReWiDeInsMvv(CodUtente, PswUtente, CodDominio, CodAzienda, ReWiDeSync) Then
           WriteLogEntry("ReWiDeSyncReWiDeInsMvv (" & m_Azienda.NomeDb & ") - Errore autenticazione - Url: " & Url & " - Azienda: " & CodAzienda & " - Utente: " & CodUtente)
+          Exit Do
         Else
           SyncCommit(ReWiDeSync)
         End If
@@ -1384,6 +1393,7 @@ Public Class GoPlusServiceReWiDe
         ' *****************************
         If ReWiDeWs.ReWiDeDelMvv(CodUtente, PswUtente, CodDominio, CodAzienda, ReWiDeSync) Then
           WriteLogEntry("ReWiDeSyncReWiDeDelMvv (" & m_Azienda.NomeDb & ") - Errore autenticazione - Url: " & Url & " - Azienda: " & CodAzienda & " - Utente: " & CodUtente)
+          Exit Do
         Else
           SyncCommit(ReWiDeSync)
         End If
@@ -1460,6 +1470,7 @@ Public Class GoPlusServiceReWiDe
         ' *****************************
         If ReWiDeWs.ReWiDeTraMvv(CodUtente, PswUtente, CodDominio, CodAzienda, ReWiDeSync) Then
           WriteLogEntry("ReWiDeSyncReWiDeTraMvv (" & m_Azienda.NomeDb & ") - Errore autenticazione - Url: " & Url & " - Azienda: " & CodAzienda & " - Utente: " & CodUtente)
+          Exit Do
         Else
           SyncCommit(ReWiDeSync)
         End If

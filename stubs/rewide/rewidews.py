@@ -3,12 +3,13 @@
 (namespace https://rewide.it/, ReWiDeWsAuthentication UserName/Password header) answering the
 operations 012's GoPlusServiceReWiDe calls. DataTables travel as .NET writes them (schema + diffgram).
 
-Usage: /usr/bin/python3 rewidews.py PORT DATADIR
+Usage: /usr/bin/python3 rewidews.py PORT DATADIR [USER PASSWORD]
 
 - ReWiDe* operations (ReWiDeInsCausaliMaga, ReWiDeInsSoggetti, ReWiDeInsTrasportatori,
   ReWiDeInsProdotti[V1], ReWiDeInsDoc, ReWiDeDelDoc, ReWiDeInsMvv, ReWiDeDelMvv, ReWiDeTraMvv) keep
   the rows pushed in DATADIR/pushed/<Operation>.json (appended, one list of row objects) and answer
-  false; true (authentication failed) when the header or CodUtente/PswUtente are empty.
+  false; true (authentication failed) when the header or CodUtente/PswUtente are empty, or differ
+  from the USER PASSWORD account where one is given.
 - Plus* operations (PlusInsProdotti[V1|V2], PlusInsDoc, PlusDelDoc, PlusUpdMvv, PlusParamRwd,
   PlusGiacenze) hand out the rows a run places in DATADIR/pull/<Operation>.json (a list of row
   objects), as a table with the columns the client reads (COLUMNS). What is handed out is
@@ -24,6 +25,7 @@ from xml.sax.saxutils import escape
 
 NS = "https://rewide.it/"
 DATADIR = None
+ACCOUNT = None
 LOCK = threading.Lock()
 KEEP = ("PlusGiacenze",)
 # The columns of each table handed out (s string, i int, d decimal, b boolean), as the client reads them.
@@ -91,7 +93,8 @@ def envelope(inner):
 
 
 def handle(op, args, auth):
-    authorised = auth.get("UserName") and auth.get("Password") and args.get("CodUtente") and args.get("PswUtente")
+    authorised = auth.get("UserName") and auth.get("Password") and args.get("CodUtente") and args.get("PswUtente") and \
+        ACCOUNT in (None, (args.get("CodUtente"), args.get("PswUtente")))
     if op.startswith("ReWiDe"):
         if not authorised:
             return "true"
@@ -151,5 +154,6 @@ class Handler(BaseHTTPRequestHandler):
 
 if __name__ == "__main__":
     DATADIR = sys.argv[2]
+    ACCOUNT = tuple(sys.argv[3:5]) or None
     os.makedirs(DATADIR, exist_ok=True)
     ThreadingHTTPServer(("127.0.0.1", int(sys.argv[1])), Handler).serve_forever()

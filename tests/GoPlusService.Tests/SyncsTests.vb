@@ -274,12 +274,54 @@ Public Class SyncsTests
         Assert.Empty(m_Sql.Query(Db, "SELECT * FROM GiacenzeReWiDe").Rows)
     End Sub
 
+    <Fact>
+    Public Sub ReWiDeDocumentsWithNothingForTheRegistryHoldBackNoLaterOne()
+        Dim Rwd As String = StartReWiDe()
+        ' The older documents (61, 71) are in a depot without a registry code; 60 and 70 are not.
+        m_Sql.Execute(Db, "INSERT INTO CauMagazzino (JTab, JOpeRwd1) VALUES ('VEN', 'SC');" &
+                      "INSERT INTO CliFor (TpConto, JConto, RagSoc) VALUES ('C', 7, 'Enoteca Spa');" &
+                      "INSERT INTO Articoli (CaId, Ca, DesArt, Um) VALUES (5, 'VINO75', 'Vino rosso', 'LT');" &
+                      "INSERT INTO Depositi (JTab, DesTab, CodICQRF) VALUES ('D1', 'Cantina', 'IT001'), ('D2', 'Negozio', '');" &
+                      "INSERT INTO Sequenze (TpSeq, JSeq) VALUES ('DDT', 'A');" &
+                      "INSERT INTO DocTes (DocId, TpDoc, JSeqDoc, Anno, YDoc, DDoc, JCauMaga, JDepPri, TpConto, JConto) VALUES " &
+                      "(60, 'DDT', 'A', 2026, 3, 20261214, 'VEN', 'D1', 'C', 7), (61, 'DDT', 'A', 2026, 2, 20261201, 'VEN', 'D2', 'C', 7), " &
+                      "(70, 'DDT', 'A', 2026, 5, 20261214, 'VEN', 'D1', 'C', 7), (71, 'DDT', 'A', 2026, 4, 20261201, 'VEN', 'D2', 'C', 7);" &
+                      "INSERT INTO DocTesExt (DocId) VALUES (70), (71);" &
+                      "INSERT INTO DocRig (DocId, Riga, CaId, JCauMaga, JDep, Qt) VALUES (60, 1, 5, 'VEN', 'D1', 6), (61, 1, 5, 'VEN', 'D2', 6), (70, 1, 5, 'VEN', 'D1', 6), (71, 1, 5, 'VEN', 'D2', 6);" &
+                      "INSERT INTO ReWiDeSync (OpItem, TpItem, IdItem) VALUES ('I', 'D', 61), ('I', 'D', 60), ('I', 'V', 71), ('I', 'V', 70)")
+
+        Assert.True(Task.Run(Sub() RunJob("ReWiDeSync")).Wait(60000))
+
+        Assert.Empty(Logged().Where(Function(M) M.Contains("Errore")))
+        Assert.Contains("""DocId"": ""60""", File.ReadAllText(Path.Combine(Rwd, "pushed", "ReWiDeInsDoc.json")))
+        Assert.Contains("""DocId"": ""70""", File.ReadAllText(Path.Combine(Rwd, "pushed", "ReWiDeInsMvv.json")))
+        Assert.Equal({61, 71}, m_Sql.Query(Db, "SELECT IdItem FROM ReWiDeSync ORDER BY IdItem").Rows.Cast(Of DataRow).Select(Function(R) CInt(R(0))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub ReWiDeRefusedCredentialsEndEachStepAndAFailedCheckReachesNoCaller()
+        StartReWiDe()
+        m_Sql.Execute(Db, "UPDATE ParamRwd SET PswUtente = 'scaduta';" &
+                      "INSERT INTO TabDes (TpTab, JTab, DesTab) VALUES ('CMA', 'VEN', 'Vendita');" &
+                      "INSERT INTO CauMagazzino (JTab, JOpeRwd1) VALUES ('VEN', 'SC');" &
+                      "INSERT INTO ReWiDeSync (OpItem, TpItem, IdItem) VALUES ('I', 'M', 0)")
+
+        ' The run ends; the refused batch stays queued for the next one.
+        Assert.True(Task.Run(Sub() RunJob("ReWiDeSync")).Wait(60000))
+
+        Assert.Contains(Logged(), Function(M) M.Contains("ReWiDeSyncReWiDeInsCausaliMaga (Ditta) - Errore autenticazione"))
+        Assert.Single(m_Sql.Query(Db, "SELECT * FROM ReWiDeSync").Rows)
+        ' Built without a log object, the stock check keeps its failure (no registry settings) to itself.
+        m_Sql.Execute(Db, "DELETE FROM ParamRwd")
+        Call New Global.GoPlusService.GoPlusServiceReWiDe(m_Azienda, False, Nothing).MailControlloEsistenzePlusReWiDe("cantina@ditta.example", "Giacenze", "Differenze")
+    End Sub
+
     ''' <summary>The ReWiDe stand-in (stubs/rewide) on a free port, the company's ReWiDe settings pointing at it; returns its data folder.</summary>
     Private Function StartReWiDe() As String
         Dim Port As Integer = FreePort()
         Dim DataDir As String = NewTempDir()
         Directory.CreateDirectory(Path.Combine(DataDir, "pull"))
-        m_Servers.Add(StartListening(Python, """" & Path.Combine(RepoRoot(), "stubs", "rewide", "rewidews.py") & """ " & Port & " """ & DataDir & """", Port))
+        m_Servers.Add(StartListening(Python, """" & Path.Combine(RepoRoot(), "stubs", "rewide", "rewidews.py") & """ " & Port & " """ & DataDir & """ cantina segreta", Port))
         m_Sql.Execute("Plus", "UPDATE Aziende SET ReWiDeSync = 1")
         m_Sql.Execute(Db, "UPDATE ParamGen SET ReWiDeSync = 1;" &
                       "INSERT INTO ParamRwd (Url, CodUtente, PswUtente, CodDominio, CodAzienda, SmtpUser, TSyncIni, TSyncFin, TSyncInt) " &
