@@ -264,6 +264,9 @@ Partial Public Class GoPlusService
             DFine = (Convert.ToInt32(G_P119.Substring(6, 4)) * 10000) + (Convert.ToInt32(G_P119.Substring(3, 2)) * 100) + Convert.ToInt32(G_P119.Substring(0, 2))
             TFine = (Convert.ToInt32(G_P119.Substring(11, 2)) * 10000) + (Convert.ToInt32(G_P119.Substring(14, 2)) * 100) + Convert.ToInt32(G_P119.Substring(17, 2))
         End If
+        ' A numeric key missing from the file or left blank counts as 0, as a date of another
+        ' length does.
+        Dim ZeroSeVuoto = Function(Valore As String) If(Valore = "", "0", Valore)
         ' The lot is added before the database write, and the same lot from several files is added
         ' once per file.
         DocDati.Add(New GoMacOpeDrv05(G_P101))
@@ -284,21 +287,20 @@ Partial Public Class GoPlusService
                     .Parameters.Add("DesStato", System.Data.SqlDbType.VarChar, 50) : .Parameters("DesStato").Direction = System.Data.ParameterDirection.Input : .Parameters("DesStato").Value = "DATI RICEVUTI DALLLA MACCHINA"
                     .Parameters.Add("MP101", System.Data.SqlDbType.VarChar, 3) : .Parameters("MP101").Direction = System.Data.ParameterDirection.Input : .Parameters("MP101").Value = M_P101
                     ' The numeric keys are parsed with en-US rules, so "." is the decimal
-                    ' separator. A missing or blank key makes Convert.ToDecimal throw, which
-                    ' propagates to the caller. Precision 9 and scale 4 allow at most 5 integer
-                    ' digits, e.g. 12345.6789.
-                    .Parameters.Add("MP102", System.Data.SqlDbType.Decimal) : .Parameters("MP102").Direction = System.Data.ParameterDirection.Input : .Parameters("MP102").Precision = 9 : .Parameters("MP102").Scale = 4 : .Parameters("MP102").Value = Convert.ToDecimal(M_P102, CultureUS)
-                    .Parameters.Add("MP103", System.Data.SqlDbType.Decimal) : .Parameters("MP103").Direction = System.Data.ParameterDirection.Input : .Parameters("MP103").Precision = 9 : .Parameters("MP103").Scale = 4 : .Parameters("MP103").Value = Convert.ToDecimal(M_P103, CultureUS)
-                    .Parameters.Add("MP104", System.Data.SqlDbType.Decimal) : .Parameters("MP104").Direction = System.Data.ParameterDirection.Input : .Parameters("MP104").Precision = 9 : .Parameters("MP104").Scale = 4 : .Parameters("MP104").Value = Convert.ToDecimal(M_P104, CultureUS)
-                    .Parameters.Add("MP105", System.Data.SqlDbType.Decimal) : .Parameters("MP105").Direction = System.Data.ParameterDirection.Input : .Parameters("MP105").Precision = 9 : .Parameters("MP105").Scale = 4 : .Parameters("MP105").Value = Convert.ToDecimal(M_P105, CultureUS)
-                    .Parameters.Add("MP106", System.Data.SqlDbType.Decimal) : .Parameters("MP106").Direction = System.Data.ParameterDirection.Input : .Parameters("MP106").Precision = 9 : .Parameters("MP106").Scale = 4 : .Parameters("MP106").Value = Convert.ToDecimal(M_P106, CultureUS)
-                    .Parameters.Add("MP107", System.Data.SqlDbType.Decimal) : .Parameters("MP107").Direction = System.Data.ParameterDirection.Input : .Parameters("MP107").Precision = 9 : .Parameters("MP107").Scale = 4 : .Parameters("MP107").Value = Convert.ToDecimal(M_P107, CultureUS)
-                    .Parameters.Add("MP108", System.Data.SqlDbType.Decimal) : .Parameters("MP108").Direction = System.Data.ParameterDirection.Input : .Parameters("MP108").Precision = 9 : .Parameters("MP108").Scale = 4 : .Parameters("MP108").Value = Convert.ToDecimal(M_P108, CultureUS)
+                    ' separator. A missing or blank key counts as 0. Precision 9 and scale 4 allow
+                    ' at most 5 integer digits, e.g. 12345.6789.
+                    .Parameters.Add("MP102", System.Data.SqlDbType.Decimal) : .Parameters("MP102").Direction = System.Data.ParameterDirection.Input : .Parameters("MP102").Precision = 9 : .Parameters("MP102").Scale = 4 : .Parameters("MP102").Value = Convert.ToDecimal(ZeroSeVuoto(M_P102), CultureUS)
+                    .Parameters.Add("MP103", System.Data.SqlDbType.Decimal) : .Parameters("MP103").Direction = System.Data.ParameterDirection.Input : .Parameters("MP103").Precision = 9 : .Parameters("MP103").Scale = 4 : .Parameters("MP103").Value = Convert.ToDecimal(ZeroSeVuoto(M_P103), CultureUS)
+                    .Parameters.Add("MP104", System.Data.SqlDbType.Decimal) : .Parameters("MP104").Direction = System.Data.ParameterDirection.Input : .Parameters("MP104").Precision = 9 : .Parameters("MP104").Scale = 4 : .Parameters("MP104").Value = Convert.ToDecimal(ZeroSeVuoto(M_P104), CultureUS)
+                    .Parameters.Add("MP105", System.Data.SqlDbType.Decimal) : .Parameters("MP105").Direction = System.Data.ParameterDirection.Input : .Parameters("MP105").Precision = 9 : .Parameters("MP105").Scale = 4 : .Parameters("MP105").Value = Convert.ToDecimal(ZeroSeVuoto(M_P105), CultureUS)
+                    .Parameters.Add("MP106", System.Data.SqlDbType.Decimal) : .Parameters("MP106").Direction = System.Data.ParameterDirection.Input : .Parameters("MP106").Precision = 9 : .Parameters("MP106").Scale = 4 : .Parameters("MP106").Value = Convert.ToDecimal(ZeroSeVuoto(M_P106), CultureUS)
+                    .Parameters.Add("MP107", System.Data.SqlDbType.Decimal) : .Parameters("MP107").Direction = System.Data.ParameterDirection.Input : .Parameters("MP107").Precision = 9 : .Parameters("MP107").Scale = 4 : .Parameters("MP107").Value = Convert.ToDecimal(ZeroSeVuoto(M_P107), CultureUS)
+                    .Parameters.Add("MP108", System.Data.SqlDbType.Decimal) : .Parameters("MP108").Direction = System.Data.ParameterDirection.Input : .Parameters("MP108").Precision = 9 : .Parameters("MP108").Scale = 4 : .Parameters("MP108").Value = Convert.ToDecimal(ZeroSeVuoto(M_P108), CultureUS)
                     .Parameters.Add("MP109", System.Data.SqlDbType.VarChar, 4) : .Parameters("MP109").Direction = System.Data.ParameterDirection.Input : .Parameters("MP109").Value = M_P109
                     ' MP110 and MP111 are sent as SmallInt, so their values must lie between
                     ' -32768 and 32767.
-                    .Parameters.Add("MP110", System.Data.SqlDbType.SmallInt) : .Parameters("MP110").Direction = System.Data.ParameterDirection.Input : .Parameters("MP110").Value = Convert.ToDecimal(M_P110, CultureUS)
-                    .Parameters.Add("MP111", System.Data.SqlDbType.SmallInt) : .Parameters("MP111").Direction = System.Data.ParameterDirection.Input : .Parameters("MP111").Value = Convert.ToDecimal(M_P111, CultureUS)
+                    .Parameters.Add("MP110", System.Data.SqlDbType.SmallInt) : .Parameters("MP110").Direction = System.Data.ParameterDirection.Input : .Parameters("MP110").Value = Convert.ToDecimal(ZeroSeVuoto(M_P110), CultureUS)
+                    .Parameters.Add("MP111", System.Data.SqlDbType.SmallInt) : .Parameters("MP111").Direction = System.Data.ParameterDirection.Input : .Parameters("MP111").Value = Convert.ToDecimal(ZeroSeVuoto(M_P111), CultureUS)
                     .ExecuteNonQuery()
                 End With
             End Using

@@ -83,8 +83,7 @@ Partial Public Class GoPlusService
             Dim StringvettToParse As String() = StreamReader1.ReadLine.Split(";")
             If StringvettToParse.Length = 2 Then
                 ' Set by any two-field line, even one whose key is not recognised. A file with no
-                ' such lines leaves every value empty and fails in the conversions below, so a
-                ' completed call always returns True.
+                ' such lines returns False, so the caller leaves it on the server.
                 bRet = True
                 Select Case StringvettToParse(0).Trim.ToUpper
                     Case "G_P101"
@@ -165,13 +164,13 @@ Partial Public Class GoPlusService
         Dim nDFine As Integer = 0
         Dim nTFine As Integer = 0
 
-        ' Every one of the twelve G_ keys must be present. Convert.ToInt32 throws on an empty
-        ' string, so the database is not called. A first value above 214748 makes the packed
-        ' result exceed the Int32 range.
-        nDInizio = Convert.ToInt32(DLav01) * 10000 + Convert.ToInt32(TLav01) * 100 + Convert.ToInt32(TLav01Sec)
-        nTInizio = Convert.ToInt32(DLav02) * 10000 + Convert.ToInt32(TLav02) * 100 + Convert.ToInt32(TLav02Sec)
-        nDFine = Convert.ToInt32(DFineLav) * 10000 + Convert.ToInt32(TFineLav) * 100 + Convert.ToInt32(TFineLavSec)
-        nTFine = Convert.ToInt32(DFineLav02) * 10000 + Convert.ToInt32(TFineLav02) * 100 + Convert.ToInt32(TFineLav02Sec)
+        ' A key missing from the file or left blank counts as 0. A first value above 214748 makes
+        ' the packed result exceed the Int32 range.
+        Dim ZeroSeVuoto = Function(Valore As String) If(Valore = "", "0", Valore)
+        nDInizio = Convert.ToInt32(ZeroSeVuoto(DLav01)) * 10000 + Convert.ToInt32(ZeroSeVuoto(TLav01)) * 100 + Convert.ToInt32(ZeroSeVuoto(TLav01Sec))
+        nTInizio = Convert.ToInt32(ZeroSeVuoto(DLav02)) * 10000 + Convert.ToInt32(ZeroSeVuoto(TLav02)) * 100 + Convert.ToInt32(ZeroSeVuoto(TLav02Sec))
+        nDFine = Convert.ToInt32(ZeroSeVuoto(DFineLav)) * 10000 + Convert.ToInt32(ZeroSeVuoto(TFineLav)) * 100 + Convert.ToInt32(ZeroSeVuoto(TFineLavSec))
+        nTFine = Convert.ToInt32(ZeroSeVuoto(DFineLav02)) * 10000 + Convert.ToInt32(ZeroSeVuoto(TFineLav02)) * 100 + Convert.ToInt32(ZeroSeVuoto(TFineLav02Sec))
 
 
         ' The lot is added before the database call, so it stays in DocDati even when the update
@@ -208,94 +207,93 @@ Partial Public Class GoPlusService
                     .Parameters("DesStato").Value = "DATI RICEVUTI DALLLA MACCHINA"
                     ' All M2_ values are parsed with en-US culture, so the decimal separator is a
                     ' dot whatever the server culture is. A comma is read as a thousands
-                    ' separator: "1,5" becomes 15. Every key must be present, because an empty
-                    ' value throws.
+                    ' separator: "1,5" becomes 15. A missing or blank key counts as 0.
                     .Parameters.Add("MP101", SqlDbType.Decimal)
                     .Parameters("MP101").Direction = ParameterDirection.Input
                     ' Precision 9 and scale 4 allow values up to 99999.9999.
                     .Parameters("MP101").Precision = 9
                     .Parameters("MP101").Scale = 4
-                    .Parameters("MP101").Value = Convert.ToDecimal(MP101, myFormatProvider)
+                    .Parameters("MP101").Value = Convert.ToDecimal(ZeroSeVuoto(MP101), myFormatProvider)
                     .Parameters.Add("MP102", SqlDbType.Decimal)
                     .Parameters("MP102").Direction = ParameterDirection.Input
                     .Parameters("MP102").Precision = 9
                     .Parameters("MP102").Scale = 4
-                    .Parameters("MP102").Value = Convert.ToDecimal(MP102, myFormatProvider)
+                    .Parameters("MP102").Value = Convert.ToDecimal(ZeroSeVuoto(MP102), myFormatProvider)
                     .Parameters.Add("MP103", SqlDbType.Decimal)
                     .Parameters("MP103").Direction = ParameterDirection.Input
                     .Parameters("MP103").Precision = 9
                     .Parameters("MP103").Scale = 4
-                    .Parameters("MP103").Value = Convert.ToDecimal(MP103, myFormatProvider)
+                    .Parameters("MP103").Value = Convert.ToDecimal(ZeroSeVuoto(MP103), myFormatProvider)
                     .Parameters.Add("MP104", SqlDbType.Decimal)
                     .Parameters("MP104").Direction = ParameterDirection.Input
                     .Parameters("MP104").Precision = 9
                     .Parameters("MP104").Scale = 4
-                    .Parameters("MP104").Value = Convert.ToDecimal(MP104, myFormatProvider)
+                    .Parameters("MP104").Value = Convert.ToDecimal(ZeroSeVuoto(MP104), myFormatProvider)
                     .Parameters.Add("MP105", SqlDbType.Decimal)
                     .Parameters("MP105").Direction = ParameterDirection.Input
                     .Parameters("MP105").Precision = 9
                     .Parameters("MP105").Scale = 4
-                    .Parameters("MP105").Value = Convert.ToDecimal(MP105, myFormatProvider)
+                    .Parameters("MP105").Value = Convert.ToDecimal(ZeroSeVuoto(MP105), myFormatProvider)
                     .Parameters.Add("MP106", SqlDbType.Decimal)
                     .Parameters("MP106").Direction = ParameterDirection.Input
                     .Parameters("MP106").Precision = 9
                     .Parameters("MP106").Scale = 4
-                    .Parameters("MP106").Value = Convert.ToDecimal(MP106, myFormatProvider)
+                    .Parameters("MP106").Value = Convert.ToDecimal(ZeroSeVuoto(MP106), myFormatProvider)
                     .Parameters.Add("MP107", SqlDbType.Decimal)
                     .Parameters("MP107").Direction = ParameterDirection.Input
                     .Parameters("MP107").Precision = 9
                     .Parameters("MP107").Scale = 4
-                    .Parameters("MP107").Value = Convert.ToDecimal(MP107, myFormatProvider)
+                    .Parameters("MP107").Value = Convert.ToDecimal(ZeroSeVuoto(MP107), myFormatProvider)
                     .Parameters.Add("MP108", SqlDbType.Decimal)
                     .Parameters("MP108").Direction = ParameterDirection.Input
                     .Parameters("MP108").Precision = 9
                     .Parameters("MP108").Scale = 4
-                    .Parameters("MP108").Value = Convert.ToDecimal(MP108, myFormatProvider)
+                    .Parameters("MP108").Value = Convert.ToDecimal(ZeroSeVuoto(MP108), myFormatProvider)
                     .Parameters.Add("MP109", SqlDbType.Decimal)
                     .Parameters("MP109").Direction = ParameterDirection.Input
                     .Parameters("MP109").Precision = 9
                     .Parameters("MP109").Scale = 4
-                    .Parameters("MP109").Value = Convert.ToDecimal(MP109, myFormatProvider)
+                    .Parameters("MP109").Value = Convert.ToDecimal(ZeroSeVuoto(MP109), myFormatProvider)
                     .Parameters.Add("MP110", SqlDbType.Decimal)
                     .Parameters("MP110").Direction = ParameterDirection.Input
                     .Parameters("MP110").Precision = 9
                     .Parameters("MP110").Scale = 4
-                    .Parameters("MP110").Value = Convert.ToDecimal(MP110, myFormatProvider)
+                    .Parameters("MP110").Value = Convert.ToDecimal(ZeroSeVuoto(MP110), myFormatProvider)
                     .Parameters.Add("MP111", SqlDbType.Decimal)
                     .Parameters("MP111").Direction = ParameterDirection.Input
                     .Parameters("MP111").Precision = 9
                     .Parameters("MP111").Scale = 4
-                    .Parameters("MP111").Value = Convert.ToDecimal(MP111, myFormatProvider)
+                    .Parameters("MP111").Value = Convert.ToDecimal(ZeroSeVuoto(MP111), myFormatProvider)
                     .Parameters.Add("MP112", SqlDbType.Decimal)
                     .Parameters("MP112").Direction = ParameterDirection.Input
                     .Parameters("MP112").Precision = 9
                     .Parameters("MP112").Scale = 4
-                    .Parameters("MP112").Value = Convert.ToDecimal(MP112, myFormatProvider)
+                    .Parameters("MP112").Value = Convert.ToDecimal(ZeroSeVuoto(MP112), myFormatProvider)
                     .Parameters.Add("MP113", SqlDbType.Decimal)
                     .Parameters("MP113").Direction = ParameterDirection.Input
                     .Parameters("MP113").Precision = 9
                     .Parameters("MP113").Scale = 4
-                    .Parameters("MP113").Value = Convert.ToDecimal(MP113, myFormatProvider)
+                    .Parameters("MP113").Value = Convert.ToDecimal(ZeroSeVuoto(MP113), myFormatProvider)
                     .Parameters.Add("MP114", SqlDbType.Decimal)
                     .Parameters("MP114").Direction = ParameterDirection.Input
                     .Parameters("MP114").Precision = 9
                     .Parameters("MP114").Scale = 4
-                    .Parameters("MP114").Value = Convert.ToDecimal(MP114, myFormatProvider)
+                    .Parameters("MP114").Value = Convert.ToDecimal(ZeroSeVuoto(MP114), myFormatProvider)
                     .Parameters.Add("MP115", SqlDbType.Decimal)
                     .Parameters("MP115").Direction = ParameterDirection.Input
                     .Parameters("MP115").Precision = 9
                     .Parameters("MP115").Scale = 4
-                    .Parameters("MP115").Value = Convert.ToDecimal(MP115, myFormatProvider)
+                    .Parameters("MP115").Value = Convert.ToDecimal(ZeroSeVuoto(MP115), myFormatProvider)
                     .Parameters.Add("MP116", SqlDbType.Decimal)
                     .Parameters("MP116").Direction = ParameterDirection.Input
                     .Parameters("MP116").Precision = 9
                     .Parameters("MP116").Scale = 4
-                    .Parameters("MP116").Value = Convert.ToDecimal(MP116, myFormatProvider)
+                    .Parameters("MP116").Value = Convert.ToDecimal(ZeroSeVuoto(MP116), myFormatProvider)
                     .Parameters.Add("MP117", SqlDbType.Decimal)
                     .Parameters("MP117").Direction = ParameterDirection.Input
                     .Parameters("MP117").Precision = 9
                     .Parameters("MP117").Scale = 4
-                    .Parameters("MP117").Value = Convert.ToDecimal(MP117, myFormatProvider)
+                    .Parameters("MP117").Value = Convert.ToDecimal(ZeroSeVuoto(MP117), myFormatProvider)
 
                     .ExecuteNonQuery()
                 End With
