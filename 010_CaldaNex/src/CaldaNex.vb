@@ -431,11 +431,13 @@ Public Class CaldaNex
                 ' sets.
                 Dim Reader As SqlDataReader = cmd.ExecuteReader()
                 While Reader.Read()
-                    ' A row is confirmed only after WriteNode returns. If WriteNode or the
-                    ' confirmation throws, the rest of this reader is not processed in this
-                    ' call, and the exception reaches the catch in ElaboraDriverOpcUa.
-                    Item.WriteNode(Reader("NodeId").ToString(), Reader("VarValue").ToString())
-                    ConfermaInvioDatiDriverOpcUa(Azienda, ConnectionString, Reader)
+                    ' A row is confirmed only when WriteNode reports it sent; one not sent (the
+                    ' machine offline) stays pending for the next scan. If the confirmation
+                    ' throws, the rest of this reader is not processed in this call, and the
+                    ' exception reaches the catch in ElaboraDriverOpcUa.
+                    If Item.WriteNode(Reader("NodeId").ToString(), Reader("VarValue").ToString()) Then
+                        ConfermaInvioDatiDriverOpcUa(Azienda, ConnectionString, Reader)
+                    End If
                 End While
                 Reader.Close()
             End Using

@@ -30,7 +30,11 @@ Public Class GoPlusMesOpcUa
         m_EventLog = EventLog
     End Sub
 
-    Public Sub WriteNode(OpcNodeId As String, OpcValue As Object)
+    ''' <summary>
+    ''' Returns True when the server answered the write, False when it was not sent (no session, or
+    ''' an error, which is logged).
+    ''' </summary>
+    Public Function WriteNode(OpcNodeId As String, OpcValue As Object) As Boolean
         Dim Fase As Int16 = 0
         Try
             Fase = 1
@@ -68,11 +72,13 @@ Public Class GoPlusMesOpcUa
                     m_EventLog.WriteEntry("CaldaNex - " & m_MachineName & " - OpcUa-Write - Dati non inviati")
                 End If
             End If
+            Return results.Count <> 0
 
         Catch ex As Exception
             If Not m_EventLog Is Nothing Then m_EventLog.WriteEntry("CaldaNex - " & m_MachineName & " - OpcUa-Write Error: (" & Fase.ToString & ") " & ex.Message)
         End Try
-    End Sub
+        Return False
+    End Function
 
     Public Sub Disconnect()
         Try
