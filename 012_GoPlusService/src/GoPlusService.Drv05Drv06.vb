@@ -264,9 +264,6 @@ Partial Public Class GoPlusService
             DFine = (Convert.ToInt32(G_P119.Substring(6, 4)) * 10000) + (Convert.ToInt32(G_P119.Substring(3, 2)) * 100) + Convert.ToInt32(G_P119.Substring(0, 2))
             TFine = (Convert.ToInt32(G_P119.Substring(11, 2)) * 10000) + (Convert.ToInt32(G_P119.Substring(14, 2)) * 100) + Convert.ToInt32(G_P119.Substring(17, 2))
         End If
-        ' A numeric key missing from the file or left blank counts as 0, as a date of another
-        ' length does.
-        Dim ZeroSeVuoto = Function(Valore As String) If(Valore = "", "0", Valore)
         ' The lot is added before the database write, and the same lot from several files is added
         ' once per file.
         DocDati.Add(New GoMacOpeDrv05(G_P101))
@@ -308,6 +305,14 @@ Partial Public Class GoPlusService
         ' The procedure runs even when Elaborato is False, as long as the conversions above do not
         ' throw.
         Return Elaborato
+    End Function
+
+    ''' <summary>
+    ''' The value of a numeric key of a machine's result file, "0" when the key is missing or left
+    ''' blank, as a date of another length gives 0.
+    ''' </summary>
+    Private Shared Function ZeroSeVuoto(Valore As String) As String
+        Return If(Valore = "", "0", Valore)
     End Function
 
     ''' <summary>

@@ -166,7 +166,6 @@ Partial Public Class GoPlusService
 
         ' A key missing from the file or left blank counts as 0. A first value above 214748 makes
         ' the packed result exceed the Int32 range.
-        Dim ZeroSeVuoto = Function(Valore As String) If(Valore = "", "0", Valore)
         nDInizio = Convert.ToInt32(ZeroSeVuoto(DLav01)) * 10000 + Convert.ToInt32(ZeroSeVuoto(TLav01)) * 100 + Convert.ToInt32(ZeroSeVuoto(TLav01Sec))
         nTInizio = Convert.ToInt32(ZeroSeVuoto(DLav02)) * 10000 + Convert.ToInt32(ZeroSeVuoto(TLav02)) * 100 + Convert.ToInt32(ZeroSeVuoto(TLav02Sec))
         nDFine = Convert.ToInt32(ZeroSeVuoto(DFineLav)) * 10000 + Convert.ToInt32(ZeroSeVuoto(TFineLav)) * 100 + Convert.ToInt32(ZeroSeVuoto(TFineLavSec))
